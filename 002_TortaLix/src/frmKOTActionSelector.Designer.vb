@@ -1,0 +1,4 @@
+Partial Class frmKOTActionSelector
+    Inherits System.Windows.Forms.Form
+
+End Class

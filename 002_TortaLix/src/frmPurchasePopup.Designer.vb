@@ -1,0 +1,4 @@
+Partial Class frmPurchasePopup
+    Inherits Form
+
+End Class
