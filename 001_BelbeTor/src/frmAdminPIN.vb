@@ -1,4 +1,5 @@
 Public Class frmAdminPIN
+    Inherits Form
     ''' <summary>
     ''' Backing field for ActionTitle; its default text is what lblAction shows when no caller sets
     ''' a title.

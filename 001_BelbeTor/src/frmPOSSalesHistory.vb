@@ -31,7 +31,8 @@ Public Class frmPOSSalesHistory
         Dim lblTitle As New Label With {.Text = "SALES HISTORY", .Font = New Font("Segoe UI", 18, FontStyle.Bold), .ForeColor = Color.FromArgb(40, 44, 52), .AutoSize = True, .Location = New Point(20, 20)}
         pnlTop.Controls.Add(lblTitle)
 
-        txtSearch = New TextBox With {.Location = New Point(250, 20), .Width = 200, .Font = New Font("Segoe UI", 12), .PlaceholderText = "🔍 Search Invoice/Customer..."}
+        txtSearch = New TextBox With {.Location = New Point(250, 20), .Width = 200, .Font = New Font("Segoe UI", 12)}
+        SetPlaceholder(txtSearch, "🔍 Search Invoice/Customer...")
         ' LoadData takes optional sender and e, so it can be wired straight to events and also
         ' called with no arguments. Each keystroke in the search box re-runs the query.
         AddHandler txtSearch.TextChanged, AddressOf LoadData

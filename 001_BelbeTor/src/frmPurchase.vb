@@ -142,7 +142,8 @@ Public Class frmPurchase
 
         AddHeaderLabel("Supplier (F3):", 20)
         ' Enter here opens the supplier list instead of moving focus; see Supplier_KeyDown.
-        txtSupplier = New TextBox With {.Location = New Point(20, 38), .Width = 250, .PlaceholderText = "Hit ENTER to Search"}
+        txtSupplier = New TextBox With {.Location = New Point(20, 38), .Width = 250}
+        SetPlaceholder(txtSupplier, "Hit ENTER to Search")
         AddHandler txtSupplier.KeyDown, AddressOf Supplier_KeyDown
         TopPanel.Controls.Add(txtSupplier)
 

@@ -33,7 +33,8 @@ Public Class frmPurchaseHistory
         pnlHead.Controls.Add(lblTitle)
 
         ' --- FILTERS ---
-        txtSearch = New TextBox With {.Location = New Point(280, 18), .Width = 180, .Font = New Font("Segoe UI", 14), .PlaceholderText = "🔍 Search..."}
+        txtSearch = New TextBox With {.Location = New Point(280, 18), .Width = 180, .Font = New Font("Segoe UI", 14)}
+        SetPlaceholder(txtSearch, "🔍 Search...")
         ' Each keystroke reruns the whole query, so the grid and the total always match the
         ' current search text.
         AddHandler txtSearch.TextChanged, AddressOf LoadData

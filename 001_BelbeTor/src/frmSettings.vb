@@ -234,7 +234,7 @@ Public Class frmSettings
         ' digits are not checked here.
         txtAdminPIN.MaxLength = 4
         txtAdminPIN.PasswordChar = "●"c
-        txtAdminPIN.PlaceholderText = "1234"
+        SetPlaceholder(txtAdminPIN, "1234")
 
         ' DATABASE MANAGEMENT
         lblBackup = New Label() With {.Text = "Database Management", .Font = New Font("Segoe UI", 12, FontStyle.Bold), .Margin = New Padding(0, 25, 0, 5)}
@@ -291,13 +291,13 @@ Public Class frmSettings
         ' The whole text, commas included, is passed unchanged as the recipient argument to
         ' SendEmail by the test button.
         addField(flowSystem, "Owner Email Recipients:", txtOwnerEmails, True)
-        txtOwnerEmails.PlaceholderText = "owner1@example.com, owner2@example.com"
+        SetPlaceholder(txtOwnerEmails, "owner1@example.com, owner2@example.com")
         addField(flowSystem, "SMTP Host:", txtSmtpHost, False)
-        txtSmtpHost.PlaceholderText = "smtp.gmail.com"
+        SetPlaceholder(txtSmtpHost, "smtp.gmail.com")
         addField(flowSystem, "SMTP Port:", txtSmtpPort, False)
-        txtSmtpPort.PlaceholderText = "587"
+        SetPlaceholder(txtSmtpPort, "587")
         addField(flowSystem, "SMTP User:", txtSmtpUser, False)
-        txtSmtpUser.PlaceholderText = "reports@yourshop.com"
+        SetPlaceholder(txtSmtpUser, "reports@yourshop.com")
         addField(flowSystem, "SMTP Password:", txtSmtpPass, False)
         ' Masks the password with the system character, while the PIN box uses a fixed bullet
         ' character.

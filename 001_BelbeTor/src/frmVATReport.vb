@@ -362,7 +362,7 @@ Public Class frmVATReport
 
         If sfd.ShowDialog() = DialogResult.OK Then
             Try
-                Dim sb As New Text.StringBuilder()
+                Dim sb As New System.Text.StringBuilder()
 
                 ' 1. FETCH LATEST COMPANY DATA DIRECTLY
                 Dim latestCName As String = If(String.IsNullOrEmpty(GlobalCompanyName), "Your Company Name", GlobalCompanyName)
@@ -500,7 +500,7 @@ Public Class frmVATReport
                 End Try
 
                 ' 2. HEADERS - Using values fetched from the table
-                Dim sb As New Text.StringBuilder()
+                Dim sb As New System.Text.StringBuilder()
                 sb.AppendLine("VAT RETURN SUMMARY (AUTHORITY SUBMISSION)")
                 sb.AppendLine("Company: " & latestCName)
                 sb.AppendLine("TRN: " & latestTRN)

@@ -45,6 +45,45 @@ Public Class frmWhatsAppWait
         AddHandler Me.Load, AddressOf frmWhatsAppWait_Load
     End Sub
 
+    ' Starts the spinner, then switches to the customer's chat in the open WhatsApp window, or
+    ' opens TargetUrl when none is open.
+    Private Sub frmWhatsAppWait_Load(sender As Object, e As EventArgs)
+        tmrSpinner.Start()
+        If FocusExistingWhatsApp() Then
+            InstantSwitchChat()
+        ElseIf TargetUrl <> "" Then
+            Try
+                Process.Start(TargetUrl)
+            Catch
+            End Try
+        End If
+    End Sub
+
+    ' Finds the top-level window whose title holds "WhatsApp", restores it when minimised and brings
+    ' it to the front. False when there is none, or no user32 (off Windows).
+    Private Function FocusExistingWhatsApp() As Boolean
+        Try
+            TargetHWnd = IntPtr.Zero
+            EnumWindows(Function(hWnd, lParam)
+                            Dim title As New System.Text.StringBuilder(256)
+                            GetWindowText(hWnd, title, title.Capacity)
+                            If Not title.ToString().Contains("WhatsApp") Then Return True
+                            TargetHWnd = hWnd
+                            Return False
+                        End Function, IntPtr.Zero)
+            If TargetHWnd = IntPtr.Zero Then Return False
+            If IsIconic(TargetHWnd) Then ShowWindow(TargetHWnd, SW_RESTORE)
+            Dim foreThread As Integer = GetWindowThreadProcessId(GetForegroundWindow(), 0)
+            AttachThreadInput(GetCurrentThreadId(), foreThread, True)
+            SetForegroundWindow(TargetHWnd)
+            BringWindowToTop(TargetHWnd)
+            AttachThreadInput(GetCurrentThreadId(), foreThread, False)
+            Return True
+        Catch
+            Return False
+        End Try
+    End Function
+
     ''' <summary>
     ''' Focuses the messaging app, clears its state with Esc, opens its search with a shortcut,
     ''' types the phone number and opens the matching chat with Enter. The sleeps give the other app

@@ -224,9 +224,7 @@ Module modDatabase
             ' E. Execute Process
             Dim p As New Process()
             p.StartInfo.FileName = mysqlDump
-            For Each arg As String In args
-                p.StartInfo.ArgumentList.Add(arg)
-            Next
+            p.StartInfo.Arguments = String.Join(" ", args.Select(Function(a) """" & a & """"))
             p.StartInfo.UseShellExecute = False
             p.StartInfo.RedirectStandardError = True
             p.StartInfo.CreateNoWindow = True
@@ -315,9 +313,7 @@ Module modDatabase
             ' 4. Execute
             Dim p As New Process()
             p.StartInfo.FileName = mysqlDump
-            For Each arg As String In args
-                p.StartInfo.ArgumentList.Add(arg)
-            Next
+            p.StartInfo.Arguments = String.Join(" ", args.Select(Function(a) """" & a & """"))
             p.StartInfo.UseShellExecute = False
             p.StartInfo.CreateNoWindow = True
             p.StartInfo.RedirectStandardError = True
@@ -495,9 +491,7 @@ Module modDatabase
 
             Dim p As New Process()
             p.StartInfo.FileName = mysqlClient
-            For Each arg As String In args
-                p.StartInfo.ArgumentList.Add(arg)
-            Next
+            p.StartInfo.Arguments = String.Join(" ", args.Select(Function(a) """" & a & """"))
             p.StartInfo.UseShellExecute = False
             p.StartInfo.RedirectStandardInput = True
             p.StartInfo.RedirectStandardError = True

@@ -23,6 +23,20 @@ Module modDatabaseBuilder
     ''' and the whole pass is retried on the next call.
     ''' </summary>
     Public Sub CreateTables(ByVal connString As String)
+        ' A new server has no database yet: create it over a connection that names none.
+        Dim builder As New MySqlConnectionStringBuilder(connString)
+        Dim targetDb As String = builder.Database
+        builder.Database = ""
+        Try
+            Using rootConn As New MySqlConnection(builder.ConnectionString)
+                rootConn.Open()
+                Using cmd As New MySqlCommand($"CREATE DATABASE IF NOT EXISTS `{targetDb}`", rootConn)
+                    cmd.ExecuteNonQuery()
+                End Using
+            End Using
+        Catch
+            ' The server may refuse it while the database exists; the Open below tells.
+        End Try
         Dim conn As New MySqlConnection(connString)
 
         Try
