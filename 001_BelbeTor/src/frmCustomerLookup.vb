@@ -1,4 +1,3 @@
-Imports BelbeTor.modTheme
 Imports MySql.Data.MySqlClient
 
 Public Class frmCustomerLookup

@@ -403,7 +403,7 @@ Public Class frmProductLookup
         Try
             ' These columns stay in the bound data, where SelectItem and btnEdit_Click read
             ' prod_id, but are kept out of view; names not present in the result are skipped.
-            For Each colName As String In {"prod_id", "arabic_name", "category", "cost_price", "min_stock_alert", "is_packaging", "stock_qty"}
+            For Each colName As String In {"prod_id", "arabic_name", "category", "cost_price", "min_stock_alert", "is_packaging", "stock_qty", "cat_id", "prompt_notes", "kitchen_id"}
                 If gridData.Columns.Contains(colName) Then
                     Dim c = gridData.Columns(colName)
                     If c IsNot Nothing Then c.Visible = False

@@ -1,6 +1,5 @@
 Imports System.Windows.Forms
 Imports MySql.Data.MySqlClient
-Imports BelbeTor.modTheme
 ''' <summary>
 ''' Holds the pick in SelectedID and SelectedName, which the caller can read after the dialog closes
 ''' with DialogResult.OK; both stay at 0 and "" if the user closes it any other way.
