@@ -208,7 +208,7 @@ Partial Public Class frmActivation
                 Dim dbN As String = If(My.Settings.db_name = "", "TortaLix", My.Settings.db_name)
                 Dim usr As String = If(My.Settings.db_user = "", "root", My.Settings.db_user)
                 Dim prt As String = If(My.Settings.db_port = "", "3311", My.Settings.db_port)
-                Dim pas As String = If(My.Settings.db_pass = "", "CHANGE_ME_DB_PASSWORD", My.Settings.db_pass)
+                Dim pas As String = My.Settings.db_pass
 
                 Dim [cStr] As String = $"Server={srv};Port={prt};Database={dbN};Uid={usr};Pwd={pas};Charset=utf8;"
                 modDatabaseBuilder.CreateTables([cStr])

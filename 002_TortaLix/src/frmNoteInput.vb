@@ -48,7 +48,7 @@ Public Class frmNoteInput
         Me.Controls.Add(pFoot)
         Dim btnDone As New Button With {.Text = "DONE (Enter)", .Dock = DockStyle.Fill, .BackColor = Color.SeaGreen, .ForeColor = Color.White, .FlatStyle = FlatStyle.Flat, .Font = New Font("Segoe UI", 14, FontStyle.Bold)}
         btnDone.FlatAppearance.BorderSize = 0
-        AddHandler btnDone.Click, AddressOf ConfirmSelection
+        AddHandler btnDone.Click, Sub(s, e) ConfirmSelection()
         pFoot.Controls.Add(btnDone)
         ' txtNote leaves AcceptsReturn false, so pressing Enter inside the multiline box clicks
         ' DONE instead of starting a new line.

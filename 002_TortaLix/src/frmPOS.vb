@@ -355,7 +355,8 @@ Public Class frmPOS
 
         ' Clicking, not typing, opens the product lookup. The chosen product id is parked in this
         ' box's Tag, and HandleAddToCart does nothing without it.
-        txtProdSearch = New TextBox With {.PlaceholderText = "Search Product...", .Width = 190, .Font = New Font("Segoe UI", 11)}
+        txtProdSearch = New TextBox With {.Width = 190, .Font = New Font("Segoe UI", 11)}
+        SetPlaceholder(txtProdSearch, "Search Product...")
         AddHandler txtProdSearch.Click, AddressOf HandleProductSearch
         ' Quantity used only by the Add button; taps on the product grid always add 1.
         txtQty = New TextBox With {.Text = "1", .Width = 50, .Font = New Font("Segoe UI", 11), .TextAlign = HorizontalAlignment.Center}

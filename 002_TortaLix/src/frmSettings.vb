@@ -322,10 +322,10 @@ Partial Public Class frmSettings
         AddInput(flowSystem, "Admin Master PIN (4 Digits):", txtAdminPIN, False)
         txtAdminPIN.MaxLength = 4
         txtAdminPIN.PasswordChar = "●"c
-        txtAdminPIN.PlaceholderText = "1234"
+        SetPlaceholder(txtAdminPIN, "1234")
 
         AddInput(flowSystem, "Default VAT Rate (%):", txtVATRate, False)
-        txtVATRate.PlaceholderText = "5.00"
+        SetPlaceholder(txtVATRate, "5.00")
 
         chkEnableShift = New CheckBox With {
             .Text = "Enable Shift Management & Drawer Reconciliation",
@@ -501,16 +501,16 @@ Partial Public Class frmSettings
         ' The recipient text is stored exactly as typed and handed unchanged to modEmail.SendEmail
         ' by the test button.
         AddInput(flowSystem, "Owner Email Recipients:", txtOwnerEmails, True)
-        txtOwnerEmails.PlaceholderText = "owner1@example.com, owner2@example.com"
+        SetPlaceholder(txtOwnerEmails, "owner1@example.com, owner2@example.com")
 
         AddInput(flowSystem, "SMTP Host:", txtSmtpHost, False)
-        txtSmtpHost.PlaceholderText = "smtp.gmail.com"
+        SetPlaceholder(txtSmtpHost, "smtp.gmail.com")
 
         AddInput(flowSystem, "SMTP Port:", txtSmtpPort, False)
-        txtSmtpPort.PlaceholderText = "587"
+        SetPlaceholder(txtSmtpPort, "587")
 
         AddInput(flowSystem, "SMTP User:", txtSmtpUser, False)
-        txtSmtpUser.PlaceholderText = "reports@yourshop.com"
+        SetPlaceholder(txtSmtpUser, "reports@yourshop.com")
 
         AddInput(flowSystem, "SMTP Password:", txtSmtpPass, False)
         ' UseSystemPasswordChar masks the password on screen only. The plain text is still what

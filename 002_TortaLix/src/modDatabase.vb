@@ -40,14 +40,14 @@ Module modDatabase
             Dim pwd As String = My.MySettings.Default.db_pass
             Dim prt As String = My.MySettings.Default.db_port
 
-            ' Each blank setting falls back on its own. For example, with only db_server blank,
-            ' the connection goes to localhost with the stored port, name, user and password.
+            ' Each blank setting except the password falls back on its own. For example, with
+            ' only db_server blank, the connection goes to localhost with the stored port, name,
+            ' user and password.
             ' LogActivity and CleanupOldLogs read the raw settings without these fallbacks.
             If String.IsNullOrEmpty(srv) Then srv = "localhost"
             If String.IsNullOrEmpty(db) Then db = "TortaLix"
             If String.IsNullOrEmpty(usr) Then usr = "root"
             If String.IsNullOrEmpty(prt) Then prt = "3311"
-            If String.IsNullOrEmpty(pwd) Then pwd = "CHANGE_ME"
 
             ' Charset=utf8 is set only on this shared connection, not on the separate logging
             ' connections.
