@@ -58,7 +58,9 @@ Public Class frmMainDashboard
     Private Sub frmMainDashboard_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
         ' Removes every designer-built control, including the menu strip, the toolbar and the
         ' designer dashboard panel. Only the layout built below stays on the form, although the
-        ' designer fields still reference the removed controls.
+        ' designer fields still reference the removed controls. MDI goes off first, as Clear does
+        ' on Windows; Mono would keep a detached MdiClient and fail on it. It is turned on again below.
+        Me.IsMdiContainer = False
         Me.Controls.Clear()
         Me.WindowState = FormWindowState.Maximized
         Me.FormBorderStyle = FormBorderStyle.Sizable
