@@ -358,6 +358,7 @@ Public Class frmPOS
         txtProdSearch = New TextBox With {.Width = 190, .Font = New Font("Segoe UI", 11)}
         SetPlaceholder(txtProdSearch, "Search Product...")
         AddHandler txtProdSearch.Click, AddressOf HandleProductSearch
+        AddHandler txtProdSearch.Controls(0).Click, AddressOf HandleProductSearch ' the hint label covers the box
         ' Quantity used only by the Add button; taps on the product grid always add 1.
         txtQty = New TextBox With {.Text = "1", .Width = 50, .Font = New Font("Segoe UI", 11), .TextAlign = HorizontalAlignment.Center}
         btnAddProd = New Button With {.Text = "Add", .Width = 50, .Height = 30, .Font = New Font("Segoe UI", 12, FontStyle.Bold), .BackColor = Color.FromArgb(46, 204, 113), .ForeColor = Color.White, .FlatStyle = FlatStyle.Flat}
