@@ -1,0 +1,35 @@
+Imports MySql.Data.MySqlClient
+
+' The MariaDB that tests/run.sh starts for the tests: TEST_DB_PORT on 127.0.0.1, user root, no password.
+Public Module TestDb
+    Public ReadOnly Port As String = If(Environment.GetEnvironmentVariable("TEST_DB_PORT"), "3409")
+
+    Public Function ConnString(dbName As String) As String
+        Return $"Server=127.0.0.1;Port={Port};Database={dbName};Uid=root;Pwd=;Charset=utf8;"
+    End Function
+
+    Public Function Scalar(dbName As String, sql As String, ParamArray args() As Object) As Object
+        Using c As New MySqlConnection(ConnString(dbName))
+            c.Open()
+            Using cmd As New MySqlCommand(sql, c)
+                For i = 0 To args.Length - 1
+                    cmd.Parameters.AddWithValue("@p" & i, args(i))
+                Next
+                Dim r = cmd.ExecuteScalar()
+                Return If(IsDBNull(r), Nothing, r)
+            End Using
+        End Using
+    End Function
+
+    Public Sub Exec(dbName As String, sql As String, ParamArray args() As Object)
+        Using c As New MySqlConnection(ConnString(dbName))
+            c.Open()
+            Using cmd As New MySqlCommand(sql, c)
+                For i = 0 To args.Length - 1
+                    cmd.Parameters.AddWithValue("@p" & i, args(i))
+                Next
+                cmd.ExecuteNonQuery()
+            End Using
+        End Using
+    End Sub
+End Module
