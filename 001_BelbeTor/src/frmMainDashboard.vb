@@ -57,7 +57,9 @@ Public Class frmMainDashboard
 
         ' Removes every control created in InitializeComponent (the menu strip, the tool strip,
         ' and pnlDashboard with its cards). Only the panels built in SetupProfessionalLayout
-        ' remain visible.
+        ' remain visible. MDI goes off first, as Clear does on Windows; Mono would keep a detached
+        ' MdiClient and fail on it. SetupProfessionalLayout turns it on again.
+        IsMdiContainer = False
         Controls.Clear()
         WindowState = FormWindowState.Maximized
         FormBorderStyle = Windows.Forms.FormBorderStyle.Sizable

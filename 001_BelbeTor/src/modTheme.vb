@@ -55,7 +55,8 @@ Module modTheme
             ' This overrides the FixedSingle set above, so MdiParent must already be assigned when
             ' ApplyTheme runs; otherwise the form keeps its border and is not docked.
             f.FormBorderStyle = FormBorderStyle.None ' Remove borders when inside parent
-            f.Dock = DockStyle.Fill ' Fill the MDI area
+            ' Docked, an MDI child loops in Mono's MDI layout: there it fills the area maximised.
+            If Type.GetType("Mono.Runtime") Is Nothing Then f.Dock = DockStyle.Fill Else f.WindowState = FormWindowState.Maximized ' Fill the MDI area
         End If
 
         ' Loop through all controls

@@ -39,7 +39,8 @@ Public GrayText As Color = Color.FromArgb(100, 100, 100)
         ' instead of floating centred.
         If f.MdiParent IsNot Nothing Then
             f.FormBorderStyle = FormBorderStyle.None
-            f.Dock = DockStyle.Fill
+            ' Docked, an MDI child loops in Mono's MDI layout: there it fills the area maximised.
+            If Type.GetType("Mono.Runtime") Is Nothing Then f.Dock = DockStyle.Fill Else f.WindowState = FormWindowState.Maximized
         End If
 
         For Each c As Control In f.Controls

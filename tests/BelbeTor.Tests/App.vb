@@ -10,6 +10,7 @@ Public Module App
     Public Sub Init()
         Dim s = Global.BelbeTor.My.MySettings.Default
         s.db_server = "127.0.0.1" : s.db_port = TestDb.Port : s.db_user = "root" : s.db_pass = "" : s.db_name = DbName
+        s.BackupFolder = TestDb.Folder("backups") : s.BillSaveFolder = TestDb.Folder("bills") : s.DefaultPrinter = "POS-80"
         If built Then Return
         Ui.Run(Sub() modDatabaseBuilder.CreateTables(TestDb.ConnString(DbName)))
         built = True

@@ -4,6 +4,13 @@ Imports MySql.Data.MySqlClient
 Public Module TestDb
     Public ReadOnly Port As String = If(Environment.GetEnvironmentVariable("TEST_DB_PORT"), "3409")
 
+    ' A folder of this test run (under XDG_DATA_HOME, which tests/run.sh makes per run).
+    Public Function Folder(name As String) As String
+        Dim dir = IO.Path.Combine(If(Environment.GetEnvironmentVariable("XDG_DATA_HOME"), IO.Path.GetTempPath()), name)
+        IO.Directory.CreateDirectory(dir)
+        Return dir
+    End Function
+
     Public Function ConnString(dbName As String) As String
         Return $"Server=127.0.0.1;Port={Port};Database={dbName};Uid=root;Pwd=;Charset=utf8;"
     End Function

@@ -50,7 +50,10 @@ Public Module Ui
                                             done.Set()
                                         End Try
                                     End Sub))
-        If Not done.WaitOne(timeoutSeconds * 1000) Then Throw New TimeoutException("UI action did not finish; boxes: " & String.Join(" / ", Seen))
+        If Not done.WaitOne(timeoutSeconds * 1000) Then
+            Dim open = String.Join(" / ", Application.OpenForms.Cast(Of Form)().Select(Function(f) f.GetType().Name & ":" & f.Text & If(f.Modal, "(modal)", "")))
+            Throw New TimeoutException("UI action did not finish; boxes: " & String.Join(" / ", Seen) & "; open: " & open)
+        End If
         If failure IsNot Nothing Then Throw New Exception(failure.Message & " | boxes: " & String.Join(" / ", Seen), failure)
     End Sub
 
