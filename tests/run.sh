@@ -25,6 +25,7 @@ for proj in "$root"/tests/*.Tests/*.vbproj; do
   log="$work/$(basename "$proj" .vbproj).log"
   xvfb-run -a -s "-screen 0 1280x800x24" dotnet test "$proj" -c Release ${TEST_FILTER:+--filter "$TEST_FILTER"} >"$log" 2>&1 || status=1
   grep -E "error|Passed!|Failed!|\[FAIL\]|Failed |Assert|Exception" "$log" | grep -v "^\s*at " | head -60
+  grep -q "No test matches the given testcase filter" "$log" && continue
   line=$(grep -E "(Passed|Failed)!" "$log" | tail -1)
   p=$(echo "$line" | sed -n 's/.*Passed: *\([0-9]*\).*/\1/p'); f=$(echo "$line" | sed -n 's/.*Failed: *\([0-9]*\).*/\1/p')
   [ -z "$line" ] && { f=1; status=1; tail -30 "$log"; }

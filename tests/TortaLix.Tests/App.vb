@@ -1,0 +1,31 @@
+Imports TortaLix
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+' Points TortaLix's settings at the test server and builds its database once.
+Public Module App
+    Public Const DbName As String = "TortaLix"
+    Private built As Boolean
+
+    Public Sub Init()
+        Dim s = Global.TortaLix.My.MySettings.Default
+        s.db_server = "127.0.0.1" : s.db_port = TestDb.Port : s.db_user = "root" : s.db_pass = "" : s.db_name = DbName
+        s.BackupFolder = TestDb.Folder("backups") : s.BillSaveFolder = TestDb.Folder("bills") : s.DefaultPrinter = "POS-80"
+        If built Then Return
+        Ui.Run(Sub() modDatabaseBuilder.CreateTables(TestDb.ConnString(DbName)))
+        built = True
+    End Sub
+
+    ' The session as TortaLix's frmLogin sign-in sets it for the default admin.
+    Public Sub SignInAdmin()
+        Init()
+        Ui.Run(Sub()
+                   Dim login As New frmLogin()
+                   Ui.CallPrivate(login, "SetupLayout")
+                   DirectCast(Ui.GetField(login, "txtUser"), TextBox).Text = "admin"
+                   DirectCast(Ui.GetField(login, "txtPass"), TextBox).Text = "admin123"
+                   Ui.CallPrivate(login, "btnSignIn_Click", login, EventArgs.Empty)
+                   Ui.CloseAll()
+               End Sub)
+    End Sub
+End Module
