@@ -360,7 +360,7 @@ Public Class frmLogin
                                           End Try
                                       End Function
 
-                        CanViewReports = GetPerm("can_view_reports")
+                        CanViewReports = GetPerm("can_access_reports")
                         CanEditItems = GetPerm("can_edit_items")
                         CanAccessSettings = GetPerm("can_settings")
                         CanGiveDiscount = GetPerm("can_discount")
@@ -397,6 +397,9 @@ Public Class frmLogin
 
                     ' --- AUTO CLEANUP OLD LOGS (30 DAYS) ---
                     CleanupOldLogs()
+
+                    ' --- SERVER PC: FIRST SIGN-IN OF THE DAY MAKES THE MORNING BACKUP ---
+                    PerformAutoBackup("Morning")
 
                     ' 4. OPEN POS
                     If My.Settings.CounterMode Then

@@ -351,7 +351,7 @@ Public Class frmLogin
                                           End Try
                                       End Function
 
-                        CanViewReports = GetPerm("can_view_reports")
+                        CanViewReports = GetPerm("can_access_reports")
                         CanEditItems = GetPerm("can_edit_items")
                         CanAccessSettings = GetPerm("can_settings")
                         CanGiveDiscount = GetPerm("can_discount")
