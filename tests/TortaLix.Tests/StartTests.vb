@@ -1,0 +1,89 @@
+Imports TortaLix
+
+Public Class StartTests
+
+    <Fact>
+    Public Sub Login_OnNewServer_BuildsDatabaseAndSignsInAdmin()
+        App.Init()
+        Dim name = "tl_new_" & DateTime.Now.Ticks
+        Global.TortaLix.My.MySettings.Default.db_name = name
+        Dim login As frmLogin = Nothing
+        Try
+            Ui.Run(Sub()
+                       login = New frmLogin()
+                       login.Show() ' its Load starts CreateTables in a Task.Run
+                   End Sub)
+            ' The builder seeds company_info last and then shows its message box (answered by Ui).
+            Dim deadline = DateTime.Now.AddSeconds(90)
+            Do Until CInt(TestDb.Scalar("information_schema", "SELECT COUNT(*) FROM tables WHERE table_schema=@p0 AND table_name='company_info'", name)) = 1 AndAlso
+                     CInt(TestDb.Scalar(name, "SELECT COUNT(*) FROM company_info")) > 0 AndAlso Ui.Seen.Any(Function(b) b.Contains("Database Structure Created"))
+                Assert.True(DateTime.Now < deadline, "CreateTables did not finish; boxes: " & String.Join(" / ", Ui.Seen))
+                Threading.Thread.Sleep(200)
+            Loop
+            Assert.True(CInt(TestDb.Scalar("information_schema", "SELECT COUNT(*) FROM tables WHERE table_schema=@p0", name)) > 20)
+
+            Ui.Run(Sub()
+                       DirectCast(Ui.GetField(login, "txtUser"), TextBox).Text = "admin"
+                       DirectCast(Ui.GetField(login, "txtPass"), TextBox).Text = "admin123"
+                       Ui.CallPrivate(login, "btnSignIn_Click", login, EventArgs.Empty)
+                       Assert.Contains(Application.OpenForms.Cast(Of Form)(), Function(f) TypeOf f Is frmMainDashboard)
+                       Ui.CloseAll()
+                   End Sub)
+            Assert.Equal("admin", modSettings.CurrentUserName)
+            Assert.Equal("ADMIN", modSettings.CurrentUserRole.ToUpper())
+            Assert.True(CanViewReports AndAlso CanEditItems AndAlso CanDeleteTransactions AndAlso CanAccessSettings AndAlso CanGiveDiscount AndAlso
+                        CanOpenSales AndAlso CanOpenPurchases AndAlso CanOpenPayments AndAlso CanOpenInventory AndAlso CanOpenAccounts AndAlso
+                        CanEditPrice AndAlso CanEditSales AndAlso CanEditPurchases)
+            Assert.True(CInt(TestDb.Scalar(name, "SELECT COUNT(*) FROM activity_logs WHERE action_type='LOGIN'")) > 0)
+        Finally
+            App.Init()
+            TestDb.Exec("information_schema", $"DROP DATABASE IF EXISTS `{name}`")
+        End Try
+    End Sub
+
+    ' Activated / trial days left / trial over but under 10 bills today / refused. The trial starts at the
+    ' date in LocalApplicationData\TortaLix\trial.dat; the bills are today's sales_header rows.
+    <Fact>
+    Public Sub TransactionLimit_FollowsTrialAndDailyBills()
+        App.Init()
+        Dim name = "tl_lic_" & DateTime.Now.Ticks
+        TestDb.Exec("information_schema", $"CREATE DATABASE `{name}`")
+        For Each t In {"company_info", "device_activations", "sales_header"}
+            TestDb.Exec(name, $"CREATE TABLE `{t}` LIKE `{App.DbName}`.`{t}`")
+        Next
+        Global.TortaLix.My.MySettings.Default.db_name = name
+        Dim trialFile = IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "TortaLix", "trial.dat")
+        Dim startTrial = Sub(d As Date)
+                             IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(trialFile))
+                             IO.File.WriteAllText(trialFile, Convert.ToBase64String(Text.Encoding.UTF8.GetBytes(d.ToString("yyyyMMdd"))))
+                         End Sub
+        Dim allowed = Function()
+                          Dim r As Boolean
+                          Ui.Run(Sub() r = modLicense.CheckTransactionLimitAllowed())
+                          Return r
+                      End Function
+        Try
+            ' No real key can be made here: a forged one for this machine does not activate.
+            TestDb.Exec(name, "INSERT INTO device_activations (machine_id, license_key) VALUES (@p0, @p1)", modLicense.GetMachineID(), "20991231-ABCD-ABCD-ABCD-ABCD")
+            Dim activated = True
+            Ui.Run(Sub() activated = modLicense.IsAppActivated())
+            Assert.False(activated)
+
+            For i = 1 To 10
+                TestDb.Exec(name, "INSERT INTO sales_header (invoice_no, invoice_date) VALUES (@p0, NOW())", "T" & i)
+            Next
+            startTrial(Date.Today.AddDays(-3))
+            Assert.Equal(4, modLicense.GetTrialDaysRemaining())
+            Assert.True(allowed(), "trial days left")
+
+            startTrial(Date.Today.AddDays(-8))
+            Assert.False(allowed(), "trial over, 10 bills today")
+            TestDb.Exec(name, "UPDATE sales_header SET is_return = 1 WHERE invoice_no = 'T10'")
+            Assert.True(allowed(), "trial over, 9 bills today")
+        Finally
+            IO.File.Delete(trialFile) ' the next check starts a new trial today
+            App.Init()
+            TestDb.Exec("information_schema", $"DROP DATABASE IF EXISTS `{name}`")
+        End Try
+    End Sub
+End Class
