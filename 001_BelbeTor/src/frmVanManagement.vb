@@ -160,7 +160,7 @@ Public Class frmVanManagement
                 ' LEFT JOINs keep vans that have no driver or route, and show them as
                 ' 'Unassigned'. Only rows with is_active=1 are listed, so deactivated vans
                 ' disappear from this grid.
-                Dim sqlVans As String = "SELECT v.van_id, v.van_name AS 'Van Name', v.plate_no AS 'Plate No', COALESCE(u.username, 'Unassigned') AS 'Assigned Driver', COALESCE(r.route_name, 'Unassigned') AS 'Assigned Route' FROM vans v LEFT JOIN users u ON v.driver_id = u.user_id LEFT JOIN routes r ON v.route_id = r.route_id WHERE v.is_active=1 ORDER BY v.van_id"
+                Dim sqlVans As String = "SELECT v.van_id, v.van_name AS 'Van Name', v.plate_number AS 'Plate No', COALESCE(u.username, 'Unassigned') AS 'Assigned Driver', COALESCE(r.route_name, 'Unassigned') AS 'Assigned Route' FROM vans v LEFT JOIN users u ON v.driver_id = u.user_id LEFT JOIN routes r ON v.route_id = r.route_id WHERE v.is_active=1 ORDER BY v.van_id"
                 Dim dtVans As New DataTable : Dim daVans As New MySqlDataAdapter(sqlVans, dbConn) : daVans.Fill(dtVans)
                 gridVans.DataSource = dtVans
                 ' The id stays in the table and is only hidden, because the edit and delete
@@ -229,7 +229,7 @@ Public Class frmVanManagement
                 Dim dr As MySqlDataReader = cmd.ExecuteReader()
                 If dr.Read() Then
                     txtVanName.Text = dr("van_name").ToString()
-                    txtPlateNumber.Text = dr("plate_no").ToString()
+                    txtPlateNumber.Text = dr("plate_number").ToString()
                     ' A NULL driver or route becomes 0, so the combo box selects the inserted
                     ' unassigned row.
                     cmbDriver.SelectedValue = If(IsDBNull(dr("driver_id")), 0, dr("driver_id"))
@@ -253,10 +253,10 @@ Public Class frmVanManagement
                 Dim cmd As New MySqlCommand() : cmd.Connection = dbConn
                 Dim logAction As String = "" : Dim logDesc As String = ""
                 If SelectedVanID = 0 Then
-                    cmd.CommandText = "INSERT INTO vans (van_name, plate_no, driver_id, route_id) VALUES (@v, @p, @d, @r)"
+                    cmd.CommandText = "INSERT INTO vans (van_name, plate_number, driver_id, route_id) VALUES (@v, @p, @d, @r)"
                     logAction = "VAN_ADD" : logDesc = "Created new van: " & txtVanName.Text
                 Else
-                    cmd.CommandText = "UPDATE vans SET van_name=@v, plate_no=@p, driver_id=@d, route_id=@r WHERE van_id=@id"
+                    cmd.CommandText = "UPDATE vans SET van_name=@v, plate_number=@p, driver_id=@d, route_id=@r WHERE van_id=@id"
                     ' Only the UPDATE adds @id. The parameters are bound by name, so it does not
                     ' matter that @id is added before the others.
                     cmd.Parameters.AddWithValue("@id", SelectedVanID)
