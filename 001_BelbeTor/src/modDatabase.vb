@@ -216,9 +216,9 @@ Module modDatabase
             Dim port As String = If(String.IsNullOrEmpty(My.Settings.db_port), "3309", My.Settings.db_port)
             Dim args As New List(Of String)
             If String.IsNullOrEmpty(pass) Then
-                args.AddRange({"-u" & user, "-P", port, "--routines", "--triggers", "--events", "--set-gtid-purged=OFF", "--result-file=" & finalPath, dbName})
+                args.AddRange({"-u" & user, "-h" & My.Settings.db_server, "-P", port, "--routines", "--triggers", "--events", "--set-gtid-purged=OFF", "--result-file=" & finalPath, dbName})
             Else
-                args.AddRange({"-u" & user, "-p" & pass, "-P", port, "--routines", "--triggers", "--events", "--set-gtid-purged=OFF", "--result-file=" & finalPath, dbName})
+                args.AddRange({"-u" & user, "-p" & pass, "-h" & My.Settings.db_server, "-P", port, "--routines", "--triggers", "--events", "--set-gtid-purged=OFF", "--result-file=" & finalPath, dbName})
             End If
 
             ' E. Execute Process
@@ -308,7 +308,7 @@ Module modDatabase
             Dim port As String = If(String.IsNullOrEmpty(My.Settings.db_port), "3309", My.Settings.db_port)
             Dim args As New List(Of String) From {"-u" & user}
             If Not String.IsNullOrEmpty(pass) Then args.Add("-p" & pass)
-            args.AddRange({"-P", port, "--routines", "--triggers", "--events", "--set-gtid-purged=OFF", "--result-file=" & fullPath, dbName})
+            args.AddRange({"-h" & My.Settings.db_server, "-P", port, "--routines", "--triggers", "--events", "--set-gtid-purged=OFF", "--result-file=" & fullPath, dbName})
 
             ' 4. Execute
             Dim p As New Process()
@@ -475,13 +475,14 @@ Module modDatabase
 
             ' 1. Detect MySQL Path
             Dim mysqlClient As String = ""
-            If File.Exists("C:\xampp\mysql\bin\mysql.exe") Then
+            If File.Exists("C:\BelbeTor\MySQL_Server\bin\mysql.exe") Then
+                mysqlClient = "C:\BelbeTor\MySQL_Server\bin\mysql.exe"
+            ElseIf File.Exists("C:\xampp\mysql\bin\mysql.exe") Then
                 mysqlClient = "C:\xampp\mysql\bin\mysql.exe"
             ElseIf File.Exists("C:\Program Files\MySQL\MySQL Server 8.0\bin\mysql.exe") Then
                 mysqlClient = "C:\Program Files\MySQL\MySQL Server 8.0\bin\mysql.exe"
             Else
-                MsgBox("Error: Could not find 'mysql.exe'.", MsgBoxStyle.Critical)
-                Return
+                mysqlClient = "mysql.exe"
             End If
 
             Dim port As String = If(String.IsNullOrEmpty(My.Settings.db_port), "3309", My.Settings.db_port)
