@@ -655,9 +655,9 @@ Public Class frmCustomer
                         If line = "" Then Continue For
                         
                         Try
-                            ' Fields are taken by position from a plain comma split. Each field
-                            ' has its double quotes stripped below.
-                            Dim parts As String() = line.Split(","c)
+                            ' Fields are taken by position; quoted fields (as CleanCSV writes them)
+                            ' keep their commas. Each field has its double quotes stripped below.
+                            Dim parts As String() = (New FileIO.TextFieldParser(New StringReader(line)) With {.Delimiters = {","}, .HasFieldsEnclosedInQuotes = True}).ReadFields()
                             If parts.Length < 1 Then errorList.Add($"Row {currentRow}: Missing data") : skippedCount += 1 : Continue For
 
                             Dim sName As String = parts(0).Trim().Replace("""", "")
@@ -789,7 +789,7 @@ Public Class frmCustomer
                             End If
                             
                         Catch ex As Exception
-                            errorList.Add($"Row {currentRow} ({Name}): {ex.Message}")
+                            errorList.Add($"Row {currentRow} ({line}): {ex.Message}")
                             skippedCount += 1
                         End Try
                     Next
