@@ -331,7 +331,7 @@ Public Class frmSalesReturn
                 cmdR.Parameters.AddWithValue("@ex", -retSub)
                 cmdR.Parameters.AddWithValue("@vt", -retVat)
                 cmdR.Parameters.AddWithValue("@gt", -retTotal)
-                cmdR.Parameters.AddWithValue("@orig", txtInvoiceNo.Text)
+                cmdR.Parameters.AddWithValue("@orig", GetCleanInvoiceNo(txtInvoiceNo.Text))
                 cmdR.ExecuteNonQuery()
 
                 Dim retID As Integer = CInt(cmdR.LastInsertedId)
