@@ -238,7 +238,7 @@ Public Class frmCustomerPayment
         pnlFilter.Controls.Add(btnSearchCustomerHistory)
 
         lblFilterCustomer = New Label With {
-            .Text = "All Customers", .Location = New Point(470, 15), .AutoSize = True, .Font = New Font("Segoe UI", 9, FontStyle.Bold)
+            .Text = "All Customers", .Location = New Point(750, 15), .AutoSize = True, .Font = New Font("Segoe UI", 9, FontStyle.Bold)
         }
         pnlFilter.Controls.Add(lblFilterCustomer)
 

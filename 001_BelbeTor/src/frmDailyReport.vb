@@ -91,7 +91,7 @@ Public Class frmDailyReport
 
         ' Its text, colour, visibility and click handler depend on IsSelectionMode and are set
         ' further down.
-        btnAction = New Button With {.Location = New Point(530, 20), .Size = New Size(150, 40), .FlatStyle = FlatStyle.Flat, .Font = New Font("Segoe UI", 10, FontStyle.Bold)}
+        btnAction = New Button With {.Location = New Point(760, 20), .Size = New Size(150, 40), .FlatStyle = FlatStyle.Flat, .Font = New Font("Segoe UI", 10, FontStyle.Bold)}
         pnlFilter.Controls.Add(btnAction)
 
         ' --- NEW: Reprint Button ---
