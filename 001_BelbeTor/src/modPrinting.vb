@@ -2048,8 +2048,8 @@ Module modPrinting
                 If UserPrinter <> "" Then pd.PrinterSettings.PrinterName = UserPrinter
 
                 ' Set dynamic page size to fit the whole receipt
-                Using g As Graphics = pd.PrinterSettings.CreateMeasurementGraphics()
-                    ' CreateMeasurementGraphics measures with the target printer's own Graphics.
+                Using g As Graphics = Graphics.FromHwnd(IntPtr.Zero)
+                    ' Measured with a screen Graphics, as the share branch below does.
                     ' The custom paper is 280 wide and the measured height plus 50 tall, so the
                     ' slip fits on one page.
                     Dim finalHeight As Integer = CalculatePaymentSlipHeight(g)
