@@ -244,6 +244,15 @@ Public Class frmMainDashboard
             AddSubButton(pnlAcc, "SUPPLIER LEDGER", AddressOf OpenSuppLedger)
         End If
 
+        If CanOpenVanSale Then
+            Dim pnlVan = AddMenuDescription("VAN SALES", "🚚")
+            If CurrentUserRole = "ADMIN" Then AddSubButton(pnlVan, "VANS & ROUTES", AddressOf OpenVanManagement)
+            AddSubButton(pnlVan, "VAN STOCK TRANSFER", AddressOf OpenVanTransfer)
+            AddSubButton(pnlVan, "VAN TRANSFER HISTORY", AddressOf OpenVanSaleHistory)
+            AddSubButton(pnlVan, "VAN CREDIT REPORT", AddressOf OpenVanCreditHistory)
+            AddSubButton(pnlVan, "VAN SALES LEDGER", AddressOf OpenSalesLedger)
+        End If
+
         ' 5. REPORTS
         If CanViewReports Then
             Dim pnlReports = AddMenuDescription("REPORTS & ADMIN", "📊")
