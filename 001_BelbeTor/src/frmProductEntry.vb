@@ -112,6 +112,8 @@ Public Class frmProductEntry
         ' starts with no category or unit.
         ReloadCategories()
         LoadCombo(cmbUnit, "SELECT unit_id, unit_name FROM units ORDER BY unit_name", "unit_name", "unit_id")
+        ' A product loaded for edit before Load is loaded again, now that the combos are bound.
+        If CurrentProdID > 0 Then LoadProductToEdit(CurrentProdID)
         txtBarcode.Focus()
     End Sub
 

@@ -65,6 +65,7 @@ Public Class frmPurchase
         Me.Size = New Size(1200, 800) ' Adjusted optimized width
         Me.WindowState = FormWindowState.Maximized
         Me.BackColor = Color.WhiteSmoke
+        Me.KeyPreview = True
 
         SetupLayout()
         ApplyTheme(Me)
@@ -164,6 +165,10 @@ Public Class frmPurchase
         cmbPaymentType.Items.AddRange(New String() {"Cash", "Card", "Credit"})
         AddHandler cmbPaymentType.KeyDown, AddressOf EnterNext
         TopPanel.Controls.Add(cmbPaymentType)
+
+        btnAttach = New Button With {.Text = "📎 ATTACH BILL", .Location = New Point(750, 34), .Size = New Size(100, 30), .BackColor = Color.SteelBlue, .ForeColor = Color.White, .FlatStyle = FlatStyle.Flat}
+        AddHandler btnAttach.Click, AddressOf AttachFile
+        TopPanel.Controls.Add(btnAttach)
 
         lblFilePath = New Label With {.Text = "", .Location = New Point(860, 42), .AutoSize = True}
         TopPanel.Controls.Add(lblFilePath)
@@ -853,10 +858,12 @@ Public Class frmPurchase
     End Sub
 
     ''' <summary>
-    ''' F10 runs the same checks and save path as the Save button.
+    ''' F10 runs the same checks and save path as the Save button; handled here, it does not reach
+    ''' the dashboard, where F10 is Logout.
     ''' </summary>
     Private Sub frmPurchase_KeyDown(sender As Object, e As KeyEventArgs) Handles Me.KeyDown
         If e.KeyCode = Keys.F10 Then
+            e.Handled = True
             SavePurchase(Nothing, Nothing)
         End If
     End Sub

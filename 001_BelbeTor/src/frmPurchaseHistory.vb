@@ -289,19 +289,19 @@ Public Class frmPurchaseHistory
                                   MsgBoxStyle.Question + MsgBoxStyle.YesNo, "Credit Ledger Action") = MsgBoxResult.Yes Then
 
                             ' A. Direct bypass reversal
-                            Dim cmdBal As New MySqlCommand("UPDATE suppliers SET current_balance = current_balance - @gt WHERE supplier_id=@sid", dbConn, tran)
+                            Dim cmdBal As New MySqlCommand("UPDATE suppliers SET balance = balance - @gt WHERE supp_id=@sid", dbConn, tran)
                             cmdBal.Parameters.AddWithValue("@gt", gTotal)
                             cmdBal.Parameters.AddWithValue("@sid", suppId)
                             cmdBal.ExecuteNonQuery()
 
                             ' B. Inject into Ledger
-                            Dim sqlLedger As String = "INSERT INTO supplier_ledger (supplier_id, txn_date, txn_type, reference_no, description, debit, credit, balance) " &
-                                                      "VALUES (@sid, NOW(), 'Void', @inv, 'Voided Purchase Reversal', @gt, 0, " &
-                                                      "(SELECT current_balance FROM suppliers WHERE supplier_id=@sid))"
+                            Dim sqlLedger As String = "INSERT INTO supplier_ledger (supp_id, txn_date, description, debit, credit, balance) " &
+                                                      "VALUES (@sid, NOW(), CONCAT('Voided Purchase Reversal ', @inv), @gt, 0, " &
+                                                      "(SELECT balance FROM suppliers WHERE supp_id=@sid))"
                             Dim cmdLedger As New MySqlCommand(sqlLedger, dbConn, tran)
                             cmdLedger.Parameters.AddWithValue("@sid", suppId)
-                            ' The reference is the supplier invoice number with a suffix, so
-                            ' INV-12 becomes INV-12-VOID.
+                            ' The description ends with the supplier invoice number and a
+                            ' suffix, so INV-12 becomes INV-12-VOID.
                             cmdLedger.Parameters.AddWithValue("@inv", suppInv & "-VOID")
                             cmdLedger.Parameters.AddWithValue("@gt", gTotal)
                             cmdLedger.ExecuteNonQuery()

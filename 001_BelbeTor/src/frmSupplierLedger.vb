@@ -408,7 +408,7 @@ Partial Public Class frmSupplierLedger
 
     ''' <summary>
     ''' After confirmation, and inside one transaction, it deletes the supplier's purchase-related
-    ''' ledger rows and reposts each valid quick purchase through PostSupplierLedger. It then sets
+    ''' ledger rows and reposts each valid purchase through PostSupplierLedger. It then sets
     ''' the stored balance to the ledger's credit minus debit.
     ''' </summary>
     Private Sub RepairLedger(sender As Object, e As EventArgs)
@@ -429,11 +429,11 @@ Partial Public Class frmSupplierLedger
                 Dim tx As MySqlTransaction = dbConn.BeginTransaction()
 
                 Try
-                    ' 1. Identify all valid quick purchase records
+                    ' 1. Identify all valid purchase records
                     Dim dtP As New DataTable()
-                    ' Only headers marked QUICK PURCHASE with Active, Completed or unset status
+                    ' Stock and quick purchase headers with Active, Completed or unset status
                     ' are reposted later.
-                    Dim sqlP As String = "SELECT purchase_id, grand_total, payment_type, supp_inv_no, txn_date FROM purchase_header WHERE supp_id=@sid AND remarks='QUICK PURCHASE' AND (status='Active' OR status='Completed' OR status IS NULL)"
+                    Dim sqlP As String = "SELECT purchase_id, grand_total, payment_type, supp_inv_no, txn_date FROM purchase_header WHERE supp_id=@sid AND (status='Active' OR status='Completed' OR status IS NULL)"
                     Dim cmdP As New MySqlCommand(sqlP, dbConn, tx)
                     cmdP.Parameters.AddWithValue("@sid", sid)
                     Dim daP As New MySqlDataAdapter(cmdP)
@@ -444,6 +444,7 @@ Partial Public Class frmSupplierLedger
                                            "  purchase_id IN (SELECT h.purchase_id FROM purchase_header h WHERE h.supp_id=@sid AND h.remarks='QUICK PURCHASE') " &
                                            "  OR description LIKE 'Quick Purchase%' " &
                                            "  OR description LIKE 'Purchase (%) Inv:%' " &
+                                           "  OR description LIKE 'Voided Purchase Reversal%' " &
                                            "  OR description LIKE '%Payment for Inv:%' " &
                                            "  OR description LIKE 'Quick Cash Purchase%' " &
                                            "  OR description LIKE 'Cash Paid for Inv:%')"

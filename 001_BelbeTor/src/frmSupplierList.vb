@@ -7,10 +7,6 @@ Imports MySql.Data.MySqlClient
 Public Class frmSupplierList
     ' Public Results
     Public SelectedID As Integer = 0
-    ''' <summary>
-    ''' Only SelectItem fills this; a supplier made through CreateNewSupplier returns with its ID
-    ''' set and this still empty.
-    ''' </summary>
     Public SelectedName As String = ""
 
     ''' <summary>
@@ -118,6 +114,7 @@ Public Class frmSupplierList
 
             ' 3. The new supplier is created. Get their ID.
             Me.SelectedID = f.NewlyCreatedID
+            Me.SelectedName = f.txtName.Text
 
             ' 4. Close THIS list immediately with OK result.
             Me.DialogResult = DialogResult.OK
