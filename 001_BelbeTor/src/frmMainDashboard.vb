@@ -233,6 +233,7 @@ Public Class frmMainDashboard
             AddSubButton(pnlInv, "EXPIRY DETAILS", AddressOf OpenExpiryReport)
             AddSubButton(pnlInv, "PURCHASE HISTORY", AddressOf OpenPurchaseHistory)
             AddSubButton(pnlInv, "POS SALES HISTORY", AddressOf OpenPOSSalesHistory)
+            AddSubButton(pnlInv, "SCALE PRICES", AddressOf OpenScalePrices)
         End If
 
         ' 4. ACCOUNTS
@@ -863,6 +864,11 @@ Public Class frmMainDashboard
         Dim frm As New frmExpiryReport()
         frm.MdiParent = Me
         frm.Show()
+    End Sub
+
+    Public Sub OpenScalePrices(sender As Object, e As EventArgs)
+        Dim frm As New frmScalePrices()
+        frm.ShowDialog()
     End Sub
 
     Public Sub OpenSettings(sender As Object, e As EventArgs)
