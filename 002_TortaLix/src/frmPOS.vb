@@ -263,7 +263,7 @@ Public Class frmPOS
         ' becomes the uppercase mode label, so renaming a button changes the mode string saved to
         ' the database and matched by Contains checks elsewhere.
         btnTakeaway = CreateServiceButton("Takeaway", "TA")
-        btnDinin = CreateServiceButton("Din-In", "DI")
+        btnDinin = CreateServiceButton("Dine-In", "DI")
         btnDelivery = CreateServiceButton("Delivery", "DE")
         btnOnline = CreateServiceButton("Online", "ON")
 
@@ -1231,6 +1231,7 @@ Public Class frmPOS
                     Else
                         dtCart.Clear()
                         CurrentKOTID = 0
+                        UpdateTotals()
                     End If
                 End If
             End Using
@@ -1391,6 +1392,7 @@ Public Class frmPOS
         SelectedDeliveryBoyID = 0
         SelectedOnlinePlatform = ""
         CurrentKOTID = 0
+        FinalCashTendered = 0D : FinalCardTendered = 0D : FinalChangeAmount = 0D
         btnSendKOT.Text = "👨‍🍳 SEND KOT"
         lblKOT.Text = "NEW ORDER"
         lblKOT.ForeColor = Color.DarkRed
@@ -1588,6 +1590,12 @@ Public Class frmPOS
                         End Using
                     End If
                 Next
+                ' Lines removed from the cart since the last send leave the stored order too.
+                Using cmd As New MySqlCommand("DELETE FROM restaurant_kot_details WHERE kot_id=@kid AND NOT FIND_IN_SET(id, @ids)", dbConn)
+                    cmd.Parameters.AddWithValue("@kid", kotID)
+                    cmd.Parameters.AddWithValue("@ids", String.Join(",", dtCart.AsEnumerable().Select(Function(r) r("detail_id").ToString())))
+                    cmd.ExecuteNonQuery()
+                End Using
 
                 ' The bill is cleared after every successful send, so continuing an order means
                 ' reloading it from the KOT list or from its table.
@@ -1966,8 +1974,8 @@ Public Class frmPOS
                     ' Save Details
                     For Each row As DataRow In dtCart.Rows
                         ' Each line stores a vat_amt of 0; VAT is kept only on the header.
-                        Dim d_sql As String = "INSERT INTO sales_details (invoice_id, prod_id, qty, rate, vat_amt, total_amt, note, variant_id) " &
-                                "VALUES (@iid, @pid, @qty, @rate, 0, @total, @note, @vid)"
+                        Dim d_sql As String = "INSERT INTO sales_details (invoice_id, prod_id, qty, rate, vat_amt, total_amt, note, variant_id, cost_price) " &
+                                "VALUES (@iid, @pid, @qty, @rate, 0, @total, @note, @vid, (SELECT purchase_price FROM products WHERE prod_id = @pid))"
 
                         Using cmd As New MySqlCommand(d_sql, dbConn, tx)
                             cmd.Parameters.AddWithValue("@iid", invID)
@@ -2002,7 +2010,7 @@ Public Class frmPOS
 
                         ' Add Ledger Entry
                         Dim lsql As String = "INSERT INTO customer_ledger (cust_id, txn_date, txn_type, reference_no, description, debit, credit, balance) " &
-                                             "VALUES (@cid, @dt, 'Sales Invoice', @inv, @desc, @cred, 0, (SELECT current_balance FROM customers WHERE cust_id = @cid))"
+                                             "VALUES (@cid, @dt, 'Invoice', @inv, @desc, @cred, 0, (SELECT current_balance FROM customers WHERE cust_id = @cid))"
                         ' The balance subquery runs after the balance update in the same
                         ' transaction, so it records the new balance. Example: a balance of 200
                         ' with a credit sale of 50 stores 250.
@@ -2307,12 +2315,7 @@ Public Class frmPOS
         Call EnsureCacheLoaded()
         If String.IsNullOrEmpty(keyword) Then currentCategoryID = catID
 
-        Dim dv As DataView = GetFilteredProducts(keyword, True, "", 0)
-        If catID > 0 AndAlso String.IsNullOrEmpty(keyword) Then
-            ' The category clause is appended to whatever filter GetFilteredProducts already set
-            ' on the view.
-            dv.RowFilter = dv.RowFilter & " AND cat_id = " & catID
-        End If
+        Dim dv As DataView = GetFilteredProducts(keyword, True, "", 0, If(String.IsNullOrEmpty(keyword), catID, 0))
 
         For Each rowView As DataRowView In dv
             Dim b As New Button

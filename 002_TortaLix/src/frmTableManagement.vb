@@ -30,12 +30,12 @@ Public Class frmTableManagement
         Me.FormBorderStyle = FormBorderStyle.FixedDialog
         Me.MaximizeBox = False
 
-        ' SetupLayout must run first, since LoadTables fills tabSections. ApplyTheme comes after
-        ' both so it reaches the generated table buttons, and the header colors are then set
+        ' SetupLayout must run first, since LoadTables fills tabSections. ApplyTheme comes before
+        ' LoadTables so the free/occupied table colours stay, and the header colors are then set
         ' again.
         SetupLayout()
-        LoadTables()
         modTheme.ApplyTheme(Me)
+        LoadTables()
 
         ' Styling header overrides
         pnlHeader.BackColor = Color.FromArgb(41, 128, 185)
@@ -509,11 +509,11 @@ Public Class frmTableActionSelector
             If resObj IsNot Nothing AndAlso Not IsDBNull(resObj) Then subtot = CDec(resObj)
         End Using
 
-        ' VAT at 5%
-        Dim vatAmt As Decimal = subtot * 0.05D
-        ' Example: subtot 200.00 gives VAT 10.00 and a grand total of 210.00. No rounding is
-        ' applied, so subtot 33.33 stores VAT 1.6665.
-        Dim gTotal As Decimal = subtot + vatAmt
+        ' Amounts are VAT-inclusive at GlobalVATRate, as in the POS: at 5% a sum of 210.00 is
+        ' a grand total of 210.00 with VAT 10.00 and 200.00 before VAT.
+        Dim gTotal As Decimal = subtot
+        Dim vatAmt As Decimal = Math.Round(gTotal - gTotal / (1D + GlobalVATRate / 100D), 2)
+        subtot = gTotal - vatAmt
 
         Using cmUpdate As New MySqlCommand("UPDATE restaurant_kot_master SET total_excl_vat = @sub, vat_amt = @vat, grand_total = @gt WHERE kot_id = @kid", dbConn)
             cmUpdate.Parameters.AddWithValue("@sub", subtot)

@@ -2275,10 +2275,11 @@ Module modPrinting
 
     ''' <summary>
     ''' Works out a customer's balance before and after an invoice. The new balance is the
-    ''' customer's current_balance. The old balance is that figure minus the part of the invoice not
-    ''' covered by ledger payments, or plus it for a return. A current balance of 500, a grand total
-    ''' of 300 and payments of 100 leave 200 unpaid, so the old balance is 300 for a sale and 700
-    ''' for a return. It opens its own connection rather than using dbConn.
+    ''' customer's current_balance. The old balance is that figure minus the invoice's credit part
+    ''' (the only part posted to the customer) not covered by ledger payments, or plus it for a
+    ''' return. A current balance of 500, a credit part of 300 and payments of 100 leave 200 unpaid,
+    ''' so the old balance is 300 for a sale and 700 for a return. It opens its own connection
+    ''' rather than using dbConn.
     ''' </summary>
     Public Sub GetTrueCustomerBalances(invNo As String, billAmount As Decimal, ByRef trueOldBal As Decimal, ByRef trueNewBal As Decimal)
         ' Blank these calculations entirely if the bill is for a cash customer
@@ -2298,7 +2299,7 @@ Module modPrinting
                 conn.Open()
                 ' Payments are summed from customer_ledger rows of type Payment whose reference_no
                 ' starts with the invoice number. COALESCE makes "no payments" count as 0.
-                Dim q As String = "SELECT c.current_balance, s.grand_total, " &
+                Dim q As String = "SELECT c.current_balance, s.credit_amt, " &
                                   "(SELECT COALESCE(SUM(credit), 0) FROM customer_ledger WHERE reference_no LIKE CONCAT(@inv, '%') AND txn_type = 'Payment') as total_paid " &
                                   "FROM customers c JOIN sales_header s ON c.cust_id = s.cust_id WHERE s.invoice_no = @inv"
                 Using cmd As New MySqlCommand(q, conn)
@@ -2307,7 +2308,7 @@ Module modPrinting
                         ' With no matching invoice or customer row, both results stay at 0.
                         If rdr.Read() Then
                             Dim dNewBal As Decimal = If(IsDBNull(rdr("current_balance")), 0, Convert.ToDecimal(rdr("current_balance")))
-                            Dim dGT As Decimal = If(IsDBNull(rdr("grand_total")), 0, Convert.ToDecimal(rdr("grand_total")))
+                            Dim dGT As Decimal = If(IsDBNull(rdr("credit_amt")), 0, Convert.ToDecimal(rdr("credit_amt")))
                             Dim dPaid As Decimal = If(IsDBNull(rdr("total_paid")), 0, Convert.ToDecimal(rdr("total_paid")))
 
                             ' Part of the bill not settled by payments

@@ -61,7 +61,7 @@ Module modProductCache
     End Sub
 
     ' Retrieves filtered products from cache
-    Public Function GetFilteredProducts(query As String, Optional onlyMainProducts As Boolean = False, Optional barcodeQuery As String = "", Optional exactProdId As Integer = 0) As DataView
+    Public Function GetFilteredProducts(query As String, Optional onlyMainProducts As Boolean = False, Optional barcodeQuery As String = "", Optional exactProdId As Integer = 0, Optional catID As Integer = 0) As DataView
         ' Loads on demand, so callers need not call EnsureCacheLoaded first.
         EnsureCacheLoaded()
         ' Nothing here means no load has ever succeeded. The returned empty view has no columns.
@@ -69,6 +69,7 @@ Module modProductCache
 
         Dim filter As String = ""
         If onlyMainProducts Then filter = "is_packaging = 0"
+        If catID > 0 Then filter &= If(filter = "", "", " AND ") & "cat_id = " & catID
 
         Dim conditions As New List(Of String)
         ' An exact product id overrides both text queries. With exactProdId 42 the filter is just

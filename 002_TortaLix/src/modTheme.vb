@@ -222,6 +222,7 @@ Public GrayText As Color = Color.FromArgb(100, 100, 100)
 
         Dim lbl As New Label With {
           .Text = msg,
+          .UseMnemonic = False,
           .ForeColor = Color.White,
           .Font = New Font("Segoe UI", 16),
           .Dock = DockStyle.Fill,
@@ -301,6 +302,7 @@ Public GrayText As Color = Color.FromArgb(100, 100, 100)
 
         Dim lbl As New Label With {
           .Text = msg,
+          .UseMnemonic = False,
           .ForeColor = Color.White,
           .Font = New Font("Segoe UI", 16),
           .Dock = DockStyle.Fill,
