@@ -659,9 +659,9 @@ Public Class frmCustomer
 
                         Dim cName As String = ""
                         Try
-                            ' The line is split on every comma, and fields are read by position.
-                            ' Double quotes are then removed from each field wherever they appear.
-                            Dim p = line.Split(","c)
+                            ' Fields are read by position; quoted fields (as CleanCSV writes them)
+                            ' keep their commas. Double quotes are then removed from each field.
+                            Dim p = (New FileIO.TextFieldParser(New IO.StringReader(line)) With {.Delimiters = {","}, .HasFieldsEnclosedInQuotes = True}).ReadFields()
 
                             ' -------------------------------
                             ' 1. DATA EXTRACTION & VALIDATION
@@ -729,7 +729,7 @@ Public Class frmCustomer
                                 ' later branches map it back to the same MsgBoxResult without
                                 ' prompting.
                                 If duplicateChoice = "ASK" Then
-                                    result = MsgBox($"Customer '{existingName}' or Phone '{existingPhone}' already exists." & vbCrLf &
+                                    result = Interaction.MsgBox($"Customer '{existingName}' or Phone '{existingPhone}' already exists." & vbCrLf &
                                                     "Update (Yes), Save as New (No), or Skip (Cancel)?" & vbCrLf & vbCrLf &
                                                     "NOTE: 'Update' only fills empty fields and protects your balance.", MsgBoxStyle.YesNoCancel + MsgBoxStyle.Question, "Duplicate Found")
 

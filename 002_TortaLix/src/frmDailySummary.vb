@@ -168,10 +168,7 @@ Partial Public Class frmDailySummary
                 End If
                 rs.Close()
 
-                ' ==========================================================================================
-                ' OFFICE RULE: THE "UPFRONT" LEDGER-ONLY RULE FOR ACCOUNTING & EOD DRAWER
-                ' All physical cash and card in the accounting ledger comes ONLY from the Upfront Ledger.
-                ' ==========================================================================================
+                ' Sales by pay mode: card and credit from the bills, cash is what remains (below).
                 Dim txBizDaySql As String = modHelpers.GetBusinessDaySQL("txn_date")
 
                 ' 1. Cash Sales (Physical Cash)
@@ -179,21 +176,12 @@ Partial Public Class frmDailySummary
                 cmd.CommandText = qSalesCash
                 CashSales = If(IsDBNull(cmd.ExecuteScalar()), 0D, Convert.ToDecimal(cmd.ExecuteScalar()))
 
-                ' 2. Card Sales (Physical Card)
-                Dim qSalesCard As String = "SELECT SUM(credit) FROM customer_ledger WHERE " & txBizDaySql & " = '" & dStr & "' AND description LIKE '%Upfront%CARD%'"
-                ' Card sales are the ledger credits whose description contains "Upfront" followed
-                ' somewhere later by "CARD".
-                cmd.CommandText = qSalesCard
-                CardSales = If(IsDBNull(cmd.ExecuteScalar()), 0D, Convert.ToDecimal(cmd.ExecuteScalar()))
-
-                ' 3. Credit Sales (Dynamic - Must take remaining invoice debit minus any upfront payments, Excluding Online Platform Sales)
-                Dim qSalesCredit As String = "SELECT (IFNULL(SUM(debit), 0) - IFNULL((SELECT SUM(credit) FROM customer_ledger cl2 WHERE cl2.txn_type='Payment' AND cl2.description LIKE 'Upfront%' AND " & modHelpers.GetBusinessDaySQL("cl2.txn_date") & " = '" & dStr & "'), 0)) " &
-                                             "FROM customer_ledger WHERE txn_type='Invoice' AND " & txBizDaySql & " = '" & dStr & "'"
-                ' Example: invoice debits of 1200 on the day, less 700 of upfront payment credits
-                ' on the same day, gives credit sales of 500. The subquery is wrapped in IFNULL,
-                ' so a day with no upfront payments subtracts 0.
-                cmd.CommandText = qSalesCredit
-                CreditSales = If(IsDBNull(cmd.ExecuteScalar()), 0D, Convert.ToDecimal(cmd.ExecuteScalar()))
+                ' 2./3. Card and credit sales: the POS keeps each bill's split in sales_header.
+                cmd.CommandText = "SELECT IFNULL(SUM(card_amt), 0), IFNULL(SUM(credit_amt), 0) FROM sales_header WHERE " & bizDaySql & " = @d AND is_return = 0"
+                cmd.Parameters.AddWithValue("@d", dStr)
+                rs = cmd.ExecuteReader()
+                If rs.Read() Then CardSales = rs(0) : CreditSales = rs(1)
+                rs.Close()
 
 
                 ' --- RE-VERIFICATION GUARANTEE ---

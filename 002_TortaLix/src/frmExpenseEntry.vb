@@ -332,6 +332,8 @@ Public Class frmExpenseEntry
         ' value GetSafeDec returns for the amount text must be above zero.
         If modHelpers.GetSafeDec(txtAmount.Text) <= 0 Then MsgBox("Amount must be greater than zero.", MsgBoxStyle.Exclamation, Nothing) : Return
         If cmbPayMode.Text = "" Then MsgBox("Please select a payment mode.", MsgBoxStyle.Exclamation, Nothing) : Return
+        ' The open shift may not be known yet in this login (only the POS loads it).
+        If GlobalEnableShift AndAlso ActiveShiftID = 0 Then LoadActiveShift()
 
         Try
             If ConnectDB() Then

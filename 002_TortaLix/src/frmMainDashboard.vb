@@ -73,6 +73,7 @@ Public Class frmMainDashboard
         ' lblLicenseStatus and the panels those steps use are created here.
         SetupProfessionalLayout()
         LoadDashboardStats(Nothing, Nothing)
+        modDatabase.PerformAutoBackup("Morning")
 
         ' Ticks every 1000 ms into UpdateTime. The timer is held only by this local and its
         ' handler, not by a field.
@@ -308,6 +309,7 @@ Public Class frmMainDashboard
             AddSubButton(invPanel, "PRODUCTS (F2)", AddressOf OpenProducts)
             AddSubButton(invPanel, "PURCHASE HISTORY", AddressOf OpenPurchaseHistory)
             AddSubButton(invPanel, "POS SALES HISTORY", AddressOf OpenPOSSalesHistory)
+            AddSubButton(invPanel, "SCALE PRICES", AddressOf OpenScalePrices)
 
         End If
 
@@ -441,6 +443,9 @@ Public Class frmMainDashboard
             .Anchor = AnchorStyles.Top Or AnchorStyles.Left
         }
         pnlDashboardStats.Controls.Add(lblContact)
+        ' The four home figures that RefreshDashboardData fills, in a row above the logo.
+        CreateStatCard("Today's Sales", "lblTodaySales", Color.Green, 20, 20) : CreateStatCard("Bills Today", "lblTodayBills", Color.Blue, 280, 20)
+        CreateStatCard("Low Stock", "lblLowStock", Color.Red, 540, 20) : CreateStatCard("Active Tables", "lblActiveTables", Color.Orange, 800, 20)
 
         ' --- ADD LOGO PICTURE BOX ---
         Dim pbLogo As New PictureBox With {
@@ -687,10 +692,10 @@ Public Class frmMainDashboard
                 UpdateStatLabel("lblTodayBills", cmdTxn.ExecuteScalar().ToString())
 
                 ' Compares current qty against product-specific min_stock
-                Dim cmdStock As New MySqlCommand("SELECT COUNT(*) FROM products WHERE qty <= min_stock", dbConn)
+                Dim cmdStock As New MySqlCommand("SELECT COUNT(*) FROM products WHERE stock_qty <= min_stock_alert", dbConn)
                 UpdateStatLabel("lblLowStock", cmdStock.ExecuteScalar().ToString())
-                ' Pending bills are counted across all dates, not only the current business day.
-                Dim cmdPend As New MySqlCommand("SELECT COUNT(*) FROM sales_header WHERE status='PENDING'", dbConn)
+                ' Tables with a running (unsettled) order, across all dates.
+                Dim cmdPend As New MySqlCommand("SELECT COUNT(DISTINCT table_id) FROM restaurant_kot_master WHERE table_id > 0", dbConn)
                 UpdateStatLabel("lblActiveTables", cmdPend.ExecuteScalar().ToString())
             End If
         Catch ex As Exception
@@ -791,6 +796,11 @@ Public Class frmMainDashboard
     Private Sub OpenPOSSalesHistory(ByVal sender As Object, ByVal e As EventArgs)
         Dim f As New frmPOSSalesHistory() With {.MdiParent = Me}
         f.Show()
+    End Sub
+
+    Public Sub OpenScalePrices(ByVal sender As Object, ByVal e As EventArgs)
+        Dim f As New frmScalePrices()
+        f.ShowDialog()
     End Sub
 
     Public Sub OpenPurchaseHistory(ByVal sender As Object, ByVal e As EventArgs)

@@ -21,6 +21,8 @@ Public Class frmProductEntry
     ''' updated. It is public so code holding the form can read it after a save.
     ''' </summary>
     Public LastSavedID As Integer = 0
+    ' An id asked for before Load has built the controls; Load loads it.
+    Private PendingEditID As Integer = 0
 
     Private Sub frmProductEntry_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         ' Removes any controls already on the form so that SetupLayout builds the only set of
@@ -37,6 +39,7 @@ Public Class frmProductEntry
         ReloadCategories()
         ReloadKOTLocations()
         ClearForm()
+        If PendingEditID > 0 Then LoadProductToEdit(PendingEditID)
     End Sub
 
     Private Sub SetupLayout()
@@ -342,6 +345,8 @@ Public Class frmProductEntry
                 InvalidateCache()
                 
                 MsgBox("Product Saved Successfully!", MsgBoxStyle.Information, Nothing)
+                ' Closes the form only when it was opened with ShowDialog, telling the caller a save happened.
+                Me.DialogResult = DialogResult.OK
                 ' Clearing after a successful save leaves edit mode and generates fresh codes for
                 ' the next item. Because it sits inside the Try, a failed save leaves the entered
                 ' values on screen.
@@ -393,6 +398,7 @@ Public Class frmProductEntry
     End Sub
 
     Public Sub LoadProductToEdit(id As Integer)
+        If txtCode Is Nothing Then PendingEditID = id : Return
         Try
             If ConnectDB() Then
                 Dim rd = New MySqlCommand("SELECT * FROM products WHERE prod_id=" & id, dbConn).ExecuteReader()

@@ -67,6 +67,7 @@ Public Class frmPurchase
         Me.MaximizeBox = False
         Me.MinimizeBox = False
         Me.BackColor = Color.FromArgb(30, 33, 40) ' Dark Workspace Theme
+        Me.KeyPreview = True
 
         ' 3. Setup Layout Components
         SetupLayout()
@@ -839,8 +840,8 @@ Public Class frmPurchase
                 ' table is empty.
                 Dim genUnitId As Integer = Convert.ToInt32(New MySqlCommand("SELECT IFNULL(MIN(unit_id), 1) FROM units", dbConn).ExecuteScalar())
 
-                Dim insItemSql As String = "INSERT INTO products (item_code, barcode, item_name, cat_id, unit_id, cost_price, purchase_price, sale_price, stock_qty) " &
-                                           "VALUES ('GEN-000', 'GEN-000', 'General Items', @cat, @unit, 0, 0, 0, 0)"
+                Dim insItemSql As String = "INSERT INTO products (item_code, barcode, item_name, cat_id, unit_id, cost_price, purchase_price, sale_price, stock_qty, is_active) " &
+                                           "VALUES ('GEN-000', 'GEN-000', 'General Items', @cat, @unit, 0, 0, 0, 0, 0)"
                 Using iCmd As New MySqlCommand(insItemSql, dbConn)
                     iCmd.Parameters.AddWithValue("@cat", genCatId)
                     iCmd.Parameters.AddWithValue("@unit", genUnitId)
@@ -899,6 +900,7 @@ Public Class frmPurchase
         ' F10 runs the full save path, including validation and the Yes/No confirmation.
         If e.KeyCode = Keys.F10 Then
             SavePurchase(Nothing, Nothing)
+            e.Handled = True
         End If
     End Sub
 End Class

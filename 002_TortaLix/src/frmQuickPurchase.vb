@@ -50,8 +50,8 @@ Public Class frmQuickPurchase
 
         ' In edit mode the defaults set in SetupLayout are overwritten with the stored purchase.
         If EditPurchaseID > 0 Then
-            lblTitle.Text = "?? EDIT QUICK PURCHASE"
-            btnSave.Text = "?? UPDATE PURCHASE"
+            lblTitle.Text = "✏️ EDIT QUICK PURCHASE"
+            btnSave.Text = "💾 UPDATE PURCHASE"
             btnSave.BackColor = Color.DarkOrange
             LoadOldPurchaseData()
         End If
@@ -62,7 +62,7 @@ Public Class frmQuickPurchase
     ''' This means the click handlers only work after this method has run.
     ''' </summary>
     Private Sub SetupLayout()
-        lblTitle = New Label With {.Text = "? QUICK PURCHASE", .Font = New Font("Segoe UI", 16, FontStyle.Bold), .Location = New Point(20, 20), .AutoSize = True, .ForeColor = Color.DarkOrange}
+        lblTitle = New Label With {.Text = "⚡ QUICK PURCHASE", .Font = New Font("Segoe UI", 16, FontStyle.Bold), .Location = New Point(20, 20), .AutoSize = True, .ForeColor = Color.DarkOrange}
         Me.Controls.Add(lblTitle)
 
         ' Supplier
@@ -70,7 +70,7 @@ Public Class frmQuickPurchase
         ' The supplier name is read-only, so SelectedSupplierID can only change through the search
         ' dialog.
         txtSupplier = New TextBox With {.Location = New Point(120, 68), .Width = 250, .ReadOnly = True}
-        btnSuppSearch = New Button With {.Text = "??", .Location = New Point(380, 67), .Size = New Size(40, 28), .FlatStyle = FlatStyle.Flat}
+        btnSuppSearch = New Button With {.Text = "🔍", .Location = New Point(380, 67), .Size = New Size(40, 28), .FlatStyle = FlatStyle.Flat}
         Me.Controls.Add(lblSupp) : Me.Controls.Add(txtSupplier) : Me.Controls.Add(btnSuppSearch)
 
         ' Invoice
@@ -83,7 +83,7 @@ Public Class frmQuickPurchase
         ' The date box is read-only and only shows SelectedDate; btnChangeDate is the only way to
         ' change it.
         txtDate = New TextBox With {.Location = New Point(120, 148), .Width = 200, .ReadOnly = True, .Text = SelectedDate.ToString("dd-MM-yyyy"), .Cursor = Cursors.Hand}
-        btnChangeDate = New Button With {.Text = "??", .Location = New Point(330, 147), .Size = New Size(40, 28), .FlatStyle = FlatStyle.Flat}
+        btnChangeDate = New Button With {.Text = "📅", .Location = New Point(330, 147), .Size = New Size(40, 28), .FlatStyle = FlatStyle.Flat}
         Me.Controls.Add(lblDate) : Me.Controls.Add(txtDate) : Me.Controls.Add(btnChangeDate)
 
         ' Payment Type
@@ -103,7 +103,7 @@ Public Class frmQuickPurchase
         Dim lblHint As New Label With {.Text = "Click amount box to open NumPad", .Location = New Point(120, 270), .AutoSize = True, .ForeColor = Color.Gray, .Font = New Font("Segoe UI", 8)}
         Me.Controls.Add(lblHint)
 
-        btnSave = New Button With {.Text = "? SAVE PURCHASE", .Location = New Point(120, 310), .Size = New Size(150, 50), .ForeColor = Color.White, .FlatStyle = FlatStyle.Flat, .Font = New Font("Segoe UI", 10, FontStyle.Bold)}
+        btnSave = New Button With {.Text = "✅ SAVE PURCHASE", .Location = New Point(120, 310), .Size = New Size(150, 50), .ForeColor = Color.White, .FlatStyle = FlatStyle.Flat, .Font = New Font("Segoe UI", 10, FontStyle.Bold)}
         btnCancel = New Button With {.Text = "CANCEL", .Location = New Point(280, 310), .Size = New Size(90, 50), .FlatStyle = FlatStyle.Flat}
         Me.Controls.Add(btnSave) : Me.Controls.Add(btnCancel)
 
@@ -125,7 +125,7 @@ Public Class frmQuickPurchase
     ''' SelectedDate before the box is refreshed.
     ''' </summary>
     Private Sub btnChangeDate_Click(sender As Object, e As EventArgs) Handles btnChangeDate.Click
-        SelectedDate = GetDate(SelectedDate)
+        SelectedDate = GetDate(SelectedDate).Date.Add(Now.TimeOfDay)
         txtDate.Text = SelectedDate.ToString("dd-MM-yyyy")
     End Sub
 
@@ -253,13 +253,12 @@ Public Class frmQuickPurchase
                         cmdD.ExecuteNonQuery()
 
                         PostSupplierLedger(SelectedSupplierID, totalIncVat, cmbPaymentType.Text, txtInvoiceNo.Text, newPurchaseID, SelectedDate, dbConn, trans)
-                        LogActivity("QUICK_PURCHASE", "Quick Purchase Inv: " & txtInvoiceNo.Text)
                     End If
 
                     ' Nothing written through trans is permanent until this commit. Any exception
                     ' before it undoes them all.
                     trans.Commit()
-                    LogActivity("QUICK_PURCHASE", "Quick Purchase Inv: " & txtInvoiceNo.Text & " | Amt: " & totalIncVat.ToString("N2"))
+                    If EditPurchaseID = 0 Then LogActivity("QUICK_PURCHASE", "Quick Purchase Inv: " & txtInvoiceNo.Text & " | Amt: " & totalIncVat.ToString("N2"))
                     MsgBox("Quick Purchase Saved Successfully!", MsgBoxStyle.Information)
                     ' Setting DialogResult to OK tells a caller using ShowDialog that a purchase
                     ' was saved.
@@ -303,8 +302,8 @@ Public Class frmQuickPurchase
             ' Creates the product with zero prices and zero stock, so it adds nothing to stock
             ' value.
             Dim sql As String = "INSERT INTO products " &
-                                "(item_code, barcode, item_name, cat_id, unit_id, cost_price, purchase_price, sale_price, stock_qty) " &
-                                "VALUES ('GEN-000', 'GEN-000', 'General Items', @cat, @unit, 0, 0, 0, 0)"
+                                "(item_code, barcode, item_name, cat_id, unit_id, cost_price, purchase_price, sale_price, stock_qty, is_active) " &
+                                "VALUES ('GEN-000', 'GEN-000', 'General Items', @cat, @unit, 0, 0, 0, 0, 0)"
             Dim pCmd As New MySqlCommand(sql, dbConn)
             pCmd.Parameters.AddWithValue("@cat", catId)
             pCmd.Parameters.AddWithValue("@unit", unitId)

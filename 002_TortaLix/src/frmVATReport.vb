@@ -199,7 +199,8 @@ Public Class frmVATReport
                 Dim salesDayExpr As String = GetBusinessDaySQL("h.invoice_date")
                 ' Each quoted alias becomes a DataTable column name, which FormatGridRows and both
                 ' exports look up by exact text, so renaming an alias means changing those lookups
-                ' too. Excl VAT is derived: a line with total 105 and VAT 5 shows 100. Every
+                ' too. The POS keeps VAT and discount on the header, so each line takes the header's
+                ' amounts in proportion to its share of the bill. Every
                 ' amount is wrapped in IFNULL so no cell is ever DBNull. The inner join drops
                 ' detail lines that have no header, while the left joins keep lines whose product
                 ' or customer is missing and label them instead. Headers marked VAT_HIDDEN are
@@ -210,10 +211,11 @@ Public Class frmVATReport
                                          "IFNULL(c.name, 'Walking Customer') AS 'Customer/TRN', " &
                                          "IFNULL(p.item_name, 'General Item') AS 'Item Name', " &
                                          "IFNULL(d.qty, 0) AS 'Qty', " &
-                                         "(IFNULL(d.total_amt, 0) - IFNULL(d.vat_amt, 0)) AS 'Excl VAT', " &
-                                         "IFNULL(d.vat_amt, 0) AS 'VAT Amount', " &
-                                         "IFNULL(d.total_amt, 0) AS 'Total' " &
+                                         "IFNULL(ROUND(h.total_amount_excl_vat * d.total_amt / s.st, 2), 0) AS 'Excl VAT', " &
+                                         "IFNULL(ROUND(h.total_vat_amount * d.total_amt / s.st, 2), 0) AS 'VAT Amount', " &
+                                         "IFNULL(ROUND(h.grand_total * d.total_amt / s.st, 2), 0) AS 'Total' " &
                                          "FROM sales_details d " &
+                                         "JOIN (SELECT invoice_id, NULLIF(SUM(total_amt), 0) AS st FROM sales_details GROUP BY invoice_id) s ON s.invoice_id = d.invoice_id " &
                                          "JOIN sales_header h ON d.invoice_id = h.invoice_id " &
                                          "LEFT JOIN products p ON d.prod_id = p.prod_id " &
                                          "LEFT JOIN customers c ON h.cust_id = c.cust_id " &

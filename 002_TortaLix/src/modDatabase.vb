@@ -402,9 +402,7 @@ Module modDatabase
                     "purchase_details", "purchase_header",
                     "customer_ledger", "customer_payments",
                     "supplier_ledger", "supplier_payments",
-                    "activity_logs", "expenses", "business_expenses",
-                    "van_inventory", "van_transfers", "van_transfer_items",
-                    "sales_invoices", "sales_invoice_items", "sales_collections"
+                    "activity_logs", "expenses", "business_expenses"
                 }
 
                 For Each tbl As String In tablesToWipe
@@ -412,10 +410,9 @@ Module modDatabase
                     cmd.ExecuteNonQuery()
                 Next
 
-                ' The next sale, purchase and invoice ids start at 1000 after the wipe.
+                ' The next sale and purchase ids start at 1000 after the wipe.
                 ExecuteTxnSQL("ALTER TABLE sales_header AUTO_INCREMENT = 1000", txn)
                 ExecuteTxnSQL("ALTER TABLE purchase_header AUTO_INCREMENT = 1000", txn)
-                ExecuteTxnSQL("ALTER TABLE sales_invoices AUTO_INCREMENT = 1000", txn)
 
                 ' A full reset also clears master data. It keeps customer 1 and user 1 and sets
                 ' their counters to 2, so the next new rows get id 2.
