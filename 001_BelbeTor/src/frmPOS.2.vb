@@ -26,6 +26,7 @@ Partial Public Class frmPOS
             ' The cache is cleared before connecting. If the connection or query fails, the cache
             ' stays empty instead of holding old rows, and the exception is swallowed silently.
             ProductCache.Clear()
+            modProductCache.InvalidateCache() ' the F1 lookup reads modProductCache
             Dim dt As New DataTable
             Dim da As New MySqlDataAdapter("SELECT * FROM products WHERE is_active=1", dbConn)
 
@@ -64,9 +65,6 @@ Partial Public Class frmPOS
 
         LoadCustomers()
         LoadSalesmen()
-
-        ' --- POPUP EVENT HANDLERS ---
-        AddHandler gridCart.CellClick, AddressOf gridCart_CellClick
 
         ' --- THE KEY CHANGE: MAKE THE GRID READ-ONLY ---
         Try

@@ -68,6 +68,12 @@ Partial Public Class frmPOS
                 btnClear.PerformClick()
                 txtBarcode.Focus()
 
+            Case Keys.P ' Shift+P: Quick Purchase (its sidebar button stays hidden)
+                If e.Shift Then
+                    e.SuppressKeyPress = True
+                    btnQuickPurch_Click(Nothing, Nothing)
+                End If
+
             ' --- 2. GRID LOGIC ---
 
             Case Keys.Delete ' REMOVE ITEM

@@ -44,8 +44,8 @@ Partial Class frmPOS
         btnHistory = New Button() : AddHandler btnHistory.Click, AddressOf OpenHistory : StyleAndAddButton(btnHistory, "🕒 History (F7)", Color.Teal)
         btnSalesReturn = New Button() : AddHandler btnSalesReturn.Click, AddressOf OpenSalesReturn : StyleAndAddButton(btnSalesReturn, "♻ Sales Return", Color.DarkMagenta)
         btnMarkItem = New Button() : AddHandler btnMarkItem.Click, AddressOf btnMarkItem_Click : StyleAndAddButton(btnMarkItem, "⭐ Mark Item", Color.Indigo)
-        btnRemove = New Button() : StyleAndAddButton(btnRemove, "❌ Remove Item (Del)", Color.IndianRed) : AddHandler btnRemove.Click, AddressOf btnRemove_Click
-        btnClear = New Button() : AddHandler btnClear.Click, AddressOf btnClear_Click : StyleAndAddButton(btnClear, "♻ Clear All (ESC)", Color.DimGray)
+        btnRemove = New Button() : StyleAndAddButton(btnRemove, "❌ Remove Item (Del)", Color.IndianRed)
+        btnClear = New Button() : StyleAndAddButton(btnClear, "♻ Clear All (ESC)", Color.DimGray)
         btnOtherCharges = New Button() : AddHandler btnOtherCharges.Click, AddressOf btnOtherCharges_Click : StyleAndAddButton(btnOtherCharges, "➕ Other Charges", Color.DarkSlateBlue)
         btncashdrawer = New Button() : AddHandler btncashdrawer.Click, AddressOf btncashdrawer_Click : StyleAndAddButton(btncashdrawer, "Open Drawer", Color.DarkSlateBlue)
         ' Quick Purch and Delete Bill are added to the sidebar but hidden. A FlowLayoutPanel skips

@@ -237,7 +237,7 @@ Partial Public Class frmPOS
                 tx = dbConn.BeginTransaction()
 
                 ' 1. Return Stock
-                Dim cmd = New MySqlCommand("SELECT prod_id, qty FROM sales_details WHERE invoice_id=@id", dbConn, tx)
+                Dim cmd = New MySqlCommand("SELECT d.prod_id, d.qty * COALESCE(pk.qty_multiplier, 1) AS qty FROM sales_details d LEFT JOIN product_packaging pk ON d.prod_id = pk.prod_id AND d.unit_name = pk.pack_name WHERE d.invoice_id=@id", dbConn, tx)
                 cmd.Parameters.AddWithValue("@id", CurrentEditingInvoiceID)
                 ' MySQL cannot run another command on a connection while a reader is open. Product
                 ' ids and quantities are buffered and the reader is closed first.
@@ -258,18 +258,23 @@ Partial Public Class frmPOS
                 ' 2. Adjust Balance
                 Dim billTotal As Decimal = Convert.ToDecimal(lblGrandTotal.Text.Replace("AED ", ""))
 
-                ' Only CREDIT bills are reversed on the customer's account. Cash and card bills
-                ' skip both the balance and the ledger. For example, a balance of 500 with a bill
-                ' of 120 becomes 380.
-                If SelectedPayMode = "CREDIT" Then
+                ' Only CREDIT and SPLIT/CREDIT bills are reversed on the customer's account, by the
+                ' credit part (total less the bill's upfront payments). Cash and card bills skip
+                ' both the balance and the ledger. For example, a balance of 500 with a bill of 120
+                ' becomes 380.
+                If SelectedPayMode.EndsWith("CREDIT") Then
+                    Dim cmdPaid As New MySqlCommand("SELECT COALESCE(SUM(credit), 0) FROM customer_ledger WHERE reference_no LIKE @refPay AND txn_type = 'Payment'", dbConn, tx)
+                    cmdPaid.Parameters.AddWithValue("@refPay", CurrentInvoiceNoToPrint & "-%")
+                    billTotal -= Convert.ToDecimal(cmdPaid.ExecuteScalar())
                     Dim cmdB As New MySqlCommand("UPDATE customers SET current_balance = current_balance - @amt WHERE cust_id=@cid", dbConn, tx)
                     cmdB.Parameters.AddWithValue("@amt", billTotal)
                     cmdB.Parameters.AddWithValue("@cid", cmbCustomer.SelectedValue)
                     cmdB.ExecuteNonQuery()
 
                     ' Mark Ledger as Deleted
-                    Dim cmdLed As New MySqlCommand("UPDATE customer_ledger SET description = CONCAT(description, ' [DELETED]'), debit=0, credit=0 WHERE reference_no = @ref", dbConn, tx)
+                    Dim cmdLed As New MySqlCommand("UPDATE customer_ledger SET description = CONCAT(description, ' [DELETED]'), debit=0, credit=0 WHERE reference_no = @ref OR reference_no LIKE @refPay", dbConn, tx)
                     cmdLed.Parameters.AddWithValue("@ref", CurrentInvoiceNoToPrint)
+                    cmdLed.Parameters.AddWithValue("@refPay", CurrentInvoiceNoToPrint & "-%")
                     cmdLed.ExecuteNonQuery()
                 End If
 
@@ -303,7 +308,7 @@ Partial Public Class frmPOS
                 lblCustBalance.Text = "Bal: 0.00"
 
                 ' Reset Mode to Default
-                SelectedPayMode = "CASH-F8"
+                SelectedPayMode = "CASH"
                 UpdateModeVisuals()
 
                 ' Force UI Reset
@@ -647,6 +652,7 @@ Partial Public Class frmPOS
     ''' </summary>
     Public Sub ResetInputs()
         txtBarcode.Clear()
+        cmbCustomer.Enabled = True
         CurrentBillRemark = ""
         currentOtherCharges = 0
         If btnOtherCharges IsNot Nothing Then btnOtherCharges.BackColor = Color.DarkSlateBlue

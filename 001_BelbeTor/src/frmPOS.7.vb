@@ -216,7 +216,7 @@ SkipPayModeLogic:
 
 
                 ' 2. REMOVE CUSTOMER DEBT OF ORIGINAL BILL IF IT WAS CREDIT
-                Dim checkCmd As New MySqlCommand("SELECT grand_total, cust_id, payment_type FROM sales_header WHERE invoice_id=@invID", dbConn, Tran)
+                Dim checkCmd As New MySqlCommand("SELECT grand_total - (SELECT COALESCE(SUM(credit), 0) FROM customer_ledger WHERE reference_no LIKE CONCAT(invoice_no, '-%') AND txn_type = 'Payment') AS grand_total, cust_id, payment_type FROM sales_header WHERE invoice_id=@invID", dbConn, Tran)
                 checkCmd.Parameters.AddWithValue("@invID", InvoiceIDNew)
                 Dim checkRdr As MySqlDataReader = checkCmd.ExecuteReader()
                 ' These defaults apply when no header row exists. The pay type then stays "CASH"
@@ -232,10 +232,11 @@ SkipPayModeLogic:
                 End If
                 checkRdr.Close()
 
-                ' Only when the stored type, upper-cased, is exactly "CREDIT" is the whole old
-                ' grand total taken off that customer's balance. This happens before the
-                ' credit-limit check below reads the balance.
-                If oldPayType = "CREDIT" Then
+                ' Only when the stored type, upper-cased, is "CREDIT" or "SPLIT/CREDIT" is the old
+                ' credit part (grand total less the bill's upfront payments) taken off that
+                ' customer's balance. This happens before the credit-limit check below reads the
+                ' balance.
+                If oldPayType.EndsWith("CREDIT") Then
                     Dim revCmd As New MySqlCommand("UPDATE customers SET current_balance = current_balance - @amt WHERE cust_id=@cid", dbConn, Tran)
                     revCmd.Parameters.AddWithValue("@amt", oldAmount)
                     revCmd.Parameters.AddWithValue("@cid", oldCust)

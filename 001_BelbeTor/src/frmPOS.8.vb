@@ -430,9 +430,11 @@ Partial Public Class frmPOS
                            "d.rate, " & _
                            "d.qty, " & _
                            "d.total_amt, " & _
-                           "d.is_marked " & _
+                           "d.is_marked, " & _
+                           "COALESCE(pk.qty_multiplier, 1) AS multiplier " & _
                            "FROM sales_details d " & _
                            "LEFT JOIN products p ON d.prod_id = p.prod_id " & _
+                           "LEFT JOIN product_packaging pk ON d.prod_id = pk.prod_id AND d.unit_name = pk.pack_name " & _
                            "WHERE d.invoice_id = " & invID
                 ' LEFT JOIN keeps lines whose product row no longer exists; rate, qty, unit and
                 ' total come from the saved line, not current product data.
@@ -458,6 +460,7 @@ Partial Public Class frmPOS
                     gridCart.Rows(idx).Cells("colUnit").Value = row("unit_name")
                     gridCart.Rows(idx).Cells("colPrice").Value = row("rate")
                     gridCart.Rows(idx).Cells("colQty").Value = row("qty")
+                    gridCart.Rows(idx).Cells("colMultiplier").Value = row("multiplier")
 
                     ' Saved total_amt is used as stored and not recomputed from rate and qty.
                     gridCart.Rows(idx).Cells("colTotal").Value = row("total_amt")
