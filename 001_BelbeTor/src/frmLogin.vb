@@ -384,7 +384,7 @@ Public Class frmLogin
                         UserPaperType = dbReader("print_template").ToString()
                     End If
 
-                    If Not IsDBNull(dbReader("can_open_vansale")) Then
+                    If CurrentUserRole.ToUpper() <> "ADMIN" AndAlso Not IsDBNull(dbReader("can_open_vansale")) Then
                         CanOpenVanSale = Convert.ToBoolean(dbReader("can_open_vansale"))
                     End If
                     dbReader.Close() ' Close reader before running other queries

@@ -247,7 +247,7 @@ Public Class frmMainDashboard
 
         If CanOpenVanSale Then
             Dim pnlVan = AddMenuDescription("VAN SALES", "🚚")
-            If CurrentUserRole = "ADMIN" Then AddSubButton(pnlVan, "VANS & ROUTES", AddressOf OpenVanManagement)
+            If CurrentUserRole = "ADMIN" Then AddSubButton(pnlVan, "VANS / ROUTES", AddressOf OpenVanManagement)
             AddSubButton(pnlVan, "VAN STOCK TRANSFER", AddressOf OpenVanTransfer)
             AddSubButton(pnlVan, "VAN TRANSFER HISTORY", AddressOf OpenVanSaleHistory)
             AddSubButton(pnlVan, "VAN CREDIT REPORT", AddressOf OpenVanCreditHistory)

@@ -216,9 +216,9 @@ Public Class frmServerConfig
         ' the server.
         Application.DoEvents()
 
-        ' Built from the boxes as they are now, so the test checks unsaved input; btnSave_Click
-        ' rebuilds the same format.
-        Dim tConn As String = $"Server={txtServer.Text};Port={txtPort.Text};Database={txtDatabase.Text};Uid={txtUser.Text};Pwd={txtPass.Text};"
+        ' Built from the boxes as they are now, so the test checks unsaved input. The database is
+        ' left out: on a new server it does not exist yet and Save offers to create it.
+        Dim tConn As String = $"Server={txtServer.Text};Port={txtPort.Text};Uid={txtUser.Text};Pwd={txtPass.Text};"
 
         Try
             ' Opening the connection is the whole test; Using closes and disposes it afterwards.

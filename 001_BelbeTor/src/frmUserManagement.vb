@@ -116,7 +116,7 @@ Public Class frmUserManagement
 
         Dim PermissionsTable As New TableLayoutPanel : PermissionsTable.ColumnCount = 2 : PermissionsTable.RowCount = 8
         PermissionsTable.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 50)) : PermissionsTable.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 50))
-        PermissionsTable.Dock = DockStyle.Fill : PermissionsTable.Padding = New System.Windows.Forms.Padding(10, 35, 10, 5) : pnlPerms.Controls.Add(PermissionsTable)
+        PermissionsTable.Dock = DockStyle.Fill : PermissionsTable.AutoScroll = True : PermissionsTable.Padding = New System.Windows.Forms.Padding(10, 35, 10, 5) : pnlPerms.Controls.Add(PermissionsTable)
 
         Dim AddCheckBox = Sub(lbl As String, ByRef chk As CheckBox, col As Integer, row As Integer)
                               chk = New CheckBox With {.Text = lbl, .AutoSize = True, .Font = New Font("Segoe UI", 10), .Margin = New System.Windows.Forms.Padding(5)}

@@ -1,0 +1,83 @@
+Imports BelbeTor
+
+Public Class AdminTests
+
+    ' A file dialog (Mono's own form) answered with a path, as a user types it and clicks Open/Save.
+    Public Shared Sub AnswerFileDialog(path As String)
+        Ui.Handlers(GetType(Form).Assembly.GetType("System.Windows.Forms.CommonDialog+DialogForm")) =
+            Sub(f)
+                Ui.AllControls(f).OfType(Of ComboBox)().First(Function(c) c.DropDownStyle <> ComboBoxStyle.DropDownList).Text = path
+                Ui.AllControls(f).OfType(Of Button)().First(Function(b) b.Text = "Open" OrElse b.Text = "Save").PerformClick()
+            End Sub
+    End Sub
+
+    Public Shared Function Ctl(Of T)(f As Object, name As String) As T
+        Dim fld = f.GetType().GetField(name, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+        Return DirectCast(If(fld IsNot Nothing, fld.GetValue(f), Ui.GetField(f, "_" & name)), Object)
+    End Function
+
+    <Fact>
+    Public Sub Admin_BackupUsersLogAndQuery_ThroughTheirScreens()
+        App.SignInAdmin()
+        Dim tag = DateTime.Now.Ticks.ToString()
+        Dim file = IO.Path.Combine(TestDb.Folder("backups"), $"now_{tag}.sql")
+        Ui.Run(Sub()
+                   Dim s As New frmSettings() : s.Show()
+                   AnswerFileDialog(file)
+                   Ui.CallPrivate(s, "btnBackup_Click", s, EventArgs.Empty)
+                   Dim u As New frmUserManagement() : u.Show()
+                   u.ShowEntry_New()
+                   Ctl(Of TextBox)(u, "txtUsername").Text = "u" & tag : Ctl(Of TextBox)(u, "txtPassword").Text = "pw"
+                   u.SaveUser(u, EventArgs.Empty)
+                   Dim log As New frmActivityLog() : log.Show()
+                   Ctl(Of TextBox)(log, "txtSearch").Text = "Manual Backup"
+                   log.LoadLogs(log, EventArgs.Empty)
+                   Assert.True(Ctl(Of DataGridView)(log, "gridLog").Rows.Count > 0)
+                   Dim q As New frmQueryEditor() : q.Show()
+                   Ctl(Of TextBox)(q, "txtQuery").Text = "SELECT username FROM users"
+                   Ui.CallPrivate(q, "ExecuteQuery", q, EventArgs.Empty)
+                   Assert.StartsWith("Success!", Ctl(Of Label)(q, "lblStatus").Text)
+                   Ui.CloseAll()
+               End Sub)
+        Assert.Contains(Ui.Seen, Function(b) b.Contains("User Saved Successfully"))
+        Assert.Contains("Host: 127.0.0.1", IO.File.ReadAllText(file))
+    End Sub
+
+    <Fact>
+    Public Sub StaffGrantedReports_GetsThem_AndAdminSeesTheVanGroup()
+        App.SignInAdmin()
+        Dim name = "rep" & DateTime.Now.Ticks
+        Ui.Run(Sub()
+                   Dim u As New frmUserManagement() : u.Show()
+                   u.ShowEntry_New()
+                   Ctl(Of TextBox)(u, "txtUsername").Text = name : Ctl(Of TextBox)(u, "txtPassword").Text = "pw"
+                   Ctl(Of CheckBox)(u, "chkReports").Checked = True
+                   u.SaveUser(u, EventArgs.Empty)
+                   Dim d As New frmMainDashboard() : d.Show()
+                   Ui.CallPrivate(Ui.Find(Of Button)(d, "VANS / ROUTES"), "OnClick", EventArgs.Empty)
+                   Assert.NotNull(Application.OpenForms.OfType(Of frmVanManagement)().FirstOrDefault())
+                   Dim login As New frmLogin()
+                   Ui.CallPrivate(login, "SetupLayout")
+                   Ctl(Of TextBox)(login, "txtUser").Text = name : Ctl(Of TextBox)(login, "txtPass").Text = "pw"
+                   Ui.CallPrivate(login, "btnSignIn_Click", login, EventArgs.Empty)
+                   Ui.CloseAll()
+               End Sub)
+        Assert.Equal(name, modSettings.CurrentUserName)
+        Assert.True(modSettings.CanViewReports)
+        App.SignInAdmin()
+    End Sub
+
+    <Fact>
+    Public Sub ServerConfig_TestOnANewServer_LetsSaveCreateTheDatabase()
+        App.Init()
+        Dim saveOn As Boolean
+        Ui.Run(Sub()
+                   Dim f As New frmServerConfig() : f.Show()
+                   Ctl(Of TextBox)(f, "txtDatabase").Text = "bt_none_" & DateTime.Now.Ticks
+                   Ui.CallPrivate(f, "btnTest_Click", f, EventArgs.Empty)
+                   saveOn = Ctl(Of Button)(f, "btnSave").Enabled
+                   Ui.CloseAll()
+               End Sub)
+        Assert.True(saveOn, String.Join(" / ", Ui.Seen))
+    End Sub
+End Class
