@@ -195,7 +195,8 @@ Partial Public Class frmPOS
                 cmdDel.Parameters.AddWithValue("@hid", holdID)
                 cmdDel.ExecuteNonQuery()
 
-                ' Totals are rebuilt from the rows just loaded.
+                ' Totals and serial numbers are rebuilt from the rows just loaded.
+                UpdateSerialNumbers()
                 CalculateTotals()
                 LogActivity("RECALL_BILL", "Recalled Held Bill: " & holdNote & " (ID: " & holdID & ")")
                 Alert("Recalled: " & holdNote, "")
@@ -258,14 +259,14 @@ Partial Public Class frmPOS
                 ' 2. Adjust Balance
                 Dim billTotal As Decimal = Convert.ToDecimal(lblGrandTotal.Text.Replace("AED ", ""))
 
-                ' Only CREDIT and SPLIT/CREDIT bills are reversed on the customer's account, by the
-                ' credit part (total less the bill's upfront payments). Cash and card bills skip
-                ' both the balance and the ledger. For example, a balance of 500 with a bill of 120
-                ' becomes 380.
-                If SelectedPayMode.EndsWith("CREDIT") Then
-                    Dim cmdPaid As New MySqlCommand("SELECT COALESCE(SUM(credit), 0) FROM customer_ledger WHERE reference_no LIKE @refPay AND txn_type = 'Payment'", dbConn, tx)
-                    cmdPaid.Parameters.AddWithValue("@refPay", CurrentInvoiceNoToPrint & "-%")
-                    billTotal -= Convert.ToDecimal(cmdPaid.ExecuteScalar())
+                ' Only the credit part the save posted (total less the bill's upfront cash and card
+                ' payments) is reversed on the customer's account. Fully paid cash and card bills
+                ' skip both the balance and the ledger. For example, a balance of 500 with a credit
+                ' bill of 120 becomes 380.
+                Dim cmdPaid As New MySqlCommand("SELECT COALESCE(SUM(credit), 0) FROM customer_ledger WHERE reference_no LIKE @refPay AND txn_type = 'Payment'", dbConn, tx)
+                cmdPaid.Parameters.AddWithValue("@refPay", CurrentInvoiceNoToPrint & "-%")
+                billTotal -= Convert.ToDecimal(cmdPaid.ExecuteScalar())
+                If billTotal > 0 Then
                     Dim cmdB As New MySqlCommand("UPDATE customers SET current_balance = current_balance - @amt WHERE cust_id=@cid", dbConn, tx)
                     cmdB.Parameters.AddWithValue("@amt", billTotal)
                     cmdB.Parameters.AddWithValue("@cid", cmbCustomer.SelectedValue)

@@ -1430,10 +1430,10 @@ Module modPrinting
                     c.Open()
                     ' The "True Current Balance" is the running total, minus any payments received for THIS specific invoice.
                     ' We query it directly so it instantly bypasses any image/status caching.
-                    Dim query As String = "SELECT c.current_balance, s.grand_total, (SELECT COALESCE(SUM(credit), 0) FROM customer_ledger WHERE reference_no LIKE CONCAT(@inv, '%') AND txn_type = 'Payment') as total_paid FROM customers c JOIN sales_header s ON c.cust_id = s.cust_id WHERE s.invoice_no = @inv"
+                    Dim query As String = "SELECT c.current_balance, s.grand_total, (SELECT COALESCE(SUM(credit), 0) FROM customer_ledger WHERE reference_no LIKE CONCAT(@inv, '-%') AND txn_type = 'Payment') as total_paid FROM customers c JOIN sales_header s ON c.cust_id = s.cust_id WHERE s.invoice_no = @inv"
                     ' The query joins the invoice's sales_header row with its customer. It also
                     ' sums the credit of every 'Payment' ledger row whose reference_no begins with
-                    ' the invoice number, so payments recorded against the invoice reduce the
+                    ' the invoice number and a dash, so payments recorded against the invoice reduce the
                     ' amount still due.
                     Using cmd As New MySqlCommand(query, c)
                         ' The same @inv value serves both the outer WHERE and the LIKE prefix.
@@ -1453,7 +1453,8 @@ Module modPrinting
 
                                 If IsReturnReceipt Then
                                     ' Returns increase the customer's final credit limit, so we add the net return back to actual balance!
-                                    trueOldBal = trueNewBal + netBillDue
+                                    ' (a return's grand_total is stored negative, hence Abs)
+                                    trueOldBal = trueNewBal + Math.Abs(netBillDue)
                                 Else
                                     ' Sales reduce their balance
                                     trueOldBal = trueNewBal - netBillDue
