@@ -1,0 +1,64 @@
+Imports BelbeTor
+
+Public Class CustomerTests
+
+    <Fact>
+    Public Sub Customer_NewExportReimportPayAndStatement_ThroughTheirScreens()
+        App.SignInAdmin()
+        Dim tag = DateTime.Now.Ticks.ToString()
+        Dim csv = IO.Path.Combine(TestDb.Folder("exports"), $"cust_{tag}.csv")
+        Dim pdfs = IO.Directory.GetFiles("/root/PDF").Length
+        Ui.Run(Sub()
+                   Dim f As New frmCustomer() : f.Show()
+                   f.ShowEntry_New()
+                   AdminTests.Ctl(Of TextBox)(f, "txtName").Text = "Cust " & tag
+                   AdminTests.Ctl(Of TextBox)(f, "txtAddress").Text = "Shop 4, Karama, Dubai"
+                   AdminTests.Ctl(Of TextBox)(f, "txtOpeningBal").Text = "150"
+                   f.SaveCustomer()
+                   AdminTests.AnswerFileDialog(csv)
+                   Ui.CallPrivate(f, "ExportToCSV", f, EventArgs.Empty)
+                   TestDb.Exec(App.DbName, "UPDATE customers SET is_active=0 WHERE name=@p0", "Cust " & tag)
+                   AdminTests.AnswerFileDialog(csv)
+                   Ui.Answers.Enqueue(DialogResult.Cancel) : Ui.Answers.Enqueue(DialogResult.Yes)
+                   Ui.CallPrivate(f, "ImportFromCSV", f, EventArgs.Empty)
+                   Dim p As New frmCustomerPayment() : p.Show()
+                   p.ShowEntry_New()
+                   p.LoadCustomerDetails(CInt(TestDb.Scalar(App.DbName, "SELECT cust_id FROM customers WHERE name=@p0 AND is_active=1", "Cust " & tag)))
+                   AdminTests.Ctl(Of TextBox)(p, "txtAmount").Text = "100"
+                   Ui.Answers.Enqueue(DialogResult.Yes)
+                   p.SavePayment()
+                   Dim l As New frmCustomerLedger() : l.Show()
+                   AdminTests.Ctl(Of ComboBox)(l, "cmbCustomer").SelectedValue = CInt(TestDb.Scalar(App.DbName, "SELECT cust_id FROM customers WHERE name=@p0 AND is_active=1", "Cust " & tag))
+                   l.LoadLedger(l, EventArgs.Empty)
+                   l.SaveReport(l, EventArgs.Empty)
+                   Ui.CloseAll()
+               End Sub)
+        Assert.Contains(Ui.Seen, Function(b) b.Contains("Export Successful"))
+        Assert.DoesNotContain(Ui.Seen, Function(b) b.Contains("Printer Error"))
+        Assert.Contains(Ui.Seen, Function(b) b.Contains("Report generated successfully"))
+        Assert.Equal("Shop 4, Karama, Dubai|50.00", TestDb.Scalar(App.DbName, "SELECT CONCAT(address,'|',current_balance) FROM customers WHERE name=@p0 AND is_active=1", "Cust " & tag))
+        Threading.Thread.Sleep(2000)
+        Assert.True(IO.Directory.GetFiles("/root/PDF").Length > pdfs, "receipt printed")
+    End Sub
+
+    <Fact>
+    Public Sub SalesReturn_OfAScannedInvoiceNumber_CannotBeReturnedTwice()
+        App.SignInAdmin()
+        Dim inv = "INV-R" & DateTime.Now.Ticks.ToString().Substring(8)
+        TestDb.Exec(App.DbName, "INSERT INTO products (item_code,item_name,sale_price,stock_qty,is_active) VALUES (@p0,'Tea',10,5,1)", inv)
+        TestDb.Exec(App.DbName, "INSERT INTO sales_header (invoice_no,invoice_date,cust_id,user_id,payment_type,grand_total,is_return) VALUES (@p0,NOW(),1,1,'CASH',10.5,0)", inv)
+        TestDb.Exec(App.DbName, "INSERT INTO sales_details (invoice_id,prod_id,unit_name,qty,rate,vat_amt,total_amt) VALUES ((SELECT invoice_id FROM sales_header WHERE invoice_no=@p0),(SELECT prod_id FROM products WHERE item_code=@p0),'PCS',1,10,0.5,10.5)", inv)
+        Ui.Run(Sub()
+                   Dim f As New frmSalesReturn() : f.Show()
+                   AdminTests.Ctl(Of TextBox)(f, "txtInvoiceNo").Text = "scan " & inv.ToLower()
+                   Ui.CallPrivate(f, "LoadInvoice")
+                   Ui.Answers.Enqueue(DialogResult.Yes)
+                   Ui.CallPrivate(f, "ProcessReturn", f, EventArgs.Empty)
+                   Ui.Seen.Clear()
+                   AdminTests.Ctl(Of TextBox)(f, "txtInvoiceNo").Text = "scan " & inv.ToLower()
+                   Ui.CallPrivate(f, "LoadInvoice")
+                   Ui.CloseAll()
+               End Sub)
+        Assert.Contains(Ui.Seen, Function(b) b.Contains("already been returned"))
+    End Sub
+End Class
