@@ -444,7 +444,7 @@ Public Class frmMainDashboard
         }
         pnlDashboardStats.Controls.Add(lblContact)
         ' The four home figures that RefreshDashboardData fills, in a row above the logo.
-        CreateStatCard("Today's Sales", "lblTodaySales", Color.Green, 20, 20) : CreateStatCard("Bills Today", "lblTodayBills", Color.Blue, 280, 20)
+        CreateStatCard("Sales Today", "lblTodaySales", Color.Green, 20, 20) : CreateStatCard("Bills Today", "lblTodayBills", Color.Blue, 280, 20)
         CreateStatCard("Low Stock", "lblLowStock", Color.Red, 540, 20) : CreateStatCard("Active Tables", "lblActiveTables", Color.Orange, 800, 20)
 
         ' --- ADD LOGO PICTURE BOX ---
@@ -670,9 +670,9 @@ Public Class frmMainDashboard
     Public Sub RefreshDashboardData()
         Try
             If modDatabase.ConnectDB() Then
-                ' Today's date is passed as a parameter in yyyy-MM-dd form. It is compared with
-                ' the business-day expression, not with the raw invoice date.
-                Dim today As String = Date.Now.ToString("yyyy-MM-dd")
+                ' The current business day (it starts at 5 a.m.) is passed as a parameter in
+                ' yyyy-MM-dd form. It is compared with the business-day expression, not with the raw invoice date.
+                Dim today As String = Date.Now.AddHours(-5).ToString("yyyy-MM-dd")
                 ' GetBusinessDaySQL returns an SQL expression over invoice_date that is inserted
                 ' into the query text; only the date itself is a parameter.
                 Dim bizDateSql As String = modHelpers.GetBusinessDaySQL("invoice_date")

@@ -1,0 +1,57 @@
+Imports TortaLix
+
+Public Class ReportTests
+
+    ' Bills as the POS writes them: the pay split and VAT on the header, lines at VAT 0.
+    Private Sub AddBill(inv As String, total As Decimal, cash As Decimal, card As Decimal, credit As Decimal)
+        TestDb.Exec(App.DbName, "INSERT INTO sales_header (invoice_no, invoice_date, cust_id, total_amount_excl_vat, total_vat_amount, grand_total, cash_amt, card_amt, credit_amt) VALUES (@p0, NOW(), 1, @p1, @p2, @p3, @p4, @p5, @p6)",
+                    inv, total / 1.05D, total - total / 1.05D, total, cash, card, credit)
+        TestDb.Exec(App.DbName, "INSERT INTO sales_details (invoice_id, qty, rate, vat_amt, total_amt) VALUES ((SELECT invoice_id FROM sales_header WHERE invoice_no = @p0), 1, @p1, 0, @p1)", inv, total)
+    End Sub
+
+    <Fact>
+    Public Sub DailyClosing_SplitsCashCardCreditFromTheBills_AndPrintsZ()
+        App.SignInAdmin()
+        Dim t = Now.Ticks Mod 100000000
+        Dim before As New Dictionary(Of String, Decimal)
+        Dim after As New Dictionary(Of String, Decimal)
+        Dim read = Sub(f As Form, d As Dictionary(Of String, Decimal))
+                       For Each n In {"CashSales", "CardSales", "CreditSales"} : d(n) = CDec(Ui.GetField(f, n)) : Next
+                   End Sub
+        Dim day = Now.AddHours(-5).Date
+        Ui.Run(Sub()
+                   Dim f As New frmDailySummary()
+                   f.Show()
+                   Dim dtp = DirectCast(f.Controls(0).Controls("dtpDate"), DateTimePicker)
+                   dtp.Value = day : f.LoadData(Nothing, Nothing)
+                   read(f, before)
+                   AddBill("DC1-" & t, 105D, 105D, 0D, 0D) : AddBill("DC2-" & t, 210D, 0D, 210D, 0D) : AddBill("DC3-" & t, 100D, 30D, 50D, 20D)
+                   f.LoadData(Nothing, Nothing)
+                   read(f, after)
+                   f.PrintZReportHandler(Nothing, Nothing)
+                   Ui.CloseAll()
+               End Sub)
+        Assert.Equal(135D, after("CashSales") - before("CashSales"))
+        Assert.Equal(260D, after("CardSales") - before("CardSales"))
+        Assert.Equal(20D, after("CreditSales") - before("CreditSales"))
+    End Sub
+
+    <Fact>
+    Public Sub VatReturn_OutputVatComesFromTheBillHeader()
+        App.SignInAdmin()
+        Dim inv = "VT-" & (Now.Ticks Mod 100000000)
+        AddBill(inv, 105D, 105D, 0D, 0D)
+        Dim rowVat As Decimal = -1
+        Ui.Run(Sub()
+                   Dim f As New frmVATReport()
+                   f.Show()
+                   DirectCast(Ui.GetField(f, "dtpFrom"), DateTimePicker).Value = Now.AddDays(-2)
+                   DirectCast(Ui.GetField(f, "dtpTo"), DateTimePicker).Value = Now.AddDays(1)
+                   Ui.CallPrivate(f, "LoadData", Nothing, Nothing)
+                   Dim g = DirectCast(Ui.GetField(f, "gridSales"), DataGridView)
+                   rowVat = CDec(g.Rows.Cast(Of DataGridViewRow)().First(Function(r) r.Cells("Invoice No").Value.ToString() = inv).Cells("VAT Amount").Value)
+                   Ui.CloseAll()
+               End Sub)
+        Assert.Equal(5D, rowVat)
+    End Sub
+End Class
