@@ -45,6 +45,8 @@ Public Class frmServerConfig
 
         ' 4. Apply Theme & Load Saved Data
         ApplyTheme(Me)
+        ' Mono does not maximise a fixed-border dialog: there it takes the screen's working area.
+        If Type.GetType("Mono.Runtime") IsNot Nothing Then Me.Bounds = Screen.PrimaryScreen.WorkingArea
         ' Save is coloured here even though it starts disabled; btnTest_Click later switches it
         ' between SeaGreen and Gray.
         btnSave.BackColor = Color.SeaGreen
