@@ -925,8 +925,6 @@ Public Class frmPOS
         cartGrid.DefaultCellStyle.SelectionForeColor = Color.White
         cartGrid.ColumnHeadersDefaultCellStyle.Font = New Font("Segoe UI", 9, FontStyle.Bold)
 
-        leftFP3B.Controls.AddRange(New Control() {cartGrid, cartScroll})
-
         AddHandler cartGrid.CellClick, AddressOf CartGrid_CellClick
 
         ' Runs each time binding completes. All columns are hidden first and only Code, Name, Qty,
@@ -981,6 +979,8 @@ Public Class frmPOS
                                                          cartScroll.LargeChange = If(maxVisible > 0, maxVisible, 1)
                                                      End If
                                                  End Sub
+        ' Added once the handler above is attached: Mono binds (and completes) as the grid joins the form.
+        leftFP3B.Controls.AddRange(New Control() {cartGrid, cartScroll})
     End Sub
 
     ''' <summary>

@@ -41,6 +41,8 @@ Public GrayText As Color = Color.FromArgb(100, 100, 100)
             f.FormBorderStyle = FormBorderStyle.None
             ' Docked, an MDI child loops in Mono's MDI layout: there it fills the area maximised.
             If Type.GetType("Mono.Runtime") Is Nothing Then f.Dock = DockStyle.Fill Else f.WindowState = FormWindowState.Maximized
+            ' Maximising there scrolls an AutoScroll child to its end (Restaurant Setup showed blank): back to the top once shown.
+            If Type.GetType("Mono.Runtime") IsNot Nothing Then AddHandler f.Shown, Sub() f.AutoScrollPosition = Point.Empty
         End If
 
         For Each c As Control In f.Controls
