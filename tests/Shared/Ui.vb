@@ -36,7 +36,7 @@ Public Module Ui
     End Sub
 
     ' Runs the action on the UI thread and waits for it; its exception is rethrown here.
-    Public Sub Run(action As Action, Optional timeoutSeconds As Integer = 120)
+    Public Sub Run(action As Action, Optional timeoutSeconds As Integer = 60)
         Start()
         Seen.Clear()
         Dim failure As Exception = Nothing
@@ -52,6 +52,8 @@ Public Module Ui
                                     End Sub))
         If Not done.WaitOne(timeoutSeconds * 1000) Then
             Dim open = String.Join(" / ", Application.OpenForms.Cast(Of Form)().Select(Function(f) f.GetType().Name & ":" & f.Text & If(f.Modal, "(modal)", "")))
+            uiThread = Nothing ' left stuck; the next test gets a UI thread of its own
+            handled.Clear()
             Throw New TimeoutException("UI action did not finish; boxes: " & String.Join(" / ", Seen) & "; open: " & open)
         End If
         If failure IsNot Nothing Then Throw New Exception(failure.Message & " | boxes: " & String.Join(" / ", Seen), failure)
@@ -59,7 +61,7 @@ Public Module Ui
 
     Private Sub Tick(sender As Object, e As EventArgs)
         For Each f As Form In Application.OpenForms.Cast(Of Form)().ToList()
-            If Not f.Modal OrElse Not f.Visible OrElse handled.Contains(f) Then Continue For
+            If f.InvokeRequired OrElse Not f.Modal OrElse Not f.Visible OrElse handled.Contains(f) Then Continue For
             handled.Add(f)
             Dim act As Action(Of Form) = Nothing
             If Handlers.TryGetValue(f.GetType(), act) Then
@@ -126,7 +128,7 @@ Public Module Ui
     ' Closes every form the test left open.
     Public Sub CloseAll()
         For Each f As Form In Application.OpenForms.Cast(Of Form)().ToList()
-            If f IsNot host Then f.Dispose()
+            If f IsNot host AndAlso Not f.InvokeRequired Then f.Dispose()
         Next
         handled.Clear()
         Answers.Clear()
