@@ -311,8 +311,9 @@ Public Class frmProductLookup
 
     Protected Overrides Sub OnFormClosing(e As FormClosingEventArgs)
         ' Only a close started by the user is turned into a hide; other close reasons, such as
-        ' application shutdown, still go ahead.
-        If e.CloseReason = CloseReason.UserClosing Then
+        ' application shutdown, still go ahead. The end of ShowDialog is not cancelled: Mono raises
+        ' it as UserClosing and re-enables the owner only once it goes through.
+        If e.CloseReason = CloseReason.UserClosing AndAlso Not Me.Modal Then
             e.Cancel = True
             Me.Hide()
         End If
