@@ -1148,7 +1148,8 @@ Module modPrinting
 
             ' 1. Description in English
             Dim sz1 As SizeF = g.MeasureString(pName, pFontSmall, 270)
-            g.DrawString(pName, pFontSmall, Brushes.Black, New RectangleF(5, y, 270, sz1.Height))
+            ' NoClip: Mono clips a printer's layout rectangle in the wrong place and drops the line.
+            g.DrawString(pName, pFontSmall, Brushes.Black, New RectangleF(5, y, 270, sz1.Height), New StringFormat(StringFormatFlags.NoClip))
 
             ' Draw "Hand Drawn" Line Underneath if MARKED
             If row("colMark").ToString() = "YES" Then
@@ -3458,7 +3459,7 @@ Module modPrinting
             ' Wrapped item text advances y by its measured height, so long lines do not overlap
             ' the Arabic name below.
             Dim mSize As SizeF = g.MeasureString(lineTxt, fMed, itemW)
-            g.DrawString(lineTxt, fMed, Brushes.Black, New RectangleF(5, y, itemW, mSize.Height))
+            g.DrawString(lineTxt, fMed, Brushes.Black, New RectangleF(5, y, itemW, mSize.Height), New StringFormat(StringFormatFlags.NoClip)) ' as the receipt's lines
             y += CInt(mSize.Height) + 2
 
             ' Arabic Name (Below Item)
