@@ -16,6 +16,8 @@ Public Module Ui
     Private host As Form
     Private ticker As System.Windows.Forms.Timer
     Private ReadOnly handled As New HashSet(Of Form)
+    ' Forms of a UI thread that timed out: left alone.
+    Private ReadOnly stale As New HashSet(Of Form)
 
     Private Sub Start()
         If uiThread IsNot Nothing Then Return
@@ -54,6 +56,7 @@ Public Module Ui
             Dim open = String.Join(" / ", Application.OpenForms.Cast(Of Form)().Select(Function(f) f.GetType().Name & ":" & f.Text & If(f.Modal, "(modal)", "")))
             uiThread = Nothing ' left stuck; the next test gets a UI thread of its own
             handled.Clear()
+            stale.UnionWith(Application.OpenForms.Cast(Of Form)())
             Throw New TimeoutException("UI action did not finish; boxes: " & String.Join(" / ", Seen) & "; open: " & open)
         End If
         If failure IsNot Nothing Then Throw New Exception(failure.Message & " | boxes: " & String.Join(" / ", Seen), failure)
@@ -61,7 +64,7 @@ Public Module Ui
 
     Private Sub Tick(sender As Object, e As EventArgs)
         For Each f As Form In Application.OpenForms.Cast(Of Form)().ToList()
-            If f.InvokeRequired OrElse Not f.Modal OrElse Not f.Visible OrElse handled.Contains(f) Then Continue For
+            If stale.Contains(f) OrElse Not f.Modal OrElse Not f.Visible OrElse handled.Contains(f) Then Continue For
             handled.Add(f)
             Dim act As Action(Of Form) = Nothing
             If Handlers.TryGetValue(f.GetType(), act) Then
@@ -128,7 +131,7 @@ Public Module Ui
     ' Closes every form the test left open.
     Public Sub CloseAll()
         For Each f As Form In Application.OpenForms.Cast(Of Form)().ToList()
-            If f IsNot host AndAlso Not f.InvokeRequired Then f.Dispose()
+            If f IsNot host AndAlso Not stale.Contains(f) Then f.Dispose()
         Next
         handled.Clear()
         Answers.Clear()
