@@ -21,6 +21,11 @@ Public Module Ui
 
     Private Sub Start()
         If uiThread IsNot Nothing Then Return
+        ' Mono plays a system sound (SystemSounds.*.Play) on a pool thread that spins for ever when ALSA
+        ' finds no sound card; a null ALSA device lets each sound end at once.
+        Dim alsa = IO.Path.Combine(TestDb.Folder("alsa"), "asound.conf")
+        IO.File.WriteAllText(alsa, "pcm.!default { type null }" & vbLf)
+        Environment.SetEnvironmentVariable("ALSA_CONFIG_PATH", alsa)
         Dim ready As New ManualResetEvent(False)
         uiThread = New Thread(Sub()
                                   host = New Form With {.ShowInTaskbar = False, .Opacity = 0}
