@@ -7,7 +7,7 @@ Public Class CustomerTests
         App.SignInAdmin()
         Dim tag = DateTime.Now.Ticks.ToString()
         Dim csv = IO.Path.Combine(TestDb.Folder("exports"), $"cust_{tag}.csv")
-        Dim pdfs = IO.Directory.GetFiles("/root/PDF").Length
+        Dim pdfs = TestDb.Pdfs()
         Ui.Run(Sub()
                    Dim f As New frmCustomer() : f.Show()
                    f.ShowEntry_New()
@@ -37,8 +37,7 @@ Public Class CustomerTests
         Assert.DoesNotContain(Ui.Seen, Function(b) b.Contains("Printer Error"))
         Assert.Contains(Ui.Seen, Function(b) b.Contains("Report generated successfully"))
         Assert.Equal("Shop 4, Karama, Dubai|50.00", TestDb.Scalar(App.DbName, "SELECT CONCAT(address,'|',current_balance) FROM customers WHERE name=@p0 AND is_active=1", "Cust " & tag))
-        Threading.Thread.Sleep(2000)
-        Assert.True(IO.Directory.GetFiles("/root/PDF").Length > pdfs, "receipt printed")
+        Assert.True(TestDb.Pdfs(pdfs) > pdfs, "receipt printed")
     End Sub
 
     <Fact>

@@ -51,7 +51,7 @@ Public Class PosTests
     <Fact>
     Public Sub Sale_PackAndScaleScanned_CreditCustomerPaysPartInPopup_SavesBillStockLedgerAndPrints()
         Dim d = NewData()
-        Dim pdfs = IO.Directory.GetFiles("/root/PDF").Length
+        Dim pdfs = TestDb.Pdfs()
         Ui.Run(Sub()
                    Dim pos As New frmPOS() : pos.Show()
                    Scan(pos, d.Pack)
@@ -67,8 +67,7 @@ Public Class PosTests
         Assert.Equal(28D, Dec("SELECT stock_qty FROM products WHERE prod_id=@p0", d.Kilo))
         Assert.Equal(16D, Dec("SELECT current_balance FROM customers WHERE cust_id=@p0", d.Cust))
         Assert.Equal(10D, Dec("SELECT credit FROM customer_ledger WHERE reference_no=@p0", "INV-" & inv & "-CASH"))
-        Threading.Thread.Sleep(2000)
-        Assert.True(IO.Directory.GetFiles("/root/PDF").Length > pdfs, "receipt printed")
+        Assert.True(TestDb.Pdfs(pdfs) > pdfs, "receipt printed")
     End Sub
 
     <Fact>
@@ -182,7 +181,7 @@ Public Class PosTests
     Public Sub Keys_F3CustomerReceipt_ShiftPQuickPurchase_F11SyncFeedsTheLookup_OpenDrawer()
         Dim d = NewData()
         Dim seen As New List(Of String)
-        Dim pdfs = IO.Directory.GetFiles("/root/PDF").Length
+        Dim pdfs = TestDb.Pdfs()
         Ui.Run(Sub()
                    Dim pos As New frmPOS() : pos.Show()
                    Assert.Equal(0, modProductCache.GetFilteredProducts("Juice " & d.Tag).Count)
@@ -204,8 +203,7 @@ Public Class PosTests
                    Ui.CloseAll()
                End Sub)
         Assert.Equal({"receipt for " & d.Cust, "quick purchase"}, seen.ToArray())
-        Threading.Thread.Sleep(2000)
-        Assert.True(IO.Directory.GetFiles("/root/PDF").Length > pdfs, "drawer kick printed")
+        Assert.True(TestDb.Pdfs(pdfs) > pdfs, "drawer kick printed")
     End Sub
 
     <Fact>

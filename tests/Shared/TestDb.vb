@@ -11,6 +11,18 @@ Public Module TestDb
         Return dir
     End Function
 
+    ' Files cups-pdf has printed for this user ($HOME/PDF, made by the first job); with a count taken
+    ' before, waits up to 30 s for a new one.
+    Public Function Pdfs(Optional before As Integer = -1) As Integer
+        Dim dir = IO.Path.Combine(Environment.GetEnvironmentVariable("HOME"), "PDF"), n = 0
+        For i = 1 To 300
+            n = If(IO.Directory.Exists(dir), IO.Directory.GetFiles(dir).Length, 0)
+            If n > before Then Exit For
+            Threading.Thread.Sleep(100)
+        Next
+        Return n
+    End Function
+
     Public Function ConnString(dbName As String) As String
         Return $"Server=127.0.0.1;Port={Port};Database={dbName};Uid=root;Pwd=;Charset=utf8;"
     End Function
