@@ -2,20 +2,6 @@ Imports BelbeTor
 
 Public Class AdminTests
 
-    ' A file dialog (Mono's own form) answered with a path, as a user types it and clicks Open/Save.
-    Public Shared Sub AnswerFileDialog(path As String)
-        Ui.Handlers(GetType(Form).Assembly.GetType("System.Windows.Forms.CommonDialog+DialogForm")) =
-            Sub(f)
-                Ui.AllControls(f).OfType(Of ComboBox)().First(Function(c) c.DropDownStyle <> ComboBoxStyle.DropDownList).Text = path
-                Ui.AllControls(f).OfType(Of Button)().First(Function(b) b.Text = "Open" OrElse b.Text = "Save").PerformClick()
-            End Sub
-    End Sub
-
-    Public Shared Function Ctl(Of T)(f As Object, name As String) As T
-        Dim fld = f.GetType().GetField(name, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
-        Return DirectCast(If(fld IsNot Nothing, fld.GetValue(f), Ui.GetField(f, "_" & name)), Object)
-    End Function
-
     <Fact>
     Public Sub Admin_BackupUsersLogAndQuery_ThroughTheirScreens()
         App.SignInAdmin()
@@ -23,7 +9,7 @@ Public Class AdminTests
         Dim file = IO.Path.Combine(TestDb.Folder("backups"), $"now_{tag}.sql")
         Ui.Run(Sub()
                    Dim s As New frmSettings() : s.Show()
-                   AnswerFileDialog(file)
+                   PickFile(file)
                    Ui.CallPrivate(s, "btnBackup_Click", s, EventArgs.Empty)
                    Dim u As New frmUserManagement() : u.Show()
                    u.ShowEntry_New()

@@ -11,24 +11,24 @@ Public Class CustomerTests
         Ui.Run(Sub()
                    Dim f As New frmCustomer() : f.Show()
                    f.ShowEntry_New()
-                   AdminTests.Ctl(Of TextBox)(f, "txtName").Text = "Cust " & tag
-                   AdminTests.Ctl(Of TextBox)(f, "txtAddress").Text = "Shop 4, Karama, Dubai"
-                   AdminTests.Ctl(Of TextBox)(f, "txtOpeningBal").Text = "150"
+                   Ctl(Of TextBox)(f, "txtName").Text = "Cust " & tag
+                   Ctl(Of TextBox)(f, "txtAddress").Text = "Shop 4, Karama, Dubai"
+                   Ctl(Of TextBox)(f, "txtOpeningBal").Text = "150"
                    f.SaveCustomer()
-                   AdminTests.AnswerFileDialog(csv)
+                   PickFile(csv)
                    Ui.CallPrivate(f, "ExportToCSV", f, EventArgs.Empty)
                    TestDb.Exec(App.DbName, "UPDATE customers SET is_active=0 WHERE name=@p0", "Cust " & tag)
-                   AdminTests.AnswerFileDialog(csv)
+                   PickFile(csv)
                    Ui.Answers.Enqueue(DialogResult.Cancel) : Ui.Answers.Enqueue(DialogResult.Yes)
                    Ui.CallPrivate(f, "ImportFromCSV", f, EventArgs.Empty)
                    Dim p As New frmCustomerPayment() : p.Show()
                    p.ShowEntry_New()
                    p.LoadCustomerDetails(CInt(TestDb.Scalar(App.DbName, "SELECT cust_id FROM customers WHERE name=@p0 AND is_active=1", "Cust " & tag)))
-                   AdminTests.Ctl(Of TextBox)(p, "txtAmount").Text = "100"
+                   Ctl(Of TextBox)(p, "txtAmount").Text = "100"
                    Ui.Answers.Enqueue(DialogResult.Yes)
                    p.SavePayment()
                    Dim l As New frmCustomerLedger() : l.Show()
-                   AdminTests.Ctl(Of ComboBox)(l, "cmbCustomer").SelectedValue = CInt(TestDb.Scalar(App.DbName, "SELECT cust_id FROM customers WHERE name=@p0 AND is_active=1", "Cust " & tag))
+                   Ctl(Of ComboBox)(l, "cmbCustomer").SelectedValue = CInt(TestDb.Scalar(App.DbName, "SELECT cust_id FROM customers WHERE name=@p0 AND is_active=1", "Cust " & tag))
                    l.LoadLedger(l, EventArgs.Empty)
                    l.SaveReport(l, EventArgs.Empty)
                    Ui.CloseAll()
@@ -49,12 +49,12 @@ Public Class CustomerTests
         TestDb.Exec(App.DbName, "INSERT INTO sales_details (invoice_id,prod_id,unit_name,qty,rate,vat_amt,total_amt) VALUES ((SELECT invoice_id FROM sales_header WHERE invoice_no=@p0),(SELECT prod_id FROM products WHERE item_code=@p0),'PCS',1,10,0.5,10.5)", inv)
         Ui.Run(Sub()
                    Dim f As New frmSalesReturn() : f.Show()
-                   AdminTests.Ctl(Of TextBox)(f, "txtInvoiceNo").Text = "scan " & inv.ToLower()
+                   Ctl(Of TextBox)(f, "txtInvoiceNo").Text = "scan " & inv.ToLower()
                    Ui.CallPrivate(f, "LoadInvoice")
                    Ui.Answers.Enqueue(DialogResult.Yes)
                    Ui.CallPrivate(f, "ProcessReturn", f, EventArgs.Empty)
                    Ui.Seen.Clear()
-                   AdminTests.Ctl(Of TextBox)(f, "txtInvoiceNo").Text = "scan " & inv.ToLower()
+                   Ctl(Of TextBox)(f, "txtInvoiceNo").Text = "scan " & inv.ToLower()
                    Ui.CallPrivate(f, "LoadInvoice")
                    Ui.CloseAll()
                End Sub)

@@ -1,22 +1,6 @@
-Imports System.Reflection
 Imports BelbeTor
 
 Public Class ProductTests
-
-    ' Answers Mono's file dialog with a path, through the dialog's own Open/Save button.
-    Friend Shared Sub PickFile(path As String)
-        Dim t = GetType(CommonDialog).GetNestedType("DialogForm", BindingFlags.NonPublic)
-        Ui.Handlers(t) = Sub(f)
-                             Dim owner = t.GetField("owner", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(f)
-                             DirectCast(Ui.GetField(owner, "fileNameComboBox"), ComboBox).Text = path
-                             Ui.CallPrivate(owner, "OnClickOpenSaveButton", Nothing, EventArgs.Empty)
-                         End Sub
-    End Sub
-
-    Friend Shared Function Ctl(Of T As Control)(f As Object, name As String) As T
-        Dim fld = f.GetType().GetField(name, BindingFlags.NonPublic Or BindingFlags.Instance)
-        Return DirectCast(If(fld IsNot Nothing, fld.GetValue(f), Ui.GetField(f, "_" & name)), T)
-    End Function
 
     ' A new product with a pack, saved through frmProductEntry; returns its id.
     Friend Shared Function AddProduct(name As String, barcode As String, unit As String, cost As String, price As String) As Integer

@@ -2,10 +2,6 @@ Imports BelbeTor
 
 Public Class PurchaseTests
 
-    Private Shared Function Ctl(Of T As Control)(f As Object, name As String) As T
-        Return ProductTests.Ctl(Of T)(f, name)
-    End Function
-
     Private Shared Function NewSupplier(name As String) As Integer
         TestDb.Exec(App.DbName, "INSERT INTO suppliers (company_name, balance) VALUES (@p0, 0)", name)
         Return CInt(TestDb.Scalar(App.DbName, "SELECT supp_id FROM suppliers WHERE company_name=@p0", name))
@@ -37,7 +33,7 @@ Public Class PurchaseTests
                    ex.Checked = True : ex.Value = New Date(2030, 3, 31)
                    p.AddItemToGrid(Nothing, Nothing)
                    If bill <> "" Then
-                       ProductTests.PickFile(bill)
+                       PickFile(bill)
                        Ctl(Of Button)(p, "btnAttach").PerformClick()
                    End If
                    Assert.True(p.KeyPreview)

@@ -11,21 +11,21 @@ Public Class VanTests
         Ui.Run(Sub()
                    Dim f As New frmVanManagement() : f.Show()
                    Ui.CallPrivate(f, "btnAdd_Click", f, EventArgs.Empty)
-                   AdminTests.Ctl(Of TextBox)(f, "txtVanName").Text = "Van " & tag
-                   AdminTests.Ctl(Of TextBox)(f, "txtPlateNumber").Text = "DXB-" & tag
+                   Ctl(Of TextBox)(f, "txtVanName").Text = "Van " & tag
+                   Ctl(Of TextBox)(f, "txtPlateNumber").Text = "DXB-" & tag
                    Ui.CallPrivate(f, "btnSave_Click", f, EventArgs.Empty)
-                   Dim g = AdminTests.Ctl(Of DataGridView)(f, "gridVans")
+                   Dim g = Ctl(Of DataGridView)(f, "gridVans")
                    van = String.Join("|", g.Rows(g.Rows.Count - 1).Cells.Cast(Of DataGridViewCell)().Skip(1).Take(2).Select(Function(c) CStr(c.Value)))
                    Dim t As New frmVanTransfer() : t.Show()
-                   Dim cv = AdminTests.Ctl(Of ComboBox)(t, "cmbVan") : cv.SelectedIndex = cv.Items.Count - 1
+                   Dim cv = Ctl(Of ComboBox)(t, "cmbVan") : cv.SelectedIndex = cv.Items.Count - 1
                    Ui.CallPrivate(t, "FetchProductData", "V" & tag, False)
-                   AdminTests.Ctl(Of TextBox)(t, "txtQty").Text = "5"
+                   Ctl(Of TextBox)(t, "txtQty").Text = "5"
                    Ui.CallPrivate(t, "btnAdd_Click", t, EventArgs.Empty)
                    Ui.Answers.Enqueue(DialogResult.Yes)
                    Ui.CallPrivate(t, "btnSave_Click", t, EventArgs.Empty)
                    Assert.Equal(45D, CDec(TestDb.Scalar(App.DbName, "SELECT stock_qty FROM products WHERE item_code=@p0", "V" & tag)))
                    Dim h As New frmVanTransferHistory() : h.Show()
-                   Dim gt = AdminTests.Ctl(Of DataGridView)(h, "gridTransfers") : gt.ClearSelection() : gt.Rows(0).Selected = True
+                   Dim gt = Ctl(Of DataGridView)(h, "gridTransfers") : gt.ClearSelection() : gt.Rows(0).Selected = True
                    Ui.Answers.Enqueue(DialogResult.Yes)
                    Ui.CallPrivate(h, "btnVoid_Click", h, EventArgs.Empty)
                    Ui.CloseAll()
@@ -40,7 +40,7 @@ Public Class VanTests
         Dim clear As Boolean
         Ui.Run(Sub()
                    Dim f As New frmDailyReport() : f.Show()
-                   Dim a = AdminTests.Ctl(Of Button)(f, "btnAction"), r = AdminTests.Ctl(Of Button)(f, "btnReprint")
+                   Dim a = Ctl(Of Button)(f, "btnAction"), r = Ctl(Of Button)(f, "btnReprint")
                    clear = a.Visible AndAlso Not a.Bounds.IntersectsWith(r.Bounds)
                    Ui.CloseAll()
                End Sub)
