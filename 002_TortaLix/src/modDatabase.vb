@@ -203,8 +203,7 @@ Module modDatabase
             Dim pwd As String = My.MySettings.Default.db_pass
             Dim dbname As String = My.MySettings.Default.db_name
 
-            ' A blank password is allowed and simply omits -p below. No -h option is passed, so
-            ' mysqldump connects to its default host whatever db_server holds.
+            ' A blank password is allowed and simply omits -p below.
             If String.IsNullOrEmpty(usr) Or String.IsNullOrEmpty(dbname) Then Return "Error: Database settings missing."
 
             Dim folder As String = "C:\POS_Backups"
@@ -249,9 +248,9 @@ Module modDatabase
                 ' --routines, --triggers and --events include stored programs in the dump.
                 ' --set-gtid-purged=OFF keeps GTID_PURGED statements out, which RestoreDatabase
                 ' also filters.
-                args = $"-u{usr} -P {port} --routines --triggers --events --set-gtid-purged=OFF {dbname}"
+                args = $"-u{usr} -h{My.MySettings.Default.db_server} -P {port} --routines --triggers --events --set-gtid-purged=OFF {dbname}"
             Else
-                args = $"-u{usr} -p{pwd} -P {port} --routines --triggers --events --set-gtid-purged=OFF {dbname}"
+                args = $"-u{usr} -p{pwd} -h{My.MySettings.Default.db_server} -P {port} --routines --triggers --events --set-gtid-purged=OFF {dbname}"
             End If
 
             Dim proc As New System.Diagnostics.Process()
@@ -351,7 +350,7 @@ Module modDatabase
             Dim port As String = If(String.IsNullOrEmpty(My.MySettings.Default.db_port), "3311", My.MySettings.Default.db_port)
             ' Builds the same options as PerformBackup in one expression; an empty password
             ' contributes only an extra space.
-            Dim argString As String = $"-u{usr} {If(String.IsNullOrEmpty(pwd), "", "-p" & pwd)} -P {port} --routines --triggers --events --set-gtid-purged=OFF {dbname}"
+            Dim argString As String = $"-u{usr} {If(String.IsNullOrEmpty(pwd), "", "-p" & pwd)} -h{My.MySettings.Default.db_server} -P {port} --routines --triggers --events --set-gtid-purged=OFF {dbname}"
 
             Dim p As New System.Diagnostics.Process()
             p.StartInfo.FileName = mysqlDumpPath
@@ -510,8 +509,7 @@ Module modDatabase
             Dim connPass As String = If(sPass <> "", sPass, My.MySettings.Default.db_pass)
 
             Dim mysqlCmd As String = ""
-            ' Unlike the backup methods, there is no search-path fallback. If none of the fixed
-            ' paths exists, the user is told and nothing runs.
+            ' As in the backup methods, the bare name is left to the system search path.
             If File.Exists("C:\GarreNorRestaurantPOS\MySQL_Server\bin\mysql.exe") Then
                 mysqlCmd = "C:\GarreNorRestaurantPOS\MySQL_Server\bin\mysql.exe"
             ElseIf File.Exists("C:\TortaLix\MySQL_Server\bin\mysql.exe") Then
@@ -521,14 +519,11 @@ Module modDatabase
             ElseIf File.Exists("C:\Program Files\MySQL\MySQL Server 8.0\bin\mysql.exe") Then
                 mysqlCmd = "C:\Program Files\MySQL\MySQL Server 8.0\bin\mysql.exe"
             Else
-                MsgBox("Error: Could not find 'mysql.exe'.", MsgBoxStyle.Critical)
-                Exit Sub
+                mysqlCmd = "mysql.exe"
             End If
 
             Dim port As String = If(String.IsNullOrEmpty(My.MySettings.Default.db_port), "3311", My.MySettings.Default.db_port)
-            ' -h is passed here, so a restore can target a server other than the default host that
-            ' the backup methods reach.
-            Dim args As String = $"-u{connUser} -p{connPass} -h{connServer} -P {port} {connDB}"
+            Dim args As String = $"-u{connUser} {If(connPass = "", "", "-p" & connPass)} -h{connServer} -P {port} {connDB}"
 
             Dim proc As New System.Diagnostics.Process()
             proc.StartInfo.FileName = mysqlCmd

@@ -68,4 +68,203 @@ Public Class BackOfficeTests
         Assert.Equal(shift, CInt(TestDb.Scalar(App.DbName, "SELECT shift_id FROM expenses WHERE description = @p0", desc)))
         TestDb.Exec(App.DbName, "UPDATE pos_shifts SET status = 'CLOSED' WHERE shift_id = @p0", shift)
     End Sub
+    Private Shared Function Ctl(Of T)(f As Object, name As String) As T
+        Return AdminTests.Ctl(Of T)(f, name)
+    End Function
+
+    Private Shared Sub SelectRow(g As DataGridView, col As String, value As Object)
+        g.ClearSelection()
+        Dim r = g.Rows.Cast(Of DataGridViewRow)().First(Function(x) x.Cells(col).Value.ToString() = value.ToString())
+        r.Selected = True : g.CurrentCell = r.Cells(col)
+    End Sub
+
+    <Fact>
+    Public Sub Purchase_WithBillByF10_ThenVoidFromHistory()
+        App.SignInAdmin()
+        Dim inv = "PB-" & Now.Ticks
+        TestDb.Exec(App.DbName, "INSERT INTO suppliers (company_name, balance) VALUES (@p0, 0)", inv)
+        Dim sid = CInt(TestDb.Scalar(App.DbName, "SELECT supp_id FROM suppliers WHERE company_name = @p0", inv))
+        Dim bill = IO.Path.Combine(TestDb.Folder("in"), "bill.png")
+        IO.File.WriteAllBytes(bill, {137, 80, 78, 71})
+        modSettings.GlobalPurchaseImageFolder = TestDb.Folder("docs")
+        Dim bal = Function() CDec(TestDb.Scalar(App.DbName, "SELECT balance FROM suppliers WHERE supp_id = @p0", sid))
+        Ui.Run(Sub()
+                   Dim p As New frmPurchase() : p.Show()
+                   Ui.SetField(p, "SelectedSupplierID", sid)
+                   Ctl(Of TextBox)(p, "txtInvoiceNo").Text = inv : Ctl(Of ComboBox)(p, "cmbPaymentType").Text = "CREDIT"
+                   AdminTests.PickFile(bill)
+                   Ui.CallPrivate(p, "AttachFile", p, EventArgs.Empty)
+                   Ctl(Of TextBox)(p, "txtTaxableAmount").Text = "100" : Ctl(Of TextBox)(p, "txtVATAmount").Text = "5" : Ctl(Of TextBox)(p, "txtTotalAmount").Text = "105"
+                   Ui.Answers.Enqueue(DialogResult.Yes)
+                   Assert.True(p.KeyPreview)
+                   Ui.CallPrivate(p, "OnKeyDown", New KeyEventArgs(Keys.F10))
+                   Ui.CloseAll()
+               End Sub)
+        Assert.True(IO.File.Exists(CStr(TestDb.Scalar(App.DbName, "SELECT bill_image_path FROM purchase_header WHERE supp_inv_no = @p0", inv))))
+        Assert.Equal(105D, bal())
+        Ui.Run(Sub()
+                   Dim h As New frmPurchaseHistory() : h.Show()
+                   SelectRow(Ctl(Of DataGridView)(h, "gridHistory"), "supp_inv_no", inv)
+                   Ui.Answers.Enqueue(DialogResult.Yes) : Ui.Answers.Enqueue(DialogResult.Yes)
+                   h.DeletePurchase(Nothing, Nothing)
+                   Ui.CloseAll()
+               End Sub)
+        Assert.Contains(Ui.Seen, Function(b) b.Contains("Voided Successfully"))
+        Assert.Equal(0D, bal())
+    End Sub
+
+    <Fact>
+    Public Sub Customers_CsvRoundTripWithDuplicatePrompt_PaymentAndLedger()
+        App.SignInAdmin()
+        Dim name = "Cust " & Now.Ticks
+        Dim csv = IO.Path.Combine(TestDb.Folder("exports"), name & ".csv")
+        Ui.Run(Sub()
+                   Dim f As New frmCustomer() : f.Show()
+                   f.ShowEntry_New()
+                   Ctl(Of TextBox)(f, "txtName").Text = name : Ctl(Of TextBox)(f, "txtAddress").Text = "Villa 3, Jumeirah, Dubai"
+                   Ctl(Of TextBox)(f, "txtOpeningBal").Text = "150"
+                   f.SaveCustomer()
+                   AdminTests.PickFile(csv)
+                   Ui.CallPrivate(f, "ExportToCSV", f, EventArgs.Empty)
+                   TestDb.Exec(App.DbName, "UPDATE customers SET address = 'old' WHERE name = @p0", name)
+                   AdminTests.PickFile(csv)
+                   Ui.Answers.Enqueue(DialogResult.Yes) : Ui.DefaultAnswer = DialogResult.No
+                   Ui.CallPrivate(f, "ImportFromCSV", f, EventArgs.Empty)
+                   Ui.DefaultAnswer = DialogResult.OK
+                   Dim cid = CInt(TestDb.Scalar(App.DbName, "SELECT cust_id FROM customers WHERE name = @p0", name))
+                   Dim p As New frmCustomerPayment() : p.Show()
+                   p.ShowEntry_New() : p.LoadCustomerDetails(cid)
+                   Ctl(Of TextBox)(p, "txtAmount").Text = "100"
+                   Ui.Answers.Enqueue(DialogResult.Yes)
+                   p.SavePayment()
+                   Dim l As New frmCustomerLedger() : l.Show()
+                   Ctl(Of ComboBox)(l, "cmbCustomer").SelectedValue = cid
+                   l.LoadLedger(l, EventArgs.Empty)
+                   Assert.True(Ctl(Of DataGridView)(l, "gridLedger").Rows.Count >= 1)
+                   l.SaveReport(l, EventArgs.Empty)
+                   Ui.CloseAll()
+               End Sub)
+        Assert.Contains(Ui.Seen, Function(b) b.Contains("Export Successful"))
+        Assert.Contains(Ui.Seen, Function(b) b.Contains("Report generated successfully"))
+        Assert.Equal("Villa 3, Jumeirah, Dubai|50.00", TestDb.Scalar(App.DbName, "SELECT CONCAT(address, '|', current_balance) FROM customers WHERE name = @p0", name))
+    End Sub
+
+    <Fact>
+    Public Sub Suppliers_PaymentAndLedger_ShowStatementShareRepair()
+        App.SignInAdmin()
+        Dim name = "Supp " & Now.Ticks
+        Dim sid As Integer
+        Ui.Run(Sub()
+                   Dim s As New frmSupplier() : s.Show()
+                   Ctl(Of TextBox)(s, "txtName").Text = name
+                   Ui.CallPrivate(s, "SaveSupplier")
+                   sid = CInt(TestDb.Scalar(App.DbName, "SELECT supp_id FROM suppliers WHERE company_name = @p0", name))
+                   Dim q As New frmQuickPurchase() : q.Show()
+                   Ui.SetField(q, "SelectedSupplierID", sid)
+                   Ctl(Of TextBox)(q, "txtInvoiceNo").Text = name : Ctl(Of TextBox)(q, "txtAmount").Text = "100"
+                   Ctl(Of ComboBox)(q, "cmbPaymentType").Text = "CREDIT"
+                   Ui.CallPrivate(q, "btnSave_Click", q, EventArgs.Empty)
+                   Dim sp As New frmSupplierPayment() : sp.Show()
+                   sp.ShowEntry_New() : sp.LoadSupplierDetails(sid)
+                   Ctl(Of TextBox)(sp, "txtAmount").Text = "40"
+                   Ui.Answers.Enqueue(DialogResult.Yes)
+                   sp.SavePayment()
+                   Dim sl As New frmSupplierLedger() : sl.Show()
+                   Ctl(Of ComboBox)(sl, "cmbSupplier").SelectedValue = sid
+                   sl.LoadLedger(Nothing, Nothing)
+                   sl.SaveReport(Nothing, Nothing)
+                   Ui.CallPrivate(sl, "ShareLedger", sl, EventArgs.Empty)
+                   Ui.Answers.Enqueue(DialogResult.Yes)
+                   Ui.CallPrivate(sl, "RepairLedger", sl, EventArgs.Empty)
+                   Ui.CloseAll()
+               End Sub)
+        Assert.Contains(Ui.Seen, Function(b) b.Contains("Report generated"))
+        Assert.Contains(Ui.Seen, Function(b) b.Contains("Repaired Successfully"))
+        Assert.Equal(60D, CDec(TestDb.Scalar(App.DbName, "SELECT balance FROM suppliers WHERE supp_id = @p0", sid)))
+    End Sub
+
+    <Fact>
+    Public Sub ProductEntry_VariantsAndKitchen_ListSearchCsvDelete()
+        App.SignInAdmin()
+        Dim name = "Shawarma " & Now.Ticks
+        Dim csv = IO.Path.Combine(TestDb.Folder("csv"), name & ".csv")
+        TestDb.Exec(App.DbName, "INSERT INTO kitchen_locations (location_name, is_active) VALUES (@p0, 1)", "Grill " & name)
+        Dim kid = CInt(TestDb.Scalar(App.DbName, "SELECT MAX(kitchen_id) FROM kitchen_locations"))
+        Ui.Run(Sub()
+                   Dim f As New frmProductEntry() : f.Show()
+                   Ctl(Of TextBox)(f, "txtName").Text = name
+                   Ctl(Of ComboBox)(f, "cmbCategory").SelectedIndex = 0 : Ctl(Of ComboBox)(f, "cmbKOT").SelectedValue = kid
+                   Ctl(Of TextBox)(f, "txtPrice").Text = "10" : Ctl(Of TextBox)(f, "txtPriceSmall").Text = "8" : Ctl(Of TextBox)(f, "txtPriceLarge").Text = "14"
+                   Ui.CallPrivate(f, "btnSave_Click", f, EventArgs.Empty)
+                   Dim l As New frmProductList() : l.Show()
+                   Dim search = Ctl(Of TextBox)(l, "txtSearch")
+                   search.Text = name : l.LoadData()
+                   Dim g = Ctl(Of DataGridView)(l, "gridProducts")
+                   Assert.Equal(1, g.Rows.Count)
+                   AdminTests.PickFile(csv)
+                   Ui.CallPrivate(l, "ExportToCSV", l, EventArgs.Empty)
+                   SelectRow(g, "item_name", name)
+                   Ui.Answers.Enqueue(DialogResult.Yes)
+                   Ui.CallPrivate(l, "DeleteProduct", l, EventArgs.Empty)
+                   Ui.CloseAll()
+               End Sub)
+        Assert.Equal(kid, CInt(TestDb.Scalar(App.DbName, "SELECT kitchen_id FROM products WHERE item_name = @p0", name)))
+        Assert.Equal(2L, CLng(TestDb.Scalar(App.DbName, "SELECT COUNT(*) FROM product_variants v JOIN products p ON p.prod_id = v.prod_id WHERE p.item_name = @p0", name)))
+        Assert.Contains(IO.File.ReadAllLines(csv), Function(x) x.Contains(name))
+        Assert.Equal(0, CInt(TestDb.Scalar(App.DbName, "SELECT is_active FROM products WHERE item_name = @p0", name)))
+    End Sub
+
+    <Fact>
+    Public Sub Expense_NewCategory_ThenSaved()
+        App.SignInAdmin()
+        Dim cat = "Cat" & (Now.Ticks Mod 100000000)
+        Dim desc = "Exp " & Now.Ticks
+        Ui.Run(Sub()
+                   Dim f As New frmExpenseEntry() : f.Show()
+                   Ui.Handlers(GetType(Form)) = Sub(d)
+                                                    Ui.AllControls(d).OfType(Of TextBox)().First().Text = cat
+                                                    d.DialogResult = DialogResult.OK
+                                                End Sub
+                   Ui.CallPrivate(f, "btnNewCat_Click", f, EventArgs.Empty)
+                   Ui.Handlers.Remove(GetType(Form))
+                   Ctl(Of ComboBox)(f, "cmbCategory").Text = cat
+                   Ctl(Of TextBox)(f, "txtAmount").Text = "12.5"
+                   Ctl(Of ComboBox)(f, "cmbPayMode").SelectedIndex = 0
+                   Ctl(Of TextBox)(f, "txtDescription").Text = desc
+                   Ui.CallPrivate(f, "SaveExpense", f, EventArgs.Empty)
+                   Ui.CloseAll()
+               End Sub)
+        Assert.Equal(cat, TestDb.Scalar(App.DbName, "SELECT c.cat_name FROM expenses e JOIN expense_categories c ON c.cat_id = e.cat_id WHERE e.description = @p0", desc))
+    End Sub
+
+    <Fact>
+    Public Sub ScalePrices_PushToAListener()
+        App.SignInAdmin()
+        Dim code = "99" & (Now.Ticks Mod 100000).ToString("00000")
+        TestDb.Exec(App.DbName, "INSERT INTO products (item_code, barcode, item_name, sale_price, is_active) VALUES (@p0, @p1, @p2, 24.5, 1)", "SC" & Now.Ticks, code, "Scale " & code)
+        Dim listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        listener.Start()
+        Dim port = DirectCast(listener.LocalEndpoint, Net.IPEndPoint).Port
+        Dim received = Task.Run(Function()
+                                    Using c = listener.AcceptTcpClient(), r As New IO.StreamReader(c.GetStream())
+                                        Return r.ReadToEnd()
+                                    End Using
+                                End Function)
+        Ui.Run(Sub()
+                   Dim sc As New frmScalePrices() : sc.Show()
+                   Ctl(Of DataGridView)(sc, "gridScale").Rows.Cast(Of DataGridViewRow)().Last(Function(r) r.Cells("Barcode").Value.ToString() = code).Cells("colSelect").Value = True
+                   Ui.Handlers(GetType(Form)) = Sub(d)
+                                                    If d.Text <> "Scale Network Settings" Then Ui.Seen.Add(Ui.BoxText(d)) : d.DialogResult = DialogResult.OK : Return
+                                                    Dim boxes = Ui.AllControls(d).OfType(Of TextBox)().ToList()
+                                                    boxes(0).Text = "127.0.0.1" : boxes(1).Text = port.ToString()
+                                                    d.BeginInvoke(New Action(Sub() Ui.Find(Of Button)(d, "PUSH").PerformClick()))
+                                                End Sub
+                   Ui.CallPrivate(sc, "PushToScale_Click", sc, EventArgs.Empty)
+                   Ui.CloseAll()
+               End Sub)
+        Assert.True(received.Wait(10000))
+        listener.Stop()
+        Assert.Contains(code.Substring(2), received.Result)
+        Assert.Contains(Ui.Seen, Function(b) b.Contains("Successfully pushed"))
+    End Sub
 End Class

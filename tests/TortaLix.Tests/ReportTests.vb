@@ -54,4 +54,46 @@ Public Class ReportTests
                End Sub)
         Assert.Equal(5D, rowVat)
     End Sub
+    <Fact>
+    Public Sub Reports_PnLCreditCollectionF4_SalesHistoryPrint_ZReportLandsAsPdf()
+        App.SignInAdmin()
+        Dim inv = "RP-" & (Now.Ticks Mod 100000000)
+        TestDb.Exec(App.DbName, "INSERT INTO customers (name, current_balance) VALUES (@p0, 20)", inv)
+        Dim cid = CInt(TestDb.Scalar(App.DbName, "SELECT MAX(cust_id) FROM customers"))
+        AddBill(inv, 100D, 30D, 50D, 20D)
+        TestDb.Exec(App.DbName, "INSERT INTO products (item_name, sale_price) VALUES ('Report item', 5)")
+        TestDb.Exec(App.DbName, "UPDATE sales_header SET cust_id = @p0 WHERE invoice_no = @p1", cid, inv)
+        Dim pdfDir = IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.UserProfile), "PDF")
+        Dim pdfs = If(IO.Directory.Exists(pdfDir), IO.Directory.GetFiles(pdfDir).Length, 0)
+        Ui.Run(Sub()
+                   Dim pl As New frmPnLReport() : pl.Show()
+                   Ui.CallPrivate(pl, "btnGenerate_Click", pl, EventArgs.Empty)
+                   Assert.True(AdminTests.Ctl(Of DataGridView)(pl, "gridPnL").Rows.Count > 0)
+                   Dim cr As New frmCreditReport() : cr.Show()
+                   cr.LoadData(inv)
+                   Assert.Equal(1, AdminTests.Ctl(Of DataGridView)(cr, "gridCredit").Rows.Count)
+                   Dim co As New frmCollectionReport() : co.Show()
+                   co.LoadReport()
+                   Dim d As New frmMainDashboard() : d.Show()
+                   Ui.CallPrivate(d, "frmMainDashboard_KeyDown", d, New KeyEventArgs(Keys.F4))
+                   Assert.NotNull(Application.OpenForms.OfType(Of frmDailyReport)().FirstOrDefault())
+                   Ui.SetField(d, "IsLoggingOut", True)
+                   Dim h As New frmPOSSalesHistory() : h.Show()
+                   AdminTests.Ctl(Of TextBox)(h, "txtSearch").Text = inv
+                   Ui.CallPrivate(h, "LoadData", Nothing, Nothing)
+                   Dim g = AdminTests.Ctl(Of DataGridView)(h, "gridHistory")
+                   g.CurrentCell = g.Rows(0).Cells("Invoice No")
+                   Ui.CallPrivate(h, "PrintA4Receipt", h, EventArgs.Empty)
+                   Dim z As New frmDailySummary() : z.Show()
+                   z.LoadData(Nothing, Nothing)
+                   z.PrintZReportHandler(Nothing, Nothing)
+                   Ui.CloseAll()
+               End Sub)
+        Assert.Contains(Ui.Seen, Function(b) b.Contains("Bill sent to POS-80"))
+        Dim waited = 0
+        While (Not IO.Directory.Exists(pdfDir) OrElse IO.Directory.GetFiles(pdfDir).Length < pdfs + 2) AndAlso waited < 20
+            Threading.Thread.Sleep(500) : waited += 1
+        End While
+        Assert.True(IO.Directory.GetFiles(pdfDir).Length >= pdfs + 2, "receipt and Z report as PDFs")
+    End Sub
 End Class
