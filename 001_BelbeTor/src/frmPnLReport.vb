@@ -303,6 +303,7 @@ Public Class frmPnLReport
     End Sub
 
     Private Sub pd_PrintPage(sender As Object, e As PrintPageEventArgs) Handles pd.PrintPage
+        FixPrinterUnits(sender, e.Graphics)
         Dim gX As Integer = 50
         Dim gY As Integer = 50
         ' The printable width is the page width less a 50-unit margin on each side. On a page 850

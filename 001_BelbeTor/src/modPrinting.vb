@@ -193,6 +193,7 @@ Module modPrinting
     '  THERMAL RECEIPT (With Mode of Payment)
     ' ***************************************************************
     Private Sub PrintPage_Thermal(ByVal sender As Object, ByVal e As PrintPageEventArgs)
+        FixPrinterUnits(sender, e.Graphics)
         ' Draws one page of the 80 mm receipt on a layout 280 units wide. On the first page, when
         ' m_ThermalItemIndex is 0, it draws the header, customer box and column headings. On every
         ' page it draws items from the index onward until the y position passes the cut-off. Only
@@ -719,6 +720,7 @@ Module modPrinting
     ''' makes its bitmap taller for lists over 30 rows.
     ''' </summary>
     Private Sub PrintPage_A4(ByVal sender As Object, ByVal e As PrintPageEventArgs)
+        FixPrinterUnits(sender, e.Graphics)
         ' Variables visible in the summary row writer (Closure)
         Dim g As Graphics
         ' valColor is assigned only at the title and must be set before the table header fill and
@@ -995,6 +997,7 @@ Module modPrinting
     ' Description: Standard continuous stationery printing
     ' ---------------------------------------------------------
     Private Sub PrintPage_DotMatrix(ByVal sender As Object, ByVal e As PrintPageEventArgs)
+        FixPrinterUnits(sender, e.Graphics)
         ' Draws a one-page invoice in Courier New, whose fixed-width characters let PadLeft align
         ' numbers in columns. Company details run down the left from y 40, while the title,
         ' invoice number and date sit at fixed positions on the right. Items take one 25-unit line
@@ -1277,6 +1280,7 @@ Module modPrinting
     ''' UI drawing routine for Daily Closing Report
     ''' </summary>
     Private Sub PrintPage_DailyReport_Thermal(ByVal sender As Object, ByVal e As PrintPageEventArgs)
+        FixPrinterUnits(sender, e.Graphics)
         ' Draws one page of the daily closing report. The first page, when m_DailyExpIndex is 0,
         ' carries the title, the date and the sales, purchase and cash-movement blocks. Expense
         ' rows follow from the index until y passes 750, and the net cash footer is drawn only
@@ -1824,6 +1828,7 @@ Module modPrinting
     ''' <param name="sender">The print document.</param>
     ''' <param name="e">Print page event arguments.</param>
     Private Sub PrintPage_ProductBarcode(ByVal sender As Object, ByVal e As PrintPageEventArgs)
+        FixPrinterUnits(sender, e.Graphics)
         ' Draws one label in two passes. First it adds up the heights of every line it will draw.
         ' It then starts at the y that centres that total in the 137-unit label height and draws
         ' the lines in the same order.
@@ -2156,6 +2161,7 @@ Module modPrinting
     ''' customer's balance each time it runs, so printing and sharing each make their own query.
     ''' </summary>
     Private Sub PrintPage_Payment_Thermal(ByVal sender As Object, ByVal e As PrintPageEventArgs)
+        FixPrinterUnits(sender, e.Graphics)
         Dim g As Graphics = e.Graphics
 
         Dim fonts As New Font("Arial", 11, FontStyle.Bold)
@@ -2329,6 +2335,7 @@ Module modPrinting
     ''' then the index is cleared for the next job.
     ''' </summary>
     Private Sub PrintPage_PaymentHistory_Thermal(ByVal sender As Object, ByVal e As PrintPageEventArgs)
+        FixPrinterUnits(sender, e.Graphics)
         Dim g As Graphics = e.Graphics
 
         ' Fonts, sizes & positions
@@ -2530,6 +2537,7 @@ Module modPrinting
     ''' or index, so it always ends after this page.
     ''' </summary>
     Private Sub PrintPage_ZReport_Thermal(ByVal sender As Object, ByVal e As PrintPageEventArgs)
+        FixPrinterUnits(sender, e.Graphics)
         Dim g = e.Graphics
 
         ' --- THERMAL FONT SET ---

@@ -465,6 +465,7 @@ Public Class frmShiftClose
     ''' up.
     ''' </summary>
     Private Sub PrintPageHandler(sender As Object, e As PrintPageEventArgs)
+        FixPrinterUnits(sender, e.Graphics)
         Dim g As Graphics = e.Graphics
         Dim fontTitle As New Font("Courier New", 12, FontStyle.Bold)
         Dim fontNormal As New Font("Courier New", 10, FontStyle.Regular)

@@ -135,6 +135,7 @@ Module modPrinting
     ''' by a PrintDocument and not called with Nothing.
     ''' </summary>
     Private Sub PrintPage_Test(sender As Object, e As PrintPageEventArgs)
+        FixPrinterUnits(sender, e.Graphics)
         Dim g As Graphics = e.Graphics
         ' Turns off anti-aliasing so glyph edges are drawn as pure black pixels instead of grey
         ' shades.
@@ -571,6 +572,7 @@ Module modPrinting
     ''' with their quantities, variants, Arabic names and notes.
     ''' </summary>
     Private Sub PrintPage_KOT_Thermal(sender As Object, e As PrintPageEventArgs)
+        FixPrinterUnits(sender, e.Graphics)
         Dim g As Graphics = e.Graphics
         g.TextRenderingHint = System.Drawing.Text.TextRenderingHint.SingleBitPerPixelGridFit
 
@@ -949,6 +951,7 @@ Module modPrinting
     ''' last item, after which the index returns to 0.
     ''' </summary>
     Private Sub PrintPage_Thermal(sender As Object, e As PrintPageEventArgs)
+        FixPrinterUnits(sender, e.Graphics)
         Dim g As Graphics = e.Graphics
         g.TextRenderingHint = System.Drawing.Text.TextRenderingHint.SingleBitPerPixelGridFit ' Solid black text for POS
         g.InterpolationMode = System.Drawing.Drawing2D.InterpolationMode.HighQualityBicubic
@@ -1148,8 +1151,7 @@ Module modPrinting
 
             ' 1. Description in English
             Dim sz1 As SizeF = g.MeasureString(pName, pFontSmall, 270)
-            ' NoClip: Mono clips a printer's layout rectangle in the wrong place and drops the line.
-            g.DrawString(pName, pFontSmall, Brushes.Black, New RectangleF(5, y, 270, sz1.Height), New StringFormat(StringFormatFlags.NoClip))
+            g.DrawString(pName, pFontSmall, Brushes.Black, New RectangleF(5, y, 270, sz1.Height))
 
             ' Draw "Hand Drawn" Line Underneath if MARKED
             If row("colMark").ToString() = "YES" Then
@@ -1544,6 +1546,7 @@ Module modPrinting
     End Function
     ' --- A4 Professional Print ---
     Private Sub PrintPage_A4(sender As Object, e As PrintPageEventArgs)
+        FixPrinterUnits(sender, e.Graphics)
         ' Draws the full invoice on one A4 page from the shared Print fields and PrintItems. A
         ' bilingual header and title come first, then the customer and invoice details side by
         ' side. An item table with a purple heading follows, then the totals and balances beside
@@ -1885,6 +1888,7 @@ Module modPrinting
 
     ' --- DOT MATRIX PRINT (Continuous Form) ---
     Private Sub PrintPage_DotMatrix(sender As Object, e As PrintPageEventArgs)
+        FixPrinterUnits(sender, e.Graphics)
         ' Draws a monospaced continuous-form invoice on one page. The company block sits at the
         ' left and the title and invoice details at fixed positions to the right. One 25-unit row
         ' follows per item, then totals, balances and remarks, with the footer pinned at y = 1000.
@@ -2147,6 +2151,7 @@ Module modPrinting
     ''' expense rows.
     ''' </summary>
     Private Sub PrintPage_DailyReport_Thermal(sender As Object, e As PrintPageEventArgs)
+        FixPrinterUnits(sender, e.Graphics)
         Dim g As Graphics = e.Graphics
         Dim pFontTitle As New Font("Arial", 12, FontStyle.Bold)
         Dim pFontBold As New Font("Consolas", 10, FontStyle.Bold) ' Monospace Bold
@@ -2397,6 +2402,7 @@ Module modPrinting
     ''' parts are then drawn top to bottom in the same order and with the same heights.
     ''' </summary>
     Private Sub PrintPage_ProductBarcode(sender As Object, e As PrintPageEventArgs)
+        FixPrinterUnits(sender, e.Graphics)
         Dim g As Graphics = e.Graphics
         g.SmoothingMode = System.Drawing.Drawing2D.SmoothingMode.None
         g.InterpolationMode = System.Drawing.Drawing2D.InterpolationMode.HighQualityBicubic
@@ -2869,6 +2875,7 @@ Module modPrinting
     ''' amount, then the balances before and after the payment, looked up live by customer name.
     ''' </summary>
     Private Sub PrintPage_Payment_Thermal(sender As Object, e As PrintPageEventArgs)
+        FixPrinterUnits(sender, e.Graphics)
         Dim g As Graphics = e.Graphics
         Dim pFontTitle As New Font("Arial", 11, FontStyle.Bold)
         Dim pFontArabic As New Font("Arial", 13, FontStyle.Bold)
@@ -3020,6 +3027,7 @@ Module modPrinting
     ''' passes 750, and the balance and print time follow the last row.
     ''' </summary>
     Private Sub PrintPage_PaymentHistory_Thermal(sender As Object, e As PrintPageEventArgs)
+        FixPrinterUnits(sender, e.Graphics)
         Dim g As Graphics = e.Graphics
         Dim pFontTitle As New Font("Arial", 11, FontStyle.Bold)
         Dim pFontArabic As New Font("Arial", 13, FontStyle.Bold)
@@ -3222,6 +3230,7 @@ Module modPrinting
     ''' come next, then the net cash figure.
     ''' </summary>
     Private Sub PrintPage_ZReport_Thermal(sender As Object, e As PrintPageEventArgs)
+        FixPrinterUnits(sender, e.Graphics)
         Dim g As Graphics = e.Graphics
 
         ' Setup Fonts
@@ -3375,6 +3384,7 @@ Module modPrinting
 
     ' Dedicated KOT Worker
     Private Sub PrintPage_KOT(sender As Object, e As PrintPageEventArgs)
+        FixPrinterUnits(sender, e.Graphics)
         ' Draws one kitchen ticket from the m_KOT fields. The items table must have the item_name,
         ' arabic_name, variant_name, qty and remarks columns selected by PrintKOT's item query.
         Dim g As Graphics = e.Graphics
@@ -3459,7 +3469,7 @@ Module modPrinting
             ' Wrapped item text advances y by its measured height, so long lines do not overlap
             ' the Arabic name below.
             Dim mSize As SizeF = g.MeasureString(lineTxt, fMed, itemW)
-            g.DrawString(lineTxt, fMed, Brushes.Black, New RectangleF(5, y, itemW, mSize.Height), New StringFormat(StringFormatFlags.NoClip)) ' as the receipt's lines
+            g.DrawString(lineTxt, fMed, Brushes.Black, New RectangleF(5, y, itemW, mSize.Height))
             y += CInt(mSize.Height) + 2
 
             ' Arabic Name (Below Item)
