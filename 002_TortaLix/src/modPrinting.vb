@@ -2785,10 +2785,10 @@ Module modPrinting
             Try
                 Dim pDoc As New PrintDocument()
                 If UserPrinter <> "" Then pDoc.PrinterSettings.PrinterName = UserPrinter
-                ' Measuring with the printer's own graphics gives heights at the printer's
-                ' resolution. The paper is then 280 by the height + 50 in hundredths of an inch,
-                ' so an estimate of 420 gives a 2.8 by 4.7 inch page.
-                Using g As Graphics = pDoc.PrinterSettings.CreateMeasurementGraphics()
+                ' Measured with a screen Graphics, as the share branch below does. The paper is then
+                ' 280 by the height + 50 in hundredths of an inch, so an estimate of 420 gives a 2.8
+                ' by 4.7 inch page.
+                Using g As Graphics = Graphics.FromHwnd(IntPtr.Zero)
                     Dim totalHeight As Integer = CalculatePaymentSlipHeight(g)
                     pDoc.DefaultPageSettings.PaperSize = New PaperSize("Custom", 280, totalHeight + 50)
                 End Using
