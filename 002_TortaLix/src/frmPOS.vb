@@ -2083,10 +2083,10 @@ Public Class frmPOS
                                     ' subfolder whose name has the characters Windows forbids
                                     ' removed, so a customer named A/B is filed under
                                     ' C:\POS_Bills\AB.
-                                    Dim customerDir As String = If(String.IsNullOrEmpty(My.Settings.BillSaveFolder), "C:\POS_Bills", My.Settings.BillSaveFolder).TrimEnd("\"c) & "\" & safeFolder
+                                    Dim customerDir As String = If(String.IsNullOrEmpty(My.Settings.BillSaveFolder), "C:\POS_Bills", My.Settings.BillSaveFolder).TrimEnd("\"c) & IO.Path.DirectorySeparatorChar & safeFolder
                                     If Not System.IO.Directory.Exists(customerDir) Then System.IO.Directory.CreateDirectory(customerDir)
 
-                                    filePath = customerDir & "\" & inv.Replace(":", "-") & ".png"
+                                    filePath = customerDir & IO.Path.DirectorySeparatorChar & inv.Replace(":", "-") & ".png"
                                 End If
 
                                 SaveReceiptAsPNG(filePath)
