@@ -387,7 +387,8 @@ Public Class frmCustomerLedger
 
             Dim safeCustName = Regex.Replace(cmbCustomer.Text, "[\\/:*?""<>|]", "").Trim()
             Dim folder = If(String.IsNullOrEmpty(My.Settings.BillSaveFolder), "C:\POS_Bills", My.Settings.BillSaveFolder)
-            Dim dir = $"{folder.TrimEnd("\"c)}\{safeCustName}"
+            ' Path.Combine: the image is written by GDI+, which takes no backslash path under Mono.
+            Dim dir = Path.Combine(folder, safeCustName)
             If Not Directory.Exists(dir) Then Directory.CreateDirectory(dir)
             
             Dim fileName = $"Statement_{DateTime.Now:yyyyMMdd_HHmmss}.png"
