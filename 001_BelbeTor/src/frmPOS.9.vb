@@ -139,10 +139,10 @@ Partial Public Class frmPOS
             If My.Settings.SaveBillsLocally Then
                 ' Clean invalid characters from customer name
                 Dim safeCustName As String = System.Text.RegularExpressions.Regex.Replace(cmbCustomer.Text, "[\\/:*?""<>|]", "").Trim()
-                billsDir = If(String.IsNullOrEmpty(My.Settings.BillSaveFolder), "C:\POS_Bills", My.Settings.BillSaveFolder).TrimEnd("\"c) & "\" & safeCustName
+                billsDir = If(String.IsNullOrEmpty(My.Settings.BillSaveFolder), "C:\POS_Bills", My.Settings.BillSaveFolder).TrimEnd("\"c) & IO.Path.DirectorySeparatorChar & safeCustName
 
                 If Not IO.Directory.Exists(billsDir) Then IO.Directory.CreateDirectory(billsDir)
-                targetImagePath = billsDir & "\" & invNo.Replace(":", "-") & ".png"
+                targetImagePath = billsDir & IO.Path.DirectorySeparatorChar & invNo.Replace(":", "-") & ".png"
             End If
 
             ' This is called even when local saving is off and the path is empty.

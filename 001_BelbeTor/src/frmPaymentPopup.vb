@@ -78,6 +78,8 @@ Public Class frmPaymentPopup
     Private Sub SetupLayout()
         Dim pnlMain As New Panel With {.Dock = DockStyle.Fill, .Padding = New Padding(20)}
         Me.Controls.Add(pnlMain)
+        ' Brought to front so it docks after the top header panel and fills only the area below it.
+        pnlMain.BringToFront()
 
         ' Running vertical cursor: total label at 50, input panel and keypad at 120, change row at
         ' 250, buttons at 370.
