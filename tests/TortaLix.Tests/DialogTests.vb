@@ -6,7 +6,7 @@ Public Class DialogTests
     <Fact>
     Public Sub Dialogs_ListCallersSelection_AndReturnChoice()
         App.SignInAdmin()
-        Dim tag = (Now.Ticks Mod 100000000).ToString()
+        Dim tag = (Now.Ticks Mod 100000000).ToString("00000000")
         TestDb.Exec(App.DbName, "INSERT INTO customers (name) VALUES (@p0)", "Dlg " & tag)
         Dim cid = CInt(TestDb.Scalar(App.DbName, "SELECT MAX(cust_id) FROM customers"))
         TestDb.Exec(App.DbName, "INSERT INTO units (unit_name) VALUES (@p0)", "U" & tag.Substring(tag.Length - 8))
