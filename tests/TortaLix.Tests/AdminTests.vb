@@ -23,6 +23,7 @@ Public Class AdminTests
                    Ui.SetField(d, "IsLoggingOut", True)
                    Ui.CloseAll()
                End Sub)
+        IO.File.Delete(trial) ' a new trial for the tests after, which bill past 10 a day
         Assert.Equal($"License: Expired ({Math.Max(0, 10 - bills)} Bills Left)", status)
         Assert.Equal(bizBills, billsShown)
     End Sub

@@ -13,6 +13,9 @@ Public Module App
         s.BackupFolder = TestDb.Folder("backups") : s.BillSaveFolder = TestDb.Folder("bills") : s.DefaultPrinter = "POS-80"
         If built Then Return
         Ui.Run(Sub() modDatabaseBuilder.CreateTables(TestDb.ConnString(DbName)))
+        ' A shop with a product: the dashboard that SignInAdmin opens skips the first-time wizard, whose
+        ' settings, product and POS dialogs would otherwise run inside whichever test signs in first.
+        TestDb.Exec(DbName, "INSERT INTO products (item_name, sale_price) VALUES ('Kit item', 5)")
         built = True
     End Sub
 

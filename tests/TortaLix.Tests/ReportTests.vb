@@ -63,8 +63,7 @@ Public Class ReportTests
         AddBill(inv, 100D, 30D, 50D, 20D)
         TestDb.Exec(App.DbName, "INSERT INTO products (item_name, sale_price) VALUES ('Report item', 5)")
         TestDb.Exec(App.DbName, "UPDATE sales_header SET cust_id = @p0 WHERE invoice_no = @p1", cid, inv)
-        Dim pdfDir = IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.UserProfile), "PDF")
-        Dim pdfs = If(IO.Directory.Exists(pdfDir), IO.Directory.GetFiles(pdfDir).Length, 0)
+        Dim pdfs = TestDb.Pdfs()
         Ui.Run(Sub()
                    Dim pl As New frmPnLReport() : pl.Show()
                    Ui.CallPrivate(pl, "btnGenerate_Click", pl, EventArgs.Empty)
@@ -90,10 +89,6 @@ Public Class ReportTests
                    Ui.CloseAll()
                End Sub)
         Assert.Contains(Ui.Seen, Function(b) b.Contains("Bill sent to POS-80"))
-        Dim waited = 0
-        While (Not IO.Directory.Exists(pdfDir) OrElse IO.Directory.GetFiles(pdfDir).Length < pdfs + 2) AndAlso waited < 20
-            Threading.Thread.Sleep(500) : waited += 1
-        End While
-        Assert.True(IO.Directory.GetFiles(pdfDir).Length >= pdfs + 2, "receipt and Z report as PDFs")
+        Assert.True(TestDb.Pdfs(pdfs + 1) >= pdfs + 2, "receipt and Z report as PDFs")
     End Sub
 End Class
