@@ -22,6 +22,11 @@ Public Module App
     ' The session as TortaLix's frmLogin sign-in sets it for the default admin.
     Public Sub SignInAdmin()
         Init()
+        ' The POS numbers a bill by the second (INV-yyMMddHHmmss): a test starts once the second of an
+        ' earlier test's bill has passed, or its own bill would be refused as a duplicate.
+        Do While CInt(TestDb.Scalar(DbName, "SELECT COUNT(*) FROM sales_header WHERE invoice_no = @p0", "INV-" & Now.ToString("yyMMddHHmmss"))) > 0
+            Threading.Thread.Sleep(100)
+        Loop
         Ui.Run(Sub()
                    Dim login As New frmLogin()
                    Ui.CallPrivate(login, "SetupLayout")
