@@ -53,6 +53,7 @@ Public Module Ui
                                             action()
                                         Catch ex As Exception
                                             failure = ex
+                                            Try : CloseAll() : Catch : End Try ' a failed test leaves no forms, answers or handlers to the next
                                         Finally
                                             done.Set()
                                         End Try
