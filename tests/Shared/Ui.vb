@@ -61,7 +61,7 @@ Public Module Ui
         If Not done.WaitOne(timeoutSeconds * 1000) Then
             Dim open = String.Join(" / ", Application.OpenForms.Cast(Of Form)().Select(Function(f) f.GetType().Name & ":" & f.Text & If(f.Modal, "(modal)", "")))
             uiThread = Nothing ' left stuck; the next test gets a UI thread of its own
-            handled.Clear()
+            handled.Clear() : Answers.Clear() : Handlers.Clear() : DefaultAnswer = DialogResult.OK
             stale.UnionWith(Application.OpenForms.Cast(Of Form)())
             Throw New TimeoutException("UI action did not finish; boxes: " & String.Join(" / ", Seen) & "; open: " & open)
         End If
