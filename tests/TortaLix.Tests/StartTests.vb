@@ -16,8 +16,8 @@ Public Class StartTests
             ' The builder seeds company_info last and then shows its message box (answered by Ui).
             Dim deadline = DateTime.Now.AddSeconds(90)
             Do Until CInt(TestDb.Scalar("information_schema", "SELECT COUNT(*) FROM tables WHERE table_schema=@p0 AND table_name='company_info'", name)) = 1 AndAlso
-                     CInt(TestDb.Scalar(name, "SELECT COUNT(*) FROM company_info")) > 0 AndAlso Ui.Seen.Any(Function(b) b.Contains("Database Structure Created"))
-                Assert.True(DateTime.Now < deadline, "CreateTables did not finish; boxes: " & String.Join(" / ", Ui.Seen))
+                     CInt(TestDb.Scalar(name, "SELECT COUNT(*) FROM company_info")) > 0 AndAlso Ui.Seen.ToArray().Any(Function(b) b.Contains("Database Structure Created"))
+                Assert.True(DateTime.Now < deadline, "CreateTables did not finish; boxes: " & String.Join(" / ", Ui.Seen.ToArray()))
                 Threading.Thread.Sleep(200)
             Loop
             Assert.True(CInt(TestDb.Scalar("information_schema", "SELECT COUNT(*) FROM tables WHERE table_schema=@p0", name)) > 20)
