@@ -23,7 +23,7 @@ lpstat -p POS-80 >/dev/null 2>&1 || { lpadmin -p POS-80 -E -v cups-pdf:/ -P /usr
 passed=0; failed=0; status=0
 for proj in "$root"/tests/*.Tests/*.vbproj; do
   log="$work/$(basename "$proj" .vbproj).log"
-  xvfb-run -a -s "-screen 0 1280x800x24" dotnet test "$proj" -c Release ${TEST_FILTER:+--filter "$TEST_FILTER"} >"$log" 2>&1 || status=1
+  timeout 1200 xvfb-run -a -s "-screen 0 1280x800x24" dotnet test "$proj" -c Release ${TEST_FILTER:+--filter "$TEST_FILTER"} >"$log" 2>&1 || status=1
   grep -E "error|Passed!|Failed!|\[FAIL\]|Failed |Assert|Exception" "$log" | grep -v "^\s*at " | head -60
   grep -q "No test matches the given testcase filter" "$log" && continue
   line=$(grep -E "(Passed|Failed)!" "$log" | tail -1)
