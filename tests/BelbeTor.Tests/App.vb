@@ -29,19 +29,4 @@ Public Module App
                End Sub)
     End Sub
 
-    ' Answers Mono's file dialog with a path, through the dialog's own Open/Save button.
-    Public Sub PickFile(path As String)
-        Dim t = GetType(CommonDialog).GetNestedType("DialogForm", Reflection.BindingFlags.NonPublic)
-        Ui.Handlers(t) = Sub(f)
-                             Dim owner = t.GetField("owner", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(f)
-                             DirectCast(Ui.GetField(owner, "fileNameComboBox"), ComboBox).Text = path
-                             Ui.CallPrivate(owner, "OnClickOpenSaveButton", Nothing, EventArgs.Empty)
-                         End Sub
-    End Sub
-
-    ' A control of a form by its field name (a WithEvents field is stored as _name).
-    Public Function Ctl(Of T As Control)(f As Object, name As String) As T
-        Dim fld = f.GetType().GetField(name, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
-        Return DirectCast(If(fld IsNot Nothing, fld.GetValue(f), Ui.GetField(f, "_" & name)), T)
-    End Function
 End Module

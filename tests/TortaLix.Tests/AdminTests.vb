@@ -40,21 +40,6 @@ Public Class AdminTests
         Assert.Equal(0L, CLng(TestDb.Scalar(App.DbName, "SELECT COUNT(*) FROM sales_header")))
         Assert.Equal("admin", TestDb.Scalar(App.DbName, "SELECT username FROM users WHERE user_id = 1"))
     End Sub
-    Public Shared Function Ctl(Of T)(f As Object, name As String) As T
-        Dim fld = f.GetType().GetField(name, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
-        Return DirectCast(If(fld IsNot Nothing, fld.GetValue(f), Ui.GetField(f, "_" & name)), Object)
-    End Function
-
-    ' Mono's file dialog answered with a path through its own Open/Save button.
-    Public Shared Sub PickFile(path As String)
-        Dim t = GetType(CommonDialog).GetNestedType("DialogForm", Reflection.BindingFlags.NonPublic)
-        Ui.Handlers(t) = Sub(f)
-                             Dim owner = t.GetField("owner", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(f)
-                             DirectCast(Ui.GetField(owner, "fileNameComboBox"), ComboBox).Text = path
-                             Ui.CallPrivate(owner, "OnClickOpenSaveButton", Nothing, EventArgs.Empty)
-                         End Sub
-    End Sub
-
     ' A local SMTP server taking `count` messages; the task gives what it was sent.
     Public Shared Function Smtp(count As Integer, ByRef port As Integer) As Task(Of String)
         Dim l As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)

@@ -68,9 +68,6 @@ Public Class BackOfficeTests
         Assert.Equal(shift, CInt(TestDb.Scalar(App.DbName, "SELECT shift_id FROM expenses WHERE description = @p0", desc)))
         TestDb.Exec(App.DbName, "UPDATE pos_shifts SET status = 'CLOSED' WHERE shift_id = @p0", shift)
     End Sub
-    Private Shared Function Ctl(Of T)(f As Object, name As String) As T
-        Return AdminTests.Ctl(Of T)(f, name)
-    End Function
 
     Private Shared Sub SelectRow(g As DataGridView, col As String, value As Object)
         g.ClearSelection()
@@ -92,7 +89,7 @@ Public Class BackOfficeTests
                    Dim p As New frmPurchase() : p.Show()
                    Ui.SetField(p, "SelectedSupplierID", sid)
                    Ctl(Of TextBox)(p, "txtInvoiceNo").Text = inv : Ctl(Of ComboBox)(p, "cmbPaymentType").Text = "CREDIT"
-                   AdminTests.PickFile(bill)
+                   Ui.PickFile(bill)
                    Ui.CallPrivate(p, "AttachFile", p, EventArgs.Empty)
                    Ctl(Of TextBox)(p, "txtTaxableAmount").Text = "100" : Ctl(Of TextBox)(p, "txtVATAmount").Text = "5" : Ctl(Of TextBox)(p, "txtTotalAmount").Text = "105"
                    Ui.Answers.Enqueue(DialogResult.Yes)
@@ -124,10 +121,10 @@ Public Class BackOfficeTests
                    Ctl(Of TextBox)(f, "txtName").Text = name : Ctl(Of TextBox)(f, "txtAddress").Text = "Villa 3, Jumeirah, Dubai"
                    Ctl(Of TextBox)(f, "txtOpeningBal").Text = "150"
                    f.SaveCustomer()
-                   AdminTests.PickFile(csv)
+                   Ui.PickFile(csv)
                    Ui.CallPrivate(f, "ExportToCSV", f, EventArgs.Empty)
                    TestDb.Exec(App.DbName, "UPDATE customers SET address = 'old' WHERE name = @p0", name)
-                   AdminTests.PickFile(csv)
+                   Ui.PickFile(csv)
                    Ui.Answers.Enqueue(DialogResult.Yes) : Ui.DefaultAnswer = DialogResult.No
                    Ui.CallPrivate(f, "ImportFromCSV", f, EventArgs.Empty)
                    Ui.DefaultAnswer = DialogResult.OK
@@ -201,7 +198,7 @@ Public Class BackOfficeTests
                    search.Text = name : l.LoadData()
                    Dim g = Ctl(Of DataGridView)(l, "gridProducts")
                    Assert.Equal(1, g.Rows.Count)
-                   AdminTests.PickFile(csv)
+                   Ui.PickFile(csv)
                    Ui.CallPrivate(l, "ExportToCSV", l, EventArgs.Empty)
                    SelectRow(g, "item_name", name)
                    Ui.Answers.Enqueue(DialogResult.Yes)
