@@ -9,7 +9,8 @@ if [ ! -d "$dir/data/mysql" ]; then
   fresh=1
 fi
 mariadbd --no-defaults --user=root --datadir="$dir/data" --socket="$dir/s.sock" --pid-file="$dir/m.pid" \
-  --bind-address=127.0.0.1 --port="$port" --skip-name-resolve --log-error="$dir/err.log" >/dev/null 2>&1 &
+  --bind-address=127.0.0.1 --port="$port" --skip-name-resolve \
+  --character-set-server=utf8mb4 --collation-server=utf8mb4_unicode_ci --log-error="$dir/err.log" >/dev/null 2>&1 &
 for i in $(seq 1 100); do
   mariadb --socket="$dir/s.sock" -uroot ${pass:+-p"$pass"} -e 'SELECT 1' >/dev/null 2>&1 && break
   mariadb --socket="$dir/s.sock" -uroot -e 'SELECT 1' >/dev/null 2>&1 && break
