@@ -1,6 +1,6 @@
 #!/usr/bin/env bash
 # The project's test command: builds both programs and their tests, starts a private MariaDB, a
-# CUPS queue (cups-pdf) and Xvfb, runs every test and ends with the line "N passed, N failed".
+# CUPS queue (cups-pdf), an SMTP server and Xvfb, runs every test and ends with the line "N passed, N failed".
 set -u
 root=$(cd "$(dirname "$0")/.." && pwd)
 work=$(mktemp -d /tmp/pos-tests.XXXXXX)
@@ -19,6 +19,15 @@ if ! lpstat -r 2>/dev/null | grep -q "is running"; then
   for i in $(seq 1 50); do lpstat -r 2>/dev/null | grep -q "is running" && break; sleep 0.2; done
 fi
 lpstat -p POS-80 >/dev/null 2>&1 || { lpadmin -p POS-80 -E -v cups-pdf:/ -P /usr/share/ppd/cups-pdf/CUPS-PDF_opt.ppd && lpadmin -d POS-80; }
+
+# Mail goes to a local SMTP server (Debian's aiosmtpd) that prints every message it receives to TEST_SMTP_LOG.
+smtp=2525
+while (echo > /dev/tcp/127.0.0.1/$smtp) 2>/dev/null; do smtp=$((smtp + 1)); done
+export TEST_SMTP_PORT=$smtp TEST_SMTP_LOG="$work/smtp.log"
+/usr/bin/python3 -u -m aiosmtpd -n -l 127.0.0.1:$smtp >"$TEST_SMTP_LOG" 2>&1 &
+smtp_pid=$!
+for i in $(seq 1 50); do (echo > /dev/tcp/127.0.0.1/$smtp) 2>/dev/null && break; sleep 0.2; done
+trap 'kill $smtp_pid 2>/dev/null; kill $(cat "$work/db/m.pid") 2>/dev/null; while [ -e "$work/db/m.pid" ] && kill -0 $(cat "$work/db/m.pid" 2>/dev/null) 2>/dev/null; do sleep 0.2; done' EXIT
 
 passed=0; failed=0; status=0
 for proj in "$root"/tests/*.Tests/*.vbproj; do

@@ -30,6 +30,25 @@ Public Class AdminTests
     End Sub
 
     <Fact>
+    Public Sub Settings_SmtpTest_AndDailyClosingEmailed()
+        App.SignInAdmin()
+        Ui.Run(Sub()
+                   Dim s As New frmSettings() : s.Show()
+                   Ctl(Of TextBox)(s, "txtSmtpHost").Text = "127.0.0.1" : Ctl(Of TextBox)(s, "txtSmtpPort").Text = TestDb.SmtpPort
+                   Ctl(Of TextBox)(s, "txtSmtpUser").Text = "pos@shop.test" : Ctl(Of TextBox)(s, "txtOwnerEmails").Text = "owner@shop.test"
+                   Ctl(Of CheckBox)(s, "chkSmtpSSL").Checked = False
+                   Ui.CallPrivate(s, "btnTestEmail_Click", s, EventArgs.Empty)
+                   modSettings.OwnerEmails = "owner@shop.test"
+                   Dim d As New frmDailySummary() : d.Show()
+                   Ui.CallPrivate(d, "SendEmailReportHandler", d, EventArgs.Empty)
+                   Ui.CloseAll()
+               End Sub)
+        Assert.Contains(Ui.Seen, Function(b) b.Contains("Test email sent successfully"))
+        Assert.Contains("Subject: Test Email", TestDb.Mail("Subject: Test Email"))
+        Assert.Contains("Z-Report", TestDb.Mail("Z-Report"))
+    End Sub
+
+    <Fact>
     Public Sub StaffGrantedReports_GetsThem_AndAdminSeesTheVanGroup()
         App.SignInAdmin()
         Dim name = "rep" & DateTime.Now.Ticks

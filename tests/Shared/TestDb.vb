@@ -23,6 +23,18 @@ Public Module TestDb
         Return n
     End Function
 
+    ' The SMTP server that tests/run.sh starts: its port, and what it has received (waits up to 10 s for `expect`).
+    Public ReadOnly SmtpPort As String = If(Environment.GetEnvironmentVariable("TEST_SMTP_PORT"), "2525")
+    Public Function Mail(expect As String) As String
+        Dim log = If(Environment.GetEnvironmentVariable("TEST_SMTP_LOG"), ""), text = ""
+        For i = 1 To 100
+            text = If(IO.File.Exists(log), IO.File.ReadAllText(log), "")
+            If text.Contains(expect) Then Exit For
+            Threading.Thread.Sleep(100)
+        Next
+        Return text
+    End Function
+
     Public Function ConnString(dbName As String) As String
         Return $"Server=127.0.0.1;Port={Port};Database={dbName};Uid=root;Pwd=;Charset=utf8;"
     End Function

@@ -40,46 +40,14 @@ Public Class AdminTests
         Assert.Equal(0L, CLng(TestDb.Scalar(App.DbName, "SELECT COUNT(*) FROM sales_header")))
         Assert.Equal("admin", TestDb.Scalar(App.DbName, "SELECT username FROM users WHERE user_id = 1"))
     End Sub
-    ' A local SMTP server taking `count` messages; the task gives what it was sent.
-    Public Shared Function Smtp(count As Integer, ByRef port As Integer) As Task(Of String)
-        Dim l As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-        l.Start()
-        port = DirectCast(l.LocalEndpoint, Net.IPEndPoint).Port
-        Return Task.Run(Function()
-                            Dim all As New Text.StringBuilder()
-                            For i = 1 To count
-                                Using c = l.AcceptTcpClient(), s = c.GetStream(), r As New IO.StreamReader(s), w As New IO.StreamWriter(s) With {.AutoFlush = True, .NewLine = vbCrLf}
-                                    w.WriteLine("220 test")
-                                    Dim inData = False
-                                    Do
-                                        Dim line = r.ReadLine()
-                                        If line Is Nothing Then Exit Do
-                                        If inData Then
-                                            If line = "." Then inData = False : w.WriteLine("250 ok") Else all.AppendLine(line)
-                                        ElseIf line.StartsWith("DATA") Then
-                                            inData = True : w.WriteLine("354 go")
-                                        ElseIf line.StartsWith("QUIT") Then
-                                            w.WriteLine("221 bye") : Exit Do
-                                        Else
-                                            w.WriteLine("250 ok")
-                                        End If
-                                    Loop
-                                End Using
-                            Next
-                            l.Stop()
-                            Return all.ToString()
-                        End Function)
-    End Function
 
     <Fact>
     Public Sub Settings_SmtpTestAndBackupNow_DailySummaryEmailed()
         App.SignInAdmin()
-        Dim port As Integer
-        Dim mail = Smtp(2, port)
         Dim file = IO.Path.Combine(TestDb.Folder("backups"), $"now_{Now.Ticks}.sql")
         Ui.Run(Sub()
                    Dim s As New frmSettings() : s.Show()
-                   Ctl(Of TextBox)(s, "txtSmtpHost").Text = "127.0.0.1" : Ctl(Of TextBox)(s, "txtSmtpPort").Text = port.ToString()
+                   Ctl(Of TextBox)(s, "txtSmtpHost").Text = "127.0.0.1" : Ctl(Of TextBox)(s, "txtSmtpPort").Text = TestDb.SmtpPort
                    Ctl(Of TextBox)(s, "txtSmtpUser").Text = "pos@cafe.test" : Ctl(Of TextBox)(s, "txtOwnerEmails").Text = "owner@cafe.test"
                    Ctl(Of CheckBox)(s, "chkSmtpSSL").Checked = False
                    Ui.CallPrivate(s, "btnTestEmail_Click", s, EventArgs.Empty)
@@ -91,9 +59,8 @@ Public Class AdminTests
                    Ui.CloseAll()
                End Sub)
         Assert.Contains(Ui.Seen, Function(b) b.Contains("emailed successfully"))
-        Assert.True(mail.Wait(10000))
-        Assert.Contains("Subject: Test Email", mail.Result)
-        Assert.Contains("Z-Report", mail.Result)
+        Assert.Contains("Subject: Test Email", TestDb.Mail("Subject: Test Email"))
+        Assert.Contains("Z-Report", TestDb.Mail("Z-Report"))
         Assert.Contains("Host: 127.0.0.1", IO.File.ReadAllText(file))
     End Sub
 
