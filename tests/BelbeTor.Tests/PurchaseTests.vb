@@ -11,6 +11,12 @@ Public Class PurchaseTests
         Return CDec(TestDb.Scalar(App.DbName, "SELECT balance FROM suppliers WHERE supp_id=@p0", sid))
     End Function
 
+    ' F10 pressed on the form: its WM_KEYDOWN reaches the focused control, which lets the form preview it.
+    Private Shared Sub PressF10(f As Form)
+        Dim c = If(f.ActiveControl, f)
+        Ui.CallPrivate(c, "WndProc", Message.Create(c.Handle, &H100, New IntPtr(Keys.F10), IntPtr.Zero))
+    End Sub
+
     ' A stock purchase through frmPurchase: supplier picked in the list, one line, saved with F10.
     Private Shared Sub Buy(sid As Integer, inv As String, pay As String, barcode As String, unit As String, qty As String, Optional bill As String = "")
         Ui.Run(Sub()
@@ -36,13 +42,11 @@ Public Class PurchaseTests
                        PickFile(bill)
                        Ctl(Of Button)(p, "btnAttach").PerformClick()
                    End If
-                   Assert.True(p.KeyPreview)
                    Ui.Answers.Enqueue(DialogResult.Yes)
-                   Dim f10 As New KeyEventArgs(Keys.F10)
-                   Ui.CallPrivate(p, "frmPurchase_KeyDown", p, f10)
-                   Assert.True(f10.Handled)
+                   PressF10(p)
                    Ui.CloseAll()
                End Sub)
+        Assert.Equal(1, CInt(TestDb.Scalar(App.DbName, "SELECT COUNT(*) FROM purchase_header WHERE supp_inv_no=@p0", inv)))
     End Sub
 
     <Fact>
