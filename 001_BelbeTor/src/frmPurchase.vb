@@ -738,7 +738,7 @@ Public Class frmPurchase
                         Dim actualPieces As Decimal = Convert.ToDecimal(row.Cells("qty").Value)
                         Dim unitCost As Decimal = Convert.ToDecimal(row.Cells("cost").Value)
                         ' The multiplier stored with the row decides the conversion, not the
-                        ' current combo; rows reloaded from a saved purchase carry 1.
+                        ' current combo; rows reloaded from a saved purchase carry their pack's.
                         Dim mult As Decimal = Convert.ToDecimal(row.Cells("multiplier").Value) ' STORED MULTIPLIER
                         Dim lineT As Decimal = Convert.ToDecimal(row.Cells("total").Value)
                         Dim lineTIncl As Decimal = Convert.ToDecimal(row.Cells("colTotalIncl").Value)
@@ -1095,10 +1095,11 @@ Public Class frmPurchase
         ' row, not the database.
         LoadEntryUnits(SelectedProdID, r.Cells("unit").Value.ToString())
         txtQty.Text = r.Cells("qty").Value.ToString()
-        txtCostSingle.Text = r.Cells("cost").Value.ToString()
+        ' The cost cell holds the net single cost; the box takes it with VAT, as a new line shows it.
+        txtCostSingle.Text = (Convert.ToDecimal(r.Cells("cost").Value) * (1 + VAT_RATE)).ToString("N2")
         txtSalePrice.Text = r.Cells("sale_price").Value.ToString()
         ' Set last because setting quantity and cost above rewrite it through CalculateLineTotal;
-        ' the cost cell holds the net single cost, while AddItemToGrid reads this inclusive total.
+        ' AddItemToGrid reads this inclusive total.
         txtTotal.Text = r.Cells("colTotalIncl").Value.ToString() 'Sets the buying price to the Total (Incl.)
 
         If Not IsDBNull(r.Cells("expiry").Value) AndAlso r.Cells("expiry").Value.ToString() <> "" Then
@@ -1153,10 +1154,12 @@ Public Class frmPurchase
                 End Using
 
                 ' 2. Load Details into Grid
-                Dim sUsers As String = "SELECT d.*, p.barcode, p.item_name, (SELECT unit_name FROM units WHERE unit_id = p.unit_id) as base_unit FROM purchase_details d JOIN products p ON d.prod_id = p.prod_id WHERE d.purchase_id = @pid"
-                ' Details are stored with base quantity, base cost and base sale price, so each
-                ' row is shown under the base unit with multiplier 1, and pack purchases come back
-                ' as piece counts.
+                Dim sUsers As String = "SELECT d.*, p.barcode, p.item_name, COALESCE(pk.pack_name, (SELECT unit_name FROM units WHERE unit_id = p.unit_id)) as u_name, COALESCE(pk.qty_multiplier, 1) AS multiplier, COALESCE(pk.pack_price, d.sale_price) AS unit_price FROM purchase_details d JOIN products p ON d.prod_id = p.prod_id " &
+                                       "LEFT JOIN product_packaging pk ON pk.pack_id = (SELECT k.pack_id FROM product_packaging k WHERE k.prod_id = d.prod_id AND d.sale_price <> p.sale_price AND ROUND(k.pack_price / k.qty_multiplier, 2) = d.sale_price LIMIT 1) WHERE d.purchase_id = @pid"
+                ' Details are stored with base quantity, base cost and base sale price. A line whose
+                ' base sale price is not the product's but a pack's price per piece was bought in
+                ' that pack: it comes back in the pack with its multiplier; other lines come back
+                ' in the base unit with multiplier 1.
                 Using cmd2 As New MySqlCommand(sUsers, dbConn)
                     cmd2.Parameters.AddWithValue("@pid", EditPurchaseID)
                     Using reader2 As MySqlDataReader = cmd2.ExecuteReader()
@@ -1165,10 +1168,11 @@ Public Class frmPurchase
                             Dim pId As Integer = Convert.ToInt32(reader2("prod_id"))
                             Dim bc As String = reader2("barcode").ToString()
                             Dim nm As String = reader2("item_name").ToString()
-                            Dim un As String = reader2("base_unit").ToString()
-                            Dim tQty As Decimal = Convert.ToDecimal(reader2("qty"))
-                            Dim uCo As Decimal = Convert.ToDecimal(reader2("cost_price"))
-                            Dim uSp As Decimal = Convert.ToDecimal(reader2("sale_price"))
+                            Dim un As String = reader2("u_name").ToString()
+                            Dim mult As Decimal = Convert.ToDecimal(reader2("multiplier"))
+                            Dim tQty As Decimal = Convert.ToDecimal(reader2("qty")) / mult
+                            Dim uCo As Decimal = Convert.ToDecimal(reader2("cost_price")) * mult
+                            Dim uSp As Decimal = Convert.ToDecimal(reader2("unit_price"))
                             Dim lTo As Decimal = Convert.ToDecimal(reader2("total_amt"))
                             ' The net total is rebuilt from the stored inclusive total, e.g.
                             ' 105.00 / 1.05 = 100.00.
@@ -1176,7 +1180,7 @@ Public Class frmPurchase
 
                             Dim ex As String = If(IsDBNull(reader2("expiry_date")), "", Convert.ToDateTime(reader2("expiry_date")).ToString("yyyy-MM-dd"))
                             ' Add to Grid
-                            gridItems.Rows.Add(pId, bc, nm, un, tQty, uCo, uSp, ltEx, lTo, ex, 1)
+                            gridItems.Rows.Add(pId, bc, nm, un, tQty, uCo, uSp, ltEx, lTo, ex, mult)
                         End While
                     End Using
                 End Using

@@ -17,8 +17,9 @@ Public Class PurchaseTests
         Ui.CallPrivate(c, "WndProc", Message.Create(c.Handle, &H100, New IntPtr(Keys.F10), IntPtr.Zero))
     End Sub
 
-    ' A stock purchase through frmPurchase: supplier picked in the list, one line, saved with F10.
-    Private Shared Sub Buy(sid As Integer, inv As String, pay As String, barcode As String, unit As String, qty As String, Optional bill As String = "")
+    ' A stock purchase through frmPurchase: supplier picked in the list, one line (its quantity then
+    ' changed through EDIT when newQty is given), saved with F10.
+    Private Shared Sub Buy(sid As Integer, inv As String, pay As String, barcode As String, unit As String, qty As String, Optional bill As String = "", Optional newQty As String = "")
         Ui.Run(Sub()
                    Dim p As New frmPurchase() : p.Show()
                    Ui.Handlers(GetType(frmSupplierList)) = Sub(sl)
@@ -38,6 +39,12 @@ Public Class PurchaseTests
                    Dim ex = Ctl(Of DateTimePicker)(p, "dtpExpiry")
                    ex.Checked = True : ex.Value = New Date(2030, 3, 31)
                    p.AddItemToGrid(Nothing, Nothing)
+                   If newQty <> "" Then
+                       Ctl(Of DataGridView)(p, "gridItems").Rows(0).Selected = True
+                       Ctl(Of Button)(p, "btnEdit").PerformClick()
+                       Ctl(Of TextBox)(p, "txtQty").Text = newQty
+                       Ctl(Of Button)(p, "btnAdd").PerformClick()
+                   End If
                    If bill <> "" Then
                        PickFile(bill)
                        Ctl(Of Button)(p, "btnAttach").PerformClick()
@@ -67,6 +74,49 @@ Public Class PurchaseTests
         Assert.Equal(New Date(2030, 3, 31), CDate(TestDb.Scalar(App.DbName, "SELECT expiry_date FROM purchase_details WHERE prod_id=@p0", pid)))
         Assert.Equal(126D, Balance(sid))
         Assert.Equal(126D, CDec(TestDb.Scalar(App.DbName, "SELECT credit FROM supplier_ledger WHERE supp_id=@p0", sid)))
+    End Sub
+
+    <Fact>
+    Public Sub StockPurchase_LineEditedFromTheGrid_NewQtyAtTheCostWithVat()
+        App.SignInAdmin()
+        Dim t = DateTime.Now.Ticks
+        Dim bc = "8" & t Mod 100000000000L
+        ProductTests.AddProduct("Edit " & t, bc, "PCS", "2.10", "3.00")
+        Dim sid = NewSupplier("Edit " & t)
+        Buy(sid, "E-" & t, "Credit", bc, "PCS", "48", newQty:="60")
+        Assert.Equal(126D, CDec(TestDb.Scalar(App.DbName, "SELECT grand_total FROM purchase_header WHERE supp_inv_no=@p0", "E-" & t)))
+        Assert.Equal(126D, Balance(sid))
+    End Sub
+
+    <Fact>
+    Public Sub PurchaseHistory_EditPackPurchase_KeepsThePackAndThePiecePrice()
+        App.SignInAdmin()
+        Dim t = DateTime.Now.Ticks
+        Dim bc = "8" & t Mod 100000000000L
+        Dim pid = ProductTests.AddProduct("Pack " & t, bc, "PCS", "10.50", "12.50")
+        Dim sid = NewSupplier("Pack " & t)
+        Buy(sid, "P-" & t, "Credit", bc, "BOX", "1")
+        Dim line As String = Nothing
+        Ui.Run(Sub()
+                   Dim h As New frmPurchaseHistory() : h.Show()
+                   For Each r As DataGridViewRow In Ctl(Of DataGridView)(h, "gridHistory").Rows
+                       r.Selected = r.Cells("supp_inv_no").Value.ToString() = "P-" & t
+                   Next
+                   Ui.Handlers(GetType(frmPurchase)) = Sub(p)
+                                                           Dim r = Ctl(Of DataGridView)(p, "gridItems").Rows(0)
+                                                           line = $"{r.Cells("unit").Value} x {CDec(r.Cells("qty").Value):0.##} at {CDec(r.Cells("sale_price").Value):0.##}"
+                                                           Ui.Answers.Enqueue(DialogResult.Yes)
+                                                           p.BeginInvoke(New Action(Sub() PressF10(p)))
+                                                       End Sub
+                   Ui.CallPrivate(h, "EditPurchase", h, EventArgs.Empty)
+                   Ui.CloseAll()
+               End Sub)
+        Assert.Equal("BOX x 1 at 80", line)
+        Assert.Contains(Ui.Seen, Function(b) b.Contains("Update Completed"))
+        Assert.Equal(12.5D, CDec(TestDb.Scalar(App.DbName, "SELECT sale_price FROM products WHERE prod_id=@p0", pid)))
+        Assert.Equal(80D, CDec(TestDb.Scalar(App.DbName, "SELECT pack_price FROM product_packaging WHERE prod_id=@p0", pid)))
+        Assert.Equal(22D, CDec(TestDb.Scalar(App.DbName, "SELECT stock_qty FROM products WHERE prod_id=@p0", pid)))
+        Assert.Equal(126D, Balance(sid))
     End Sub
 
     <Fact>
