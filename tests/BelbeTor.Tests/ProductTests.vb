@@ -47,6 +47,7 @@ Public Class ProductTests
         App.SignInAdmin()
         Dim id = AddProduct("Label " & DateTime.Now.Ticks, "5" & DateTime.Now.Ticks Mod 100000000000L, "PCS", "1", "2")
         Global.BelbeTor.My.MySettings.Default.BarcodePrinter = "POS-80"
+        Dim pdfs = TestDb.Pdfs()
         Dim options As frmBarcodeLabelOptions = Nothing
         Ui.Run(Sub()
                    Dim f As New frmProductEntry() : f.Show()
@@ -62,6 +63,7 @@ Public Class ProductTests
         Assert.NotNull(options)
         Assert.Equal(Date.Today.ToString("dd/MM/yyyy"), options.ExpiryDate)
         Assert.DoesNotContain(Ui.Seen, Function(b) b.Contains("Error"))
+        Assert.True(TestDb.Pdfs(pdfs) > pdfs, "label printed")
     End Sub
 
     <Fact>

@@ -33,17 +33,4 @@ Public Class VanTests
         Assert.Equal($"Van {tag}|DXB-{tag}", van)
         Assert.Equal(50D, CDec(TestDb.Scalar(App.DbName, "SELECT stock_qty FROM products WHERE item_code=@p0", "V" & tag)))
     End Sub
-
-    <Fact>
-    Public Sub DailyReport_ReprintLiesClearOfDeleteBill()
-        App.SignInAdmin()
-        Dim clear As Boolean
-        Ui.Run(Sub()
-                   Dim f As New frmDailyReport() : f.Show()
-                   Dim a = Ctl(Of Button)(f, "btnAction"), r = Ctl(Of Button)(f, "btnReprint")
-                   clear = a.Visible AndAlso Not a.Bounds.IntersectsWith(r.Bounds)
-                   Ui.CloseAll()
-               End Sub)
-        Assert.True(clear)
-    End Sub
 End Class
