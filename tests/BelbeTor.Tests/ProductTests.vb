@@ -3,10 +3,11 @@ Imports BelbeTor
 Public Class ProductTests
 
     ' A new product with a pack, saved through frmProductEntry; returns its id.
-    Friend Shared Function AddProduct(name As String, barcode As String, unit As String, cost As String, price As String) As Integer
+    Friend Shared Function AddProduct(name As String, barcode As String, unit As String, cost As String, price As String, Optional arabicName As String = "") As Integer
         Ui.Run(Sub()
                    Dim f As New frmProductEntry() : f.Show()
                    Ctl(Of TextBox)(f, "txtBarcode").Text = barcode : Ctl(Of TextBox)(f, "txtName").Text = name
+                   Ctl(Of TextBox)(f, "txtArabicName").Text = arabicName
                    Ctl(Of ComboBox)(f, "cmbCategory").Text = "General" : Ctl(Of ComboBox)(f, "cmbUnit").Text = unit
                    Ctl(Of TextBox)(f, "txtCost").Text = cost : Ctl(Of TextBox)(f, "txtPrice").Text = price : Ctl(Of TextBox)(f, "txtStock").Text = "10"
                    Ctl(Of DataGridView)(f, "gridPackages").Rows.Add("7" & barcode, "BOX", "12", "80")
@@ -20,7 +21,8 @@ Public Class ProductTests
     Public Sub ProductEntry_AddWithPack_EditFromListKeepsCategoryAndUnit()
         App.SignInAdmin()
         Dim name = "Milk " & DateTime.Now.Ticks
-        Dim id = AddProduct(name, "6" & DateTime.Now.Ticks Mod 100000000000L, "PCS", "5.25", "7.00")
+        Dim id = AddProduct(name, "6" & DateTime.Now.Ticks Mod 100000000000L, "PCS", "5.25", "7.00", "حليب طازج")
+        Assert.Equal("حليب طازج", TestDb.Scalar(App.DbName, "SELECT arabic_name FROM products WHERE prod_id=@p0", id))
         Assert.Equal(5D, CDec(TestDb.Scalar(App.DbName, "SELECT purchase_price FROM products WHERE prod_id=@p0", id)))
         Assert.Equal(12D, CDec(TestDb.Scalar(App.DbName, "SELECT qty_multiplier FROM product_packaging WHERE prod_id=@p0 AND pack_name='BOX'", id)))
         Dim seen As String = ""
@@ -80,7 +82,7 @@ Public Class ProductTests
                End Sub)
         Dim lines = IO.File.ReadAllLines(path).ToList()
         Assert.Contains(lines, Function(x) x.Contains("Csv " & t))
-        lines.Add($"IMP-{t},3{t Mod 100000000000L},Imported {t},,General,PCS,2.00,3.50,12,0")
+        lines.Add($"IMP-{t},3{t Mod 100000000000L},Imported {t},عصير برتقال,General,PCS,2.00,3.50,12,0")
         IO.File.WriteAllLines(path, lines)
         Ui.Run(Sub()
                    Dim l As New frmProductList() : l.Show()
@@ -89,6 +91,7 @@ Public Class ProductTests
                    Ui.CloseAll()
                End Sub)
         Assert.Equal(3.5D, CDec(TestDb.Scalar(App.DbName, "SELECT sale_price FROM products WHERE item_name=@p0", "Imported " & t)))
+        Assert.Equal("عصير برتقال", TestDb.Scalar(App.DbName, "SELECT arabic_name FROM products WHERE item_name=@p0", "Imported " & t))
     End Sub
 
     <Fact>
