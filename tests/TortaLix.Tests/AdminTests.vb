@@ -138,4 +138,41 @@ Public Class AdminTests
         Assert.Equal("127.0.0.1", Global.TortaLix.My.MySettings.Default.db_server)
         Assert.Equal(1L, CLng(TestDb.Scalar(App.DbName, "SELECT COUNT(*) FROM users WHERE username = @p0", name)))
     End Sub
+
+    ' TL09: a cashier without the void right signs in and voids an expense from the dashboard's
+    ' EXPENSE screen with the master PIN: a wrong PIN is refused, the right one lets the void through.
+    <Fact>
+    Public Sub Cashier_VoidsExpenseWithMasterPin()
+        App.SignInAdmin()
+        Dim name = "cashier" & (Now.Ticks Mod 100000000)
+        Dim desc = "Pin exp " & Now.Ticks
+        TestDb.Exec(App.DbName, "INSERT INTO users (username, password_hash, role, can_open_payments) VALUES (@p0, 'pw', 'Cashier', 1)", name)
+        TestDb.Exec(App.DbName, "INSERT IGNORE INTO expense_categories (cat_name) VALUES ('Gas')")
+        TestDb.Exec(App.DbName, "INSERT INTO expenses (exp_date, cat_id, amount, description, user_id) VALUES (NOW(), (SELECT cat_id FROM expense_categories WHERE cat_name = 'Gas'), 15, @p0, 1)", desc)
+        Ui.Run(Sub()
+                   Dim login As New frmLogin()
+                   Ui.CallPrivate(login, "SetupLayout")
+                   Ctl(Of TextBox)(login, "txtUser").Text = name : Ctl(Of TextBox)(login, "txtPass").Text = "pw"
+                   Ui.CallPrivate(login, "btnSignIn_Click", login, EventArgs.Empty)
+                   Dim d = Application.OpenForms.OfType(Of frmMainDashboard)().First()
+                   Ui.Find(Of Button)(d, "SALES & BILLING").PerformClick()
+                   Ui.Find(Of Button)(d, "EXPENSE").PerformClick()
+                   Dim x = Application.OpenForms.OfType(Of frmExpenseEntry)().First()
+                   Dim g = Ctl(Of DataGridView)(x, "gridHistory")
+                   g.ClearSelection()
+                   g.Rows.Cast(Of DataGridViewRow)().First(Function(r) CStr(r.Cells("Description").Value) = desc).Selected = True
+                   Ui.Handlers(GetType(frmAdminPIN)) = Sub(p) p.BeginInvoke(New Action(Sub()
+                                                                                         For Each k In "99991234"
+                                                                                             Ui.AllControls(p).OfType(Of Button)().First(Function(b) b.Text = k).PerformClick()
+                                                                                         Next
+                                                                                     End Sub))
+                   Ui.DefaultAnswer = DialogResult.Yes
+                   Ui.Find(Of Button)(x, "VOID").PerformClick()
+                   Ui.SetField(d, "IsLoggingOut", True)
+                   Ui.CloseAll()
+               End Sub)
+        Assert.Contains(Ui.Seen, Function(b) b.Contains("ACCESS DENIED"))
+        Assert.Equal(0L, CLng(TestDb.Scalar(App.DbName, "SELECT COUNT(*) FROM expenses WHERE description = @p0", desc)))
+        Assert.Equal(1L, CLng(TestDb.Scalar(App.DbName, "SELECT COUNT(*) FROM activity_logs WHERE action_type = 'PIN_OVERRIDE' AND description LIKE @p0", $"%Void Expense (User: {name})%")))
+    End Sub
 End Class

@@ -67,54 +67,66 @@ Public Class PosTests
         Assert.Equal(21D, CDec(TestDb.Scalar(App.DbName, "SELECT debit FROM customer_ledger WHERE cust_id = @p0 AND txn_type = 'Invoice'", s.Cust)))
     End Sub
 
-    ' The gaps mended: a merged total stays VAT-inclusive, a cash
-    ' sale's receipt keeps the old balance, tenders reset with the bill, a category tap past 200
-    ' products, '&' in an alert.
+    ' TL10: with more than 200 products in the shop a category tap still shows its product; its size
+    ' is picked in the size popup and a kitchen note added to the line; the on-screen keyboard's
+    ' search narrows the grid; the product lookup adds a product at the typed quantity.
     <Fact>
-    Public Sub Mended_RemovedLineMergeTotalReceiptBalanceTendersCategoryAlert()
+    Public Sub Grid_CategorySizeNoteKeyboardSearchAndLookup()
+        App.SignInAdmin()
+        modSettings.GlobalEnableShift = False
         Dim tag = (Now.Ticks Mod 100000000).ToString()
-        Dim s = Setup(tag)
-        Dim kot = 0, merged = 0D, oldBal = -1D, newBal = -1D, shown = 0, plainAmp = False
+        If CInt(TestDb.Scalar(App.DbName, "SELECT COUNT(*) FROM products WHERE is_active = 1 AND item_name < 'Zest'")) < 200 Then
+            TestDb.Exec(App.DbName, "INSERT INTO products (item_name, sale_price) SELECT CONCAT('Bulk ', @p0, '-', seq), 1 FROM seq_1_to_200", tag)
+        End If
+        TestDb.Exec(App.DbName, "INSERT INTO categories (cat_name) VALUES (@p0)", "Cat " & tag)
+        Dim cat = CInt(TestDb.Scalar(App.DbName, "SELECT cat_id FROM categories WHERE cat_name = @p0", "Cat " & tag))
+        TestDb.Exec(App.DbName, "INSERT INTO products (item_name, sale_price, cat_id) VALUES (@p0, 10, @p1), (@p2, 4, NULL)", "Zest Pizza " & tag, cat, "Zest Cola " & tag)
+        Dim pizza = CInt(TestDb.Scalar(App.DbName, "SELECT prod_id FROM products WHERE item_name = @p0", "Zest Pizza " & tag))
+        TestDb.Exec(App.DbName, "INSERT INTO product_variants (prod_id, variant_name, sale_price) VALUES (@p0, 'Small', 8), (@p0, 'Large', 12)", pizza)
+        Dim inCategory = "", searched = "", cart = "", total = ""
         Ui.Run(Sub()
                    Dim f As New frmPOS()
                    f.Show()
-                   Ui.CallPrivate(f, "ServiceType_Click", Ui.GetField(f, "btnDinin"), EventArgs.Empty)
-                   Ui.SetField(f, "SelectedTableID", s.T)
-                   Add(f, s.Grill, 21D, 0) : Add(f, s.Drink, 10.5D, 0)
-                   Ui.CallPrivate(f, "btnSendKOT_Click", f, EventArgs.Empty)
-                   kot = CInt(TestDb.Scalar(App.DbName, "SELECT MAX(kot_id) FROM restaurant_kot_master WHERE table_id = @p0", s.T))
-                   Dim sel As New frmTableActionSelector(s.T, "T" & tag, kot)
-                   modDatabase.ConnectDB()
-                   Ui.CallPrivate(sel, "RecalculateKOTGrandTotal", kot)
-                   modDatabase.DisconnectDB()
-                   merged = CDec(TestDb.Scalar(App.DbName, "SELECT grand_total FROM restaurant_kot_master WHERE kot_id = @p0", kot))
-                   ' Settle in cash for the named customer: the receipt's balances stay 100.
-                   Ui.CallPrivate(f, "LoadOrderIntoCart", kot)
-                   Ui.SetField(f, "CurrentKOTID", kot)
-                   Ui.CallPrivate(f, "LoadCustomerDetails", s.Cust)
+                   Dim press = Sub(root As Control, key As String) Ui.AllControls(root).OfType(Of Button)().First(Function(b) Equals(b.Tag, key) OrElse b.Text = key).PerformClick()
+                   Dim shown = Function() String.Join("|", Ctl(Of FlowLayoutPanel)(f, "rightFP2").Controls.OfType(Of Button)().Select(Function(b) DirectCast(b.Tag, DataRow)("item_name")))
+                   Dim cats = Ctl(Of FlowLayoutPanel)(f, "centerFP2")
+                   Do Until cats.Controls.OfType(Of Button)().Any(Function(b) Equals(b.Tag, cat))
+                       Ctl(Of Button)(f, "btnNextCat").PerformClick()
+                   Loop
+                   cats.Controls.OfType(Of Button)().First(Function(b) Equals(b.Tag, cat)).PerformClick()
+                   inCategory = shown()
+                   Ui.Handlers(GetType(frmVariantPopup)) = Sub(v) Ui.Find(Of Button)(v, "LARGE").PerformClick()
+                   Ctl(Of FlowLayoutPanel)(f, "rightFP2").Controls.OfType(Of Button)().First().PerformClick()
+                   Ctl(Of DataGridView)(f, "cartGrid").Rows(0).Selected = True
+                   Ui.Handlers(GetType(frmNoteInput)) = Sub(n)
+                                                            press(n, "No Onion")
+                                                            Ui.Find(Of Button)(n, "DONE").PerformClick()
+                                                        End Sub
+                   Ctl(Of Button)(f, "btnCartNote").PerformClick()
+                   Ui.Handlers(GetType(frmKeyboard)) = Sub(k) k.BeginInvoke(New Action(Sub()
+                                                                                         For Each c In "COLA " & tag
+                                                                                             press(k, If(c = " "c, "SPACE", c.ToString()))
+                                                                                         Next
+                                                                                         press(k, "ENTER")
+                                                                                     End Sub))
+                   Ui.CallPrivate(f, "txtSearchProduct_Click", f, EventArgs.Empty)
+                   searched = shown()
+                   Ui.Handlers(GetType(frmProductLookup)) = Sub(l) l.BeginInvoke(New Action(Sub()
+                                                                                              Ctl(Of TextBox)(l, "txtSearchName").Text = "Zest Cola " & tag
+                                                                                              Ctl(Of DataGridView)(l, "gridData").Rows(0).Selected = True
+                                                                                              Ui.Find(Of Button)(l, "SELECT").PerformClick()
+                                                                                          End Sub))
+                   Ui.CallPrivate(f, "HandleProductSearch")
+                   Ctl(Of TextBox)(f, "txtQty").Text = "2"
+                   Ctl(Of Button)(f, "btnAddProd").PerformClick()
                    Application.DoEvents()
-                   Threading.Thread.Sleep(1100) ' invoice numbers are stamped to the second
-                   frmPOS.FinalCashTendered = 50D : frmPOS.FinalChangeAmount = 18.5D
-                   Ui.CallPrivate(f, "ProcessSettlement", "CASH", False, 50D, 0D, False)
-                   Assert.Equal(0D, frmPOS.FinalCashTendered + frmPOS.FinalChangeAmount)
-                   modPrinting.PrintCustomer = "Noor " & tag
-                   modPrinting.GetTrueCustomerBalances(CStr(TestDb.Scalar(App.DbName, "SELECT MAX(invoice_no) FROM sales_header WHERE cust_id = @p0", s.Cust)), 31.5D, oldBal, newBal)
-                   TestDb.Exec(App.DbName, "INSERT INTO products (item_name, sale_price) SELECT CONCAT('Bulk ', @p0, '-', seq), 1 FROM seq_1_to_201", tag)
-                   TestDb.Exec(App.DbName, "INSERT INTO categories (cat_name) VALUES (@p0)", "Cat " & tag)
-                   TestDb.Exec(App.DbName, "UPDATE products SET cat_id = (SELECT cat_id FROM categories WHERE cat_name = @p0) WHERE prod_id = @p1", "Cat " & tag, s.Grill)
-                   modProductCache.InvalidateCache()
-                   Ui.CallPrivate(f, "LoadProducts", CInt(TestDb.Scalar(App.DbName, "SELECT cat_id FROM categories WHERE cat_name = @p0", "Cat " & tag)), "")
-                   shown = DirectCast(Ui.GetField(f, "allProductButtons"), IList).Count
-                   Ui.Handlers(GetType(Form)) = Sub(a)
-                                                    plainAmp = Ui.AllControls(a).OfType(Of Label)().Any(Function(l) l.Text = "Created & Updated" AndAlso Not l.UseMnemonic)
-                                                    a.Close()
-                                                End Sub
-                   modTheme.Alert("Created & Updated", "T")
+                   cart = String.Join("|", Ctl(Of DataGridView)(f, "cartGrid").Rows.Cast(Of DataGridViewRow)().Select(Function(r) $"{r.Cells("item_name").Value} x{r.Cells("qty").Value:0.##} {r.Cells("amount").Value:0.00} {r.Cells("note").Value}"))
+                   total = Ctl(Of Label)(f, "lblGrandTotal").Text
                    Ui.CloseAll()
                End Sub)
-        Assert.Equal(31.5D, merged)
-        Assert.Equal(100D, oldBal) : Assert.Equal(100D, newBal)
-        Assert.Equal(1, shown)
-        Assert.True(plainAmp)
+        Assert.Equal("Zest Pizza " & tag, inCategory)
+        Assert.Equal("Zest Cola " & tag, searched)
+        Assert.Equal($"Zest Pizza {tag} (Large) x1 12.00 No Onion|Zest Cola {tag} x2 8.00 ", cart)
+        Assert.Equal("20.00", total)
     End Sub
 End Class

@@ -56,40 +56,108 @@ Public Class RestaurantTests
         Assert.Equal(0L, CLng(TestDb.Scalar(App.DbName, "SELECT COUNT(*) FROM restaurant_kot_master WHERE kot_id = @p0", kot)))
     End Sub
 
-    ' TL14, TL16: a table's order moved to a free table by the table screen, merged into a second
-    ' table's order, its bill printed; then the open shift closed with its Z slip.
+    ' TL06: Restaurant Setup opened from the dashboard's SYSTEM SETTINGS: a kitchen on a printer queue,
+    ' a table group and a table in it, a delivery driver and an online platform, each added by its
+    ' own button and listed on its tab.
     <Fact>
-    Public Sub Tables_TransferMergePrint_ShiftClose()
+    Public Sub RestaurantSetup_KitchenGroupTableDriverPlatform()
+        App.SignInAdmin()
+        Dim tag = (Now.Ticks Mod 100000000).ToString()
+        Dim typed As New Queue(Of String)({"Hot " & tag, "", "Hall " & tag, "T" & tag, "Ravi " & tag, "050" & tag, "Plat " & tag})
+        Dim listed = ""
+        Ui.Run(Sub()
+                   ' The setup screen's prompts: a printer picked from the installed queues, text typed, OK.
+                   Ui.Handlers(GetType(Form)) = Sub(box)
+                                                    Dim printers = Ui.AllControls(box).OfType(Of ComboBox)().FirstOrDefault()
+                                                    If printers IsNot Nothing Then printers.SelectedItem = "POS-80"
+                                                    Dim input = Ui.AllControls(box).OfType(Of TextBox)().FirstOrDefault()
+                                                    If input IsNot Nothing Then input.Text = typed.Dequeue()
+                                                    Ui.Find(Of Button)(box, "OK").PerformClick()
+                                                End Sub
+                   Dim d As New frmMainDashboard()
+                   d.Show()
+                   Ui.Find(Of Button)(d, "SYSTEM SETTINGS").PerformClick()
+                   Ui.Find(Of Button)(d, "RESTAURANT SETUP").PerformClick()
+                   Dim s = Application.OpenForms.OfType(Of frmSettingsRestaurant)().First()
+                   Dim tabs = Ctl(Of TabControl)(s, "tabMain")
+                   Ui.Find(Of Button)(s, "Add Printer Location").PerformClick()
+                   tabs.SelectedIndex = 1
+                   Ui.Find(Of Button)(s, "New Group").PerformClick()
+                   Dim groups = Ctl(Of ComboBox)(s, "cmbGroups")
+                   groups.SelectedIndex = groups.FindStringExact("Hall " & tag)
+                   Ui.Find(Of Button)(s, "Add Single Table").PerformClick()
+                   tabs.SelectedIndex = 2
+                   Ui.Find(Of Button)(s, "Add Delivery Boy").PerformClick()
+                   tabs.SelectedIndex = 3
+                   Ui.Find(Of Button)(s, "Add Platform").PerformClick()
+                   listed = String.Join("|", {"gridKitchens", "gridTables", "gridDelivery", "gridPlatforms"}.Select(
+                       Function(g) String.Join(",", Ctl(Of DataGridView)(s, g).Rows.Cast(Of DataGridViewRow)().
+                           Select(Function(r) String.Join(" ", r.Cells.Cast(Of DataGridViewCell)().Where(Function(c) c.Visible).Select(Function(c) CStr(c.FormattedValue)))).
+                           Where(Function(v) v.Contains(tag)))))
+                   Ui.SetField(d, "IsLoggingOut", True)
+                   Ui.CloseAll()
+               End Sub)
+        Assert.Equal($"Hot {tag} POS-80 |T{tag} Hall {tag} Available|Ravi {tag} 050{tag}|Plat {tag}", listed)
+        Assert.Equal("POS-80", TestDb.Scalar(App.DbName, "SELECT printer_name FROM kitchen_locations WHERE location_name = @p0", "Hot " & tag))
+        Assert.Equal("Hall " & tag, TestDb.Scalar(App.DbName, "SELECT g.group_name FROM dining_tables t JOIN table_groups g ON g.group_id = t.group_id WHERE t.table_name = @p0", "T" & tag))
+        Assert.Equal(1L, CLng(TestDb.Scalar(App.DbName, "SELECT COUNT(*) FROM online_platforms WHERE platform_name = @p0", "Plat " & tag)))
+    End Sub
+
+    ' TL14, TL16: the POS's table screen opens a free table for a new order and an occupied table's
+    ' running order; an order moved to a free table, merged into a second table's order and its bill
+    ' printed from the same screen; then the open shift closed with its Z slip.
+    <Fact>
+    Public Sub Tables_OpenTransferMergePrint_ShiftClose()
         App.SignInAdmin()
         modSettings.GlobalEnableShift = False
         Dim tag = (Now.Ticks Mod 100000000).ToString()
-        TestDb.Exec(App.DbName, "INSERT INTO dining_tables (table_name, group_id) VALUES (@p0, NULL), (@p1, NULL), (@p2, NULL)", "A" & tag, "B" & tag, "C" & tag)
+        TestDb.Exec(App.DbName, "INSERT INTO table_groups (group_name) VALUES (@p0)", "Hall " & tag)
+        TestDb.Exec(App.DbName, "INSERT INTO dining_tables (table_name, group_id) SELECT CONCAT(n, @p0), (SELECT MAX(group_id) FROM table_groups) FROM (SELECT 'A' n UNION SELECT 'B' UNION SELECT 'C') t", tag)
         TestDb.Exec(App.DbName, "INSERT INTO products (item_code, item_name, sale_price) VALUES (@p0, @p1, 21)", "S" & tag, "Soup " & tag)
         Dim t = {"A", "B", "C"}.Select(Function(n) Id("SELECT table_id FROM dining_tables WHERE table_name = @p0", n & tag)).ToArray()
         Dim prod = Id("SELECT prod_id FROM products WHERE item_code = @p0", "S" & tag)
-        Dim kotC = 0
+        Dim kotC = 0, opened = ""
         Ui.Run(Sub()
                    Dim f As New frmPOS()
                    f.Show()
-                   For Each tid In {t(0), t(2)}
-                       Ui.CallPrivate(f, "btnNewBill_Click", f, EventArgs.Empty)
-                       Ui.CallPrivate(f, "ServiceType_Click", Ui.GetField(f, "btnDinin"), EventArgs.Empty)
-                       Ui.SetField(f, "SelectedTableID", tid)
-                       Ui.CallPrivate(f, "AddItemToCartDirect", prod, "", "Soup", 21D, 0, "", 0)
-                       Ui.CallPrivate(f, "btnSendKOT_Click", f, EventArgs.Empty)
-                   Next
-                   kotC = Id("SELECT kot_id FROM restaurant_kot_master WHERE table_id = @p0", t(2))
-                   Dim kotA = Id("SELECT kot_id FROM restaurant_kot_master WHERE table_id = @p0", t(0))
-                   Ui.Handlers(GetType(frmTableLookup)) = Sub(l)
-                                                              Ui.SetField(l, "SelectedTableID", t(1)) : l.DialogResult = DialogResult.OK
-                                                          End Sub
-                   Ui.CallPrivate(New frmTableActionSelector(t(0), "A", kotA), "TransferTable_Click", Nothing, EventArgs.Empty)
-                   Ui.Handlers(GetType(frmTableLookup)) = Sub(l)
-                                                              Ui.SetField(l, "SelectedTableID", t(2)) : l.DialogResult = DialogResult.OK
-                                                          End Sub
+                   ' Taps a table's button on a table screen or a table pick list.
+                   Dim pick = Sub(s As Form, id As Integer)
+                                  Dim b = Ui.AllControls(s).OfType(Of Button)().First(Function(x) TypeOf x.Tag Is DataRow AndAlso CInt(DirectCast(x.Tag, DataRow)("table_id")) = id)
+                                  If TypeOf b.Parent.Parent Is TabPage Then DirectCast(b.Parent.Parent.Parent, TabControl).SelectedTab = DirectCast(b.Parent.Parent, TabPage)
+                                  b.PerformClick()
+                              End Sub
+                   ' The POS's TABLE button opens the table screen; a table is tapped there and, when
+                   ' occupied, the action is chosen on its action screen (target: the table it asks for).
+                   Dim table = Sub(tid As Integer, action As String, target As Integer)
+                                   Ui.Handlers(GetType(frmTableLookup)) = Sub(l) pick(l, target)
+                                   Ui.Handlers(GetType(frmTableActionSelector)) = Sub(a) a.BeginInvoke(New Action(Sub()
+                                                                                                                      Ui.Find(Of Button)(a, action).PerformClick()
+                                                                                                                      If a.DialogResult = DialogResult.None Then Ui.Find(Of Button)(a, "CANCEL").PerformClick()
+                                                                                                                  End Sub))
+                                   Ui.Handlers(GetType(frmTableManagement)) = Sub(s) s.BeginInvoke(New Action(Sub()
+                                                                                                                  pick(s, tid)
+                                                                                                                  If s.DialogResult = DialogResult.None Then Ui.Find(Of Button)(s, "CLOSE").PerformClick()
+                                                                                                              End Sub))
+                                   Ctl(Of Button)(f, "btnSelectTable").PerformClick()
+                               End Sub
+                   Dim order = Sub(tid As Integer)
+                                   Ctl(Of Button)(f, "btnDinin").PerformClick()
+                                   table(tid, "", 0)
+                                   Ui.CallPrivate(f, "AddItemToCartDirect", prod, "", "Soup", 21D, 0, "", 0)
+                                   Ctl(Of Button)(f, "btnSendKOT").PerformClick()
+                               End Sub
+                   order(t(0))
+                   table(t(0), "OPEN", 0)
+                   Application.DoEvents()
+                   opened = Ctl(Of Label)(f, "lblTableName").Text & " " & Ctl(Of DataGridView)(f, "cartGrid").Rows.Count & " " & Ctl(Of Label)(f, "lblGrandTotal").Text
                    Ui.Answers.Enqueue(DialogResult.Yes)
-                   Ui.CallPrivate(New frmTableActionSelector(t(1), "B", kotA), "MergeTables_Click", Nothing, EventArgs.Empty)
-                   Ui.CallPrivate(New frmTableActionSelector(t(2), "C", kotC), "PrintBill_Click", Nothing, EventArgs.Empty)
+                   Ctl(Of Button)(f, "btnNewBill").PerformClick()
+                   order(t(2))
+                   kotC = Id("SELECT kot_id FROM restaurant_kot_master WHERE table_id = @p0", t(2))
+                   table(t(0), "TRANSFER", t(1))
+                   Ui.Answers.Enqueue(DialogResult.Yes)
+                   table(t(1), "MERGE", t(2))
+                   table(t(2), "PRINT", 0)
                    TestDb.Exec(App.DbName, "INSERT INTO pos_shifts (user_id, start_time, opening_cash, status) VALUES (1, NOW(), 100, 'OPEN')")
                    modSettings.ActiveShiftID = Id("SELECT MAX(shift_id) FROM pos_shifts WHERE user_id = @p0", 1)
                    Dim z As New frmShiftClose()
@@ -97,6 +165,8 @@ Public Class RestaurantTests
                    Ui.CallPrivate(z, "ProcessCloseShift")
                    Ui.CloseAll()
                End Sub)
+        Assert.Equal($"Table: A{tag} 1 21.00", opened)
+        Assert.Contains(Ui.Seen, Function(b) b.Contains("printed successfully"))
         Assert.Equal(0L, CLng(TestDb.Scalar(App.DbName, "SELECT COUNT(*) FROM restaurant_kot_master WHERE table_id IN (@p0, @p1)", t(0), t(1))))
         Assert.Equal(42D, CDec(TestDb.Scalar(App.DbName, "SELECT grand_total FROM restaurant_kot_master WHERE kot_id = @p0", kotC)))
         Assert.Equal("CLOSED", CStr(TestDb.Scalar(App.DbName, "SELECT status FROM pos_shifts ORDER BY shift_id DESC LIMIT 1")))

@@ -86,4 +86,40 @@ Public Class StartTests
             TestDb.Exec("information_schema", $"DROP DATABASE IF EXISTS `{name}`")
         End Try
     End Sub
+
+    ' TL02: once the trial is over and today has 10 bills, the POS's SETTLE shows the upgrade popup
+    ' and saves no bill.
+    <Fact>
+    Public Sub TrialOver_TenBillsToday_SettleShowsUpgradePopup()
+        App.SignInAdmin()
+        modSettings.GlobalEnableShift = False
+        Dim trialFile = IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "TortaLix", "trial.dat")
+        IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(trialFile))
+        IO.File.WriteAllText(trialFile, Convert.ToBase64String(Text.Encoding.UTF8.GetBytes(Date.Today.AddDays(-8).ToString("yyyyMMdd"))))
+        TestDb.Exec(App.DbName, "DELETE FROM device_activations")
+        Dim today = "SELECT COUNT(*) FROM sales_header WHERE DATE(invoice_date) = CURDATE() AND is_return = 0"
+        For i = CInt(TestDb.Scalar(App.DbName, today)) + 1 To 10
+            TestDb.Exec(App.DbName, "INSERT INTO sales_header (invoice_no, invoice_date, cust_id) VALUES (@p0, NOW(), 1)", $"TL{Now.Ticks Mod 100000000}-{i}")
+        Next
+        Dim before = CLng(TestDb.Scalar(App.DbName, today))
+        Dim popup = ""
+        Try
+            Ui.Run(Sub()
+                       Dim f As New frmPOS()
+                       f.Show()
+                       Ui.Handlers(GetType(frmVariantPopup)) = Sub(v) Ui.Find(Of Button)(v, "AED").PerformClick()
+                       Ctl(Of FlowLayoutPanel)(f, "rightFP2").Controls.OfType(Of Button)().First().PerformClick()
+                       Ui.Handlers(GetType(frmPurchasePopup)) = Sub(p)
+                                                                    popup = p.Text
+                                                                    p.DialogResult = DialogResult.Cancel
+                                                                End Sub
+                       Ctl(Of Button)(f, "btnQuickSettle").PerformClick()
+                       Ui.CloseAll()
+                   End Sub)
+        Finally
+            IO.File.Delete(trialFile) ' the next check starts a new trial today
+        End Try
+        Assert.Equal("Upgrade License Plans", popup)
+        Assert.Equal(before, CLng(TestDb.Scalar(App.DbName, today)))
+    End Sub
 End Class
