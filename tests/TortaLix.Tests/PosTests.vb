@@ -67,6 +67,52 @@ Public Class PosTests
         Assert.Equal(21D, CDec(TestDb.Scalar(App.DbName, "SELECT debit FROM customer_ledger WHERE cust_id = @p0 AND txn_type = 'Invoice'", s.Cust)))
     End Sub
 
+    ' The text of an invoice's printed receipt (cups-pdf's files since the given time, read by pdftotext).
+    Private Shared Function Receipt(inv As String, since As Date) As String
+        Dim dir = IO.Path.Combine(Environment.GetEnvironmentVariable("HOME"), "PDF")
+        For i = 1 To 300
+            For Each pdf In If(IO.Directory.Exists(dir), IO.Directory.GetFiles(dir, "*.pdf"), New String() {}).Where(Function(x) IO.File.GetLastWriteTime(x) >= since)
+                Using p = Process.Start(New ProcessStartInfo("pdftotext", $"""{pdf}"" -") With {.UseShellExecute = False, .RedirectStandardOutput = True})
+                    Dim text = p.StandardOutput.ReadToEnd()
+                    If text.Contains(inv) Then Return text
+                End Using
+            Next
+            Threading.Thread.Sleep(100)
+        Next
+        Return ""
+    End Function
+
+    ' TL15: a cash sale to a customer owing 100, paid in the payment popup with 50 cash: its receipt
+    ' shows the cash given, the change and the balance still 100; the next bill, settled by
+    ' SETTLE & PRINT, prints no cash given or change of its own.
+    <Fact>
+    Public Sub CashSale_ReceiptShowsItsTendersAndTheUnchangedBalance()
+        Dim tag = (Now.Ticks Mod 100000000).ToString()
+        Dim s = Setup(tag)
+        Dim since = Now.AddSeconds(-1)
+        Ui.Run(Sub()
+                   Dim f As New frmPOS()
+                   f.Show()
+                   Ui.CallPrivate(f, "LoadCustomerDetails", s.Cust)
+                   Add(f, s.Grill, 21D, 0) : Add(f, s.Drink, 10.5D, 0)
+                   Ui.Handlers(GetType(frmPaymentPopup)) = Sub(p) p.BeginInvoke(New Action(Sub()
+                                                                                              Ctl(Of TextBox)(p, "txtCash").Text = "50"
+                                                                                              Ctl(Of Button)(p, "btnConfirm").PerformClick()
+                                                                                          End Sub))
+                   Ctl(Of Button)(f, "btnPayment").PerformClick()
+                   Threading.Thread.Sleep(1100) ' invoice numbers are stamped to the second
+                   Add(f, s.Drink, 10.5D, 0)
+                   Ctl(Of Button)(f, "btnSettlePrint").PerformClick()
+                   Ui.CloseAll()
+               End Sub)
+        Dim first = Receipt(CStr(TestDb.Scalar(App.DbName, "SELECT invoice_no FROM sales_header WHERE cust_id = @p0", s.Cust)), since)
+        Dim second = Receipt(CStr(TestDb.Scalar(App.DbName, "SELECT invoice_no FROM sales_header ORDER BY invoice_id DESC LIMIT 1")), since)
+        Assert.Matches("Cash Given[\s\S]*\s50\.00\s+18\.50\s", first)
+        Assert.Matches("Prev\. Balance[^\n]*\s+100\.00\s+New Balance[^\n]*\s+100\.00\s", first)
+        Assert.Contains("Drink " & tag, second)
+        Assert.DoesNotContain("Cash Given", second) : Assert.DoesNotContain("Change", second)
+    End Sub
+
     ' TL10: with more than 200 products in the shop a category tap still shows its product; its size
     ' is picked in the size popup and a kitchen note added to the line; the on-screen keyboard's
     ' search narrows the grid; the product lookup adds a product at the typed quantity.
