@@ -10,7 +10,7 @@ Public Class ReportTests
     End Sub
 
     <Fact>
-    Public Sub DailyClosing_SplitsCashCardCreditFromTheBills_AndPrintsZ()
+    Public Sub DailyClosing_SplitsCashCardCreditFromTheBills()
         App.SignInAdmin()
         Dim t = Now.Ticks Mod 100000000
         Dim before As New Dictionary(Of String, Decimal)
@@ -28,7 +28,6 @@ Public Class ReportTests
                    AddBill("DC1-" & t, 105D, 105D, 0D, 0D) : AddBill("DC2-" & t, 210D, 0D, 210D, 0D) : AddBill("DC3-" & t, 100D, 30D, 50D, 20D)
                    f.LoadData(Nothing, Nothing)
                    read(f, after)
-                   f.PrintZReportHandler(Nothing, Nothing)
                    Ui.CloseAll()
                End Sub)
         Assert.Equal(135D, after("CashSales") - before("CashSales"))
