@@ -755,9 +755,9 @@ Public Class frmCustomerPayment
                     ' An empty folder setting falls back to the built-in folder. Trailing
                     ' backslashes are trimmed so the join below never doubles them.
                     Dim basePath As String = If(String.IsNullOrEmpty(My.Settings.BillSaveFolder), "C:\POS_Bills", My.Settings.BillSaveFolder).TrimEnd("\"c)
-                    Dim fullFolderPath As String = basePath & "\" & cleanFolder
+                    Dim fullFolderPath As String = Path.Combine(basePath, cleanFolder)
                     If Not Directory.Exists(fullFolderPath) Then Directory.CreateDirectory(fullFolderPath)
-                    sPath = fullFolderPath & "\" & ReceiptNoToPrint.Replace(":", "-") & ".png"
+                    sPath = Path.Combine(fullFolderPath, ReceiptNoToPrint.Replace(":", "-") & ".png")
                 End If
 
                 ' An empty sPath is passed when bills are not saved locally. The amount is parsed

@@ -507,9 +507,9 @@ Public Class frmSalesReturn
             If My.Settings.SaveBillsLocally Then
                 Dim safeFolderName As String = System.Text.RegularExpressions.Regex.Replace(PrintCustomer, "[\\/:*?""<>|]", "").Trim()
                 Dim defaultBaseFolder As String = If(String.IsNullOrEmpty(My.Settings.BillSaveFolder), "C:\POS_Bills", My.Settings.BillSaveFolder)
-                saveFolderPath = defaultBaseFolder.TrimEnd("\"c) & "\" & safeFolderName
+                saveFolderPath = System.IO.Path.Combine(defaultBaseFolder, safeFolderName)
                 If Not System.IO.Directory.Exists(saveFolderPath) Then System.IO.Directory.CreateDirectory(saveFolderPath)
-                localFilePath = saveFolderPath & "\" & retInvNo.Replace(":", "-") & ".png"
+                localFilePath = System.IO.Path.Combine(saveFolderPath, retInvNo.Replace(":", "-") & ".png")
             End If
 
             SaveReceiptAsPNG(localFilePath)

@@ -60,4 +60,44 @@ Public Class CustomerTests
                End Sub)
         Assert.Contains(Ui.Seen, Function(b) b.Contains("already been returned"))
     End Sub
+
+    <Fact>
+    Public Sub CustomerPayment_SaveAndShare_PutsTheReceiptPngInTheCustomersFolder()
+        App.SignInAdmin()
+        Dim name = "Receipt " & DateTime.Now.Ticks
+        TestDb.Exec(App.DbName, "INSERT INTO customers (name,phone,current_balance) VALUES (@p0,'0501234567',100)", name)
+        Dim cid = CInt(TestDb.Scalar(App.DbName, "SELECT cust_id FROM customers WHERE name=@p0", name))
+        Ui.Run(Sub()
+                   Ui.Handlers(GetType(frmWhatsAppWait)) = Sub(f) Ui.CallPrivate(f, "lblCloseX_Click", f, EventArgs.Empty)
+                   Dim p As New frmCustomerPayment() : p.Show()
+                   p.ShowEntry_New() : p.LoadCustomerDetails(cid)
+                   Ctl(Of TextBox)(p, "txtAmount").Text = "25"
+                   Ui.Answers.Enqueue(DialogResult.Yes)
+                   Ui.CallPrivate(Ui.Find(Of Button)(p, "WHATSAPP"), "OnClick", EventArgs.Empty)
+                   Ui.CloseAll()
+               End Sub)
+        Dim rcp = CStr(TestDb.Scalar(App.DbName, "SELECT receipt_no FROM customer_payments WHERE cust_id=@p0", cid))
+        Assert.True(IO.File.Exists(IO.Path.Combine(TestDb.Folder("bills"), name, rcp & ".png")), String.Join(" / ", Ui.Seen))
+    End Sub
+
+    <Fact>
+    Public Sub SalesReturn_ProcessAndShare_PutsTheCreditNotePngInTheCustomersFolder()
+        App.SignInAdmin()
+        Dim inv = "INV-S" & DateTime.Now.Ticks.ToString().Substring(8)
+        TestDb.Exec(App.DbName, "INSERT INTO customers (name,phone) VALUES (@p0,'0501234567')", "Return " & inv)
+        TestDb.Exec(App.DbName, "INSERT INTO products (item_code,item_name,sale_price,stock_qty,is_active) VALUES (@p0,'Tea',10,5,1)", inv)
+        TestDb.Exec(App.DbName, "INSERT INTO sales_header (invoice_no,invoice_date,cust_id,user_id,payment_type,grand_total,is_return) VALUES (@p0,NOW(),(SELECT cust_id FROM customers WHERE name=@p1),1,'CASH',10.5,0)", inv, "Return " & inv)
+        TestDb.Exec(App.DbName, "INSERT INTO sales_details (invoice_id,prod_id,unit_name,qty,rate,vat_amt,total_amt) VALUES ((SELECT invoice_id FROM sales_header WHERE invoice_no=@p0),(SELECT prod_id FROM products WHERE item_code=@p0),'PCS',1,10,0.5,10.5)", inv)
+        Ui.Run(Sub()
+                   Ui.Handlers(GetType(frmWhatsAppWait)) = Sub(w) Ui.CallPrivate(w, "lblCloseX_Click", w, EventArgs.Empty)
+                   Dim f As New frmSalesReturn() : f.Show()
+                   Ctl(Of TextBox)(f, "txtInvoiceNo").Text = inv
+                   Ui.CallPrivate(f, "LoadInvoice")
+                   Ui.Answers.Enqueue(DialogResult.Yes)
+                   Ui.CallPrivate(Ui.Find(Of Button)(f, "SHARE"), "OnClick", EventArgs.Empty)
+                   Ui.CloseAll()
+               End Sub)
+        Dim ret = CStr(TestDb.Scalar(App.DbName, "SELECT invoice_no FROM sales_header WHERE return_ref=@p0", inv))
+        Assert.True(IO.File.Exists(IO.Path.Combine(TestDb.Folder("bills"), "Return " & inv, ret & ".png")), String.Join(" / ", Ui.Seen))
+    End Sub
 End Class
