@@ -363,7 +363,7 @@ Public Class frmCustomerLedger
             ' The capture is sized to the full content: visible column widths plus
             ' RowHeadersWidth, and visible row heights plus the header height, each with 20 pixels
             ' of margin.
-            Dim gridWidth = gridLedger.Columns.GetColumnsWidth(DataGridViewElementStates.Visible) + gridLedger.RowHeadersWidth + 20
+            Dim gridWidth = gridLedger.Columns.Cast(Of DataGridViewColumn)().Where(Function(c) c.Visible).Sum(Function(c) c.Width) + gridLedger.RowHeadersWidth + 20
             Dim gridHeight = gridLedger.Rows.GetRowsHeight(DataGridViewElementStates.Visible) + gridLedger.ColumnHeadersHeight + 20
             Dim bmp As New Bitmap(gridWidth, gridHeight)
             gridLedger.DrawToBitmap(bmp, New Rectangle(0, 0, gridWidth, gridHeight))

@@ -380,7 +380,7 @@ Partial Public Class frmSupplierLedger
         Try
             ' Width is the visible columns plus RowHeadersWidth plus a 20-pixel margin; height is
             ' the visible rows plus the column header plus 20.
-            Dim totalWidth = gridLedger.Columns.GetColumnsWidth(DataGridViewElementStates.Visible) + gridLedger.RowHeadersWidth + 20
+            Dim totalWidth = gridLedger.Columns.Cast(Of DataGridViewColumn)().Where(Function(c) c.Visible).Sum(Function(c) c.Width) + gridLedger.RowHeadersWidth + 20
             Dim totalHeight = gridLedger.Rows.GetRowsHeight(DataGridViewElementStates.Visible) + gridLedger.ColumnHeadersHeight + 20
 
             Dim bmp As New Bitmap(totalWidth, totalHeight)

@@ -342,7 +342,7 @@ Public Class frmSupplierLedger
         Try
             ' The image width adds the visible column widths, RowHeadersWidth and a 20 px margin.
             ' For example, columns totalling 760 px with a 40 px RowHeadersWidth give 820 px.
-            Dim gridWidth As Integer = gridLedger.Columns.GetColumnsWidth(DataGridViewElementStates.Visible) + gridLedger.RowHeadersWidth + 20
+            Dim gridWidth As Integer = gridLedger.Columns.Cast(Of DataGridViewColumn)().Where(Function(c) c.Visible).Sum(Function(c) c.Width) + gridLedger.RowHeadersWidth + 20
             ' The height is all visible row heights plus the 40 px header row and a 20 px margin.
             Dim gridHeight As Integer = gridLedger.Rows.GetRowsHeight(DataGridViewElementStates.Visible) + gridLedger.ColumnHeadersHeight + 20
 

@@ -100,4 +100,47 @@ Public Class CustomerTests
         Dim ret = CStr(TestDb.Scalar(App.DbName, "SELECT invoice_no FROM sales_header WHERE return_ref=@p0", inv))
         Assert.True(IO.File.Exists(IO.Path.Combine(TestDb.Folder("bills"), "Return " & inv, ret & ".png")), String.Join(" / ", Ui.Seen))
     End Sub
+
+    <Fact>
+    Public Sub LedgerShareImages_HoldTheWholeGrid()
+        App.SignInAdmin()
+        Dim name = "Ledger " & DateTime.Now.Ticks
+        TestDb.Exec(App.DbName, "INSERT INTO customers (name,current_balance) VALUES (@p0,0)", name)
+        Dim cid = CInt(TestDb.Scalar(App.DbName, "SELECT cust_id FROM customers WHERE name=@p0", name))
+        TestDb.Exec(App.DbName, "INSERT INTO suppliers (company_name) VALUES (@p0)", name)
+        Dim sid = CInt(TestDb.Scalar(App.DbName, "SELECT supp_id FROM suppliers WHERE company_name=@p0", name))
+        Dim widths As New List(Of Integer)
+        ' Where the grid's last visible column ends on screen.
+        Dim gridRight = Function(g As DataGridView) g.Columns.Cast(Of DataGridViewColumn)().Where(Function(c) c.Visible).Max(Function(c) g.GetColumnDisplayRectangle(c.Index, False).Right)
+        Ui.Run(Sub()
+                   Dim p As New frmCustomerPayment() : p.Show()
+                   p.ShowEntry_New() : p.LoadCustomerDetails(cid)
+                   Ctl(Of TextBox)(p, "txtAmount").Text = "10"
+                   Ui.Answers.Enqueue(DialogResult.Yes)
+                   p.SavePayment()
+                   Dim sp As New frmSupplierPayment() : sp.Show()
+                   sp.ShowEntry_New() : sp.LoadSupplierDetails(sid)
+                   Ctl(Of TextBox)(sp, "txtAmount").Text = "10"
+                   Ui.Answers.Enqueue(DialogResult.Yes)
+                   sp.SavePayment()
+                   Dim l As New frmCustomerLedger() : l.Show()
+                   Ctl(Of ComboBox)(l, "cmbCustomer").SelectedValue = cid
+                   l.LoadLedger(l, EventArgs.Empty)
+                   Ui.CallPrivate(l, "ShareLedger", l, EventArgs.Empty)
+                   Dim png = IO.Directory.GetFiles(IO.Path.Combine(TestDb.Folder("bills"), name), "Statement_*.png").Single()
+                   Using img = Image.FromFile(png) : widths.Add(img.Width) : End Using
+                   widths.Add(gridRight(Ctl(Of DataGridView)(l, "gridLedger")))
+                   Dim sl As New frmSupplierLedger() : sl.Show()
+                   Ctl(Of ComboBox)(sl, "cmbSupplier").SelectedValue = sid
+                   sl.LoadLedger(Nothing, Nothing)
+                   Ui.CallPrivate(sl, "ShareLedger", sl, EventArgs.Empty)
+                   ' Mono's clipboard hands no image back (GetImage is Nothing): the image is read from its store.
+                   Dim clip = GetType(Form).Assembly.GetType("System.Windows.Forms.XplatUIX11").GetField("Clipboard", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing)
+                   widths.Add(DirectCast(Ui.GetField(clip, "image_source"), Image).Width)
+                   widths.Add(gridRight(Ctl(Of DataGridView)(sl, "gridLedger")))
+                   Ui.CloseAll()
+               End Sub)
+        Assert.True(widths(0) >= widths(1), "customer statement " & widths(0) & " px for a grid ending at " & widths(1))
+        Assert.True(widths(2) >= widths(3), "supplier statement " & widths(2) & " px for a grid ending at " & widths(3))
+    End Sub
 End Class
