@@ -57,6 +57,8 @@ Module modTheme
             f.FormBorderStyle = FormBorderStyle.None ' Remove borders when inside parent
             ' Docked, an MDI child loops in Mono's MDI layout: there it fills the area maximised.
             If Type.GetType("Mono.Runtime") Is Nothing Then f.Dock = DockStyle.Fill Else f.WindowState = FormWindowState.Maximized ' Fill the MDI area
+            ' Maximising there scrolls an AutoScroll child to its end (Settings showed blank): back to the top once shown.
+            If Type.GetType("Mono.Runtime") IsNot Nothing Then AddHandler f.Shown, Sub() f.AutoScrollPosition = Point.Empty
         End If
 
         ' Loop through all controls

@@ -66,4 +66,19 @@ Public Class AdminTests
                End Sub)
         Assert.True(saveOn, String.Join(" / ", Ui.Seen))
     End Sub
+
+    <Fact>
+    Public Sub Settings_OpenedFromTheDashboard_ShowsItsTop()
+        App.SignInAdmin()
+        Dim scrolled As Point
+        Ui.Run(Sub()
+                   Dim d As New frmMainDashboard() : d.Show()
+                   d.OpenSettings(d, EventArgs.Empty)
+                   Dim s = Application.OpenForms.OfType(Of frmSettings)().First()
+                   For i = 1 To 20 : Application.DoEvents() : Threading.Thread.Sleep(20) : Next
+                   scrolled = s.AutoScrollPosition
+                   Ui.CloseAll()
+               End Sub)
+        Assert.Equal(Point.Empty, scrolled)
+    End Sub
 End Class
