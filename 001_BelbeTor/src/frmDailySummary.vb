@@ -105,7 +105,7 @@ Partial Public Class frmDailySummary
     ''' <summary>
     ''' Runs every query for the chosen day in a fixed order and stores the results in the form
     ''' fields. It then derives cash sales and net cash and redraws the report. Later steps depend
-    ''' on earlier ones: CashSales needs TotalSales, TotalReturn, CreditSales and CardSales, and
+    ''' on earlier ones: CashSales needs TotalSales, CreditSales and CardSales, and
     ''' CashInHand needs TotalCashReceived.
     ''' </summary>
     Sub LoadData(sender As Object, e As EventArgs)
@@ -183,10 +183,10 @@ Partial Public Class frmDailySummary
             CreditSales = If(IsDBNull(cmd.ExecuteScalar()), 0, Convert.ToDecimal(cmd.ExecuteScalar()))
 
 
-            ' Cash sales are whatever is left of net sales after credit and card. For example,
-            ' 5000 - 200 - 1500 - 1000 = 2300. A negative result, such as 1000 - 0 - 800 - 400 =
-            ' -200, is clamped to 0.
-            CashSales = TotalSales - TotalReturn - CreditSales - CardSales
+            ' Cash sales are whatever is left of the sales after credit and card. For example,
+            ' 5000 - 1500 - 1000 = 2500. Returns come off net sales, and only cash returns off the
+            ' cash in hand below. A negative result is clamped to 0.
+            CashSales = TotalSales - CreditSales - CardSales
             If CashSales < 0 Then CashSales = 0
 
             ' --- PURCHASE CALCULATION ---
