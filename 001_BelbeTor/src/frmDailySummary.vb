@@ -210,9 +210,8 @@ Partial Public Class frmDailySummary
             dr.Close()
 
             ' --- COLLECTIONS (RECEIVED) CALCULATION ---
-            Dim sqlRec As String = "SELECT COUNT(*), SUM(credit) FROM customer_ledger " &
-                                   "WHERE DATE(txn_date) = @d " &
-                                   "AND txn_type <> 'Return' AND description NOT LIKE '%Upfront%'"
+            Dim sqlRec As String = "SELECT COUNT(*), SUM(amount) FROM customer_payments " &
+                                   "WHERE DATE(payment_date) = @d"
 
             ' A new command object has no parameters, so @d is added again. Every query after this
             ' one shares this second command.
@@ -220,25 +219,24 @@ Partial Public Class frmDailySummary
             cmd.Parameters.AddWithValue("@d", RepDate)
             dr = cmd.ExecuteReader()
             If dr.Read() Then
-                ' Ledger rows whose description contains "Upfront" are excluded so that upfront
-                ' sale payments are not counted twice as collections.
+                ' Customer payments as they stand: an edit changes the amount and a void removes
+                ' the payment, as the Collection report reads them. Upfront sale payments are not
+                ' in this table, so they are not counted twice as collections.
                 CountReceived = If(IsDBNull(dr(0)), 0, Convert.ToInt32(dr(0)))
                 TotalReceived = If(IsDBNull(dr(1)), 0, Convert.ToDecimal(dr(1)))
             End If
             dr.Close()
 
             ' Calculate Cash and Card Collections breakdown
-            Dim cashRecSql As String = "SELECT SUM(credit) FROM customer_ledger WHERE DATE(txn_date) = @d " &
-                                       "AND txn_type <> 'Return' AND description LIKE '%(CARD)%' AND description NOT LIKE '%Upfront%'"
-            ' This query matches the "(CARD)" marker and its result goes to CardCollections.
-            ' Collections with neither marker count toward TotalReceived but toward neither
+            Dim cashRecSql As String = "SELECT SUM(amount) FROM customer_payments WHERE DATE(payment_date) = @d AND payment_mode = 'CARD'"
+            ' This query matches the CARD mode and its result goes to CardCollections.
+            ' Collections in another mode count toward TotalReceived but toward neither
             ' breakdown.
             cmd.CommandText = cashRecSql
             CardCollections = If(IsDBNull(cmd.ExecuteScalar()), 0, Convert.ToDecimal(cmd.ExecuteScalar()))
 
-            Dim cardRecSql As String = "SELECT SUM(credit) FROM customer_ledger WHERE DATE(txn_date) = @d " &
-                                       "AND txn_type <> 'Return' AND description LIKE '%(CASH)%' AND description NOT LIKE '%Upfront%'"
-            ' This query matches the "(CASH)" marker and its result goes to CashCollections.
+            Dim cardRecSql As String = "SELECT SUM(amount) FROM customer_payments WHERE DATE(payment_date) = @d AND payment_mode = 'CASH'"
+            ' This query matches the CASH mode and its result goes to CashCollections.
             cmd.CommandText = cardRecSql
             CashCollections = If(IsDBNull(cmd.ExecuteScalar()), 0, Convert.ToDecimal(cmd.ExecuteScalar()))
 

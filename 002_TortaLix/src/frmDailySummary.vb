@@ -18,8 +18,8 @@ Partial Public Class frmDailySummary
     Private CountReturn As Integer = 0
     Private CashReturn As Decimal = 0, CardReturn As Decimal = 0, CreditReturn As Decimal = 0
     ''' <summary>
-    ''' TotalReceived counts every customer_ledger row of the day that is not a Return and not
-    ''' Upfront. TotalCashReceived and TotalCardReceived add the derived sales figures to the
+    ''' TotalReceived sums the day's customer payments as they stand (voided ones are removed).
+    ''' TotalCashReceived and TotalCardReceived add the derived sales figures to the
     ''' collections.
     ''' </summary>
     Private TotalReceived As Decimal, TotalCashReceived As Decimal, TotalCardReceived As Decimal, CountReceived As Integer
@@ -215,12 +215,12 @@ Partial Public Class frmDailySummary
                 End If
                 rs.Close()
 
-                ' --- 3. PAYMENTS RECEIVED (STRICT ISOLATION RULE: Only from Payment Ledger, excluding Upfront) ---
-                ' AND txn_type <> 'Return' prevents upfront returns from leaking in
-                Dim qRec As String = "SELECT COUNT(*), SUM(credit) FROM customer_ledger WHERE " & txBizDaySql & " = '" & dStr & "' AND txn_type <> 'Return' AND description NOT LIKE '%Upfront%'"
-                ' Collections leave out Return rows and anything described as Upfront, so they
-                ' never overlap with the upfront-based sales figures above.
+                ' --- 3. PAYMENTS RECEIVED (customer payments as they stand, as the Collection report reads them) ---
+                Dim qRec As String = "SELECT COUNT(*), SUM(amount) FROM customer_payments WHERE " & modHelpers.GetBusinessDaySQL("payment_date") & " = @d"
+                ' An edit changes a payment's amount and a void removes it; upfront sale payments
+                ' are not in this table, so they never overlap with the sales figures above.
                 cmd = New MySqlCommand(qRec, dbConn)
+                cmd.Parameters.AddWithValue("@d", dStr)
                 rs = cmd.ExecuteReader()
 
                 If rs.Read() Then
@@ -230,14 +230,14 @@ Partial Public Class frmDailySummary
                 rs.Close()
 
                 ' Calculate Card Collections (Excluding Upfront)
-                Dim qColCard As String = "SELECT SUM(credit) FROM customer_ledger WHERE " & txBizDaySql & " = '" & dStr & "' AND txn_type <> 'Return' AND description LIKE '%(CARD)%' AND description NOT LIKE '%Upfront%'"
-                ' Only descriptions tagged "(CARD)" or "(CASH)" are split. A collection with
-                ' neither tag counts toward TotalReceived but appears in neither split.
+                Dim qColCard As String = "SELECT SUM(amount) FROM customer_payments WHERE " & modHelpers.GetBusinessDaySQL("payment_date") & " = @d AND payment_mode = 'CARD'"
+                ' Only the CARD and CASH modes are split. A collection in another mode counts
+                ' toward TotalReceived but appears in neither split.
                 cmd.CommandText = qColCard
                 CardCollections = If(IsDBNull(cmd.ExecuteScalar()), 0D, Convert.ToDecimal(cmd.ExecuteScalar()))
 
                 ' Calculate Cash Collections (Excluding Upfront)
-                Dim qColCash As String = "SELECT SUM(credit) FROM customer_ledger WHERE " & txBizDaySql & " = '" & dStr & "' AND txn_type <> 'Return' AND description LIKE '%(CASH)%' AND description NOT LIKE '%Upfront%'"
+                Dim qColCash As String = "SELECT SUM(amount) FROM customer_payments WHERE " & modHelpers.GetBusinessDaySQL("payment_date") & " = @d AND payment_mode = 'CASH'"
                 cmd.CommandText = qColCash
                 CashCollections = If(IsDBNull(cmd.ExecuteScalar()), 0D, Convert.ToDecimal(cmd.ExecuteScalar()))
 

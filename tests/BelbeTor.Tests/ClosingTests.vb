@@ -41,4 +41,32 @@ Public Class ClosingTests
         Assert.Equal(300D, after(0) - before(0))
         Assert.Equal(200D, after(1) - before(1))
     End Sub
+
+    <Fact>
+    Public Sub DailyClosing_CollectionsAreTheCustomerPaymentsAsTheyStand()
+        App.SignInAdmin()
+        Dim name = "Coll " & DateTime.Now.Ticks
+        TestDb.Exec(App.DbName, "INSERT INTO customers (name,current_balance) VALUES (@p0,100)", name)
+        Dim cid = CInt(TestDb.Scalar(App.DbName, "SELECT cust_id FROM customers WHERE name=@p0", name))
+        Dim before(), after() As Decimal
+        Ui.Run(Sub()
+                   Dim z As New frmDailySummary() : z.Show()
+                   before = Figures(z, "TotalReceived", "CashCollections", "CardCollections", "CountReceived")
+                   Dim p As New frmCustomerPayment() : p.Show()
+                   Dim g = Ctl(Of DataGridView)(p, "gridHistory")
+                   Dim pay = Sub(amount As String, mode As String)
+                                 Ctl(Of TextBox)(p, "txtAmount").Text = amount : Ctl(Of ComboBox)(p, "cmbMode").Text = mode
+                                 Ui.Answers.Enqueue(DialogResult.Yes)
+                                 p.SavePayment()
+                             End Sub
+                   Dim pick = Sub() g.CurrentCell = g.Rows.Cast(Of DataGridViewRow)().First(Function(r) CInt(r.Cells("ID").Value) = CInt(TestDb.Scalar(App.DbName, "SELECT MAX(payment_id) FROM customer_payments WHERE cust_id=@p0", cid))).Cells("Amount")
+                   p.ShowEntry_New() : p.LoadCustomerDetails(cid) : pay("30", "CASH")
+                   pick() : Ui.CallPrivate(p, "EditPayment_Click", p, EventArgs.Empty) : pay("40", "CASH")
+                   p.ShowEntry_New() : p.LoadCustomerDetails(cid) : pay("50", "CARD")
+                   pick() : Ui.Answers.Enqueue(DialogResult.Yes) : Ui.CallPrivate(p, "DeletePayment_Click", p, EventArgs.Empty)
+                   after = Figures(z, "TotalReceived", "CashCollections", "CardCollections", "CountReceived")
+                   Ui.CloseAll()
+               End Sub)
+        Assert.Equal({40D, 40D, 0D, 1D}, after.Zip(before, Function(a, b) a - b).ToArray())
+    End Sub
 End Class
