@@ -48,6 +48,7 @@ Partial Public Class frmHoldList
         pnlTop.Height = 50
         pnlTop.BackColor = Color.White
         Me.Controls.Add(pnlTop)
+        pnlTop.BringToFront()
 
         Dim lblTitle As New Label()
         lblTitle.Text = "HELD TRANSACTIONS"
@@ -71,8 +72,7 @@ Partial Public Class frmHoldList
 
         ' 3. Grid
         gridHolds = New DataGridView()
-        gridHolds.Dock = DockStyle.Top
-        gridHolds.Height = 350
+        gridHolds.Dock = DockStyle.Fill
         gridHolds.ReadOnly = True
         gridHolds.SelectionMode = DataGridViewSelectionMode.FullRowSelect
         gridHolds.RowHeadersVisible = False
@@ -82,12 +82,13 @@ Partial Public Class frmHoldList
         ' bill in the same way.
         AddHandler gridHolds.CellDoubleClick, Sub() SelectAndClose()
         Me.Controls.Add(gridHolds)
+        gridHolds.BringToFront()
 
         ' 4. Big Recall Button at Bottom
         btnRecall = New Button()
         btnRecall.Text = "RECALL SELECTED"
-        btnRecall.Size = New Size(200, 40)
-        btnRecall.Location = New Point(230, 410) ' Centered below grid
+        btnRecall.Height = 40
+        btnRecall.Dock = DockStyle.Bottom
         btnRecall.BackColor = Color.SeaGreen
         btnRecall.ForeColor = Color.White
         btnRecall.FlatStyle = FlatStyle.Flat

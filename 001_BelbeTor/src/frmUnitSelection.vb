@@ -66,6 +66,7 @@ Public Class frmUnitSelection
         AddHandler gridUnits.KeyDown, AddressOf gridUnits_KeyDown
         
         Me.Controls.Add(gridUnits)
+        gridUnits.BringToFront()
         
         LoadUnits()
     End Sub

@@ -48,6 +48,7 @@ Public Class frmHoldList
     Private Sub SetupLayout()
         Dim pnlButtons As New Panel With {.Dock = DockStyle.Top, .Height = 50, .BackColor = Color.White}
         Me.Controls.Add(pnlButtons)
+        pnlButtons.BringToFront()
 
         Dim lblTitle As New Label With {.Text = "HELD TRANSACTIONS", .Font = New Font("Segoe UI", 12, FontStyle.Bold), .Location = New Point(15, 15), .AutoSize = True}
         pnlButtons.Controls.Add(lblTitle)
@@ -56,10 +57,11 @@ Public Class frmHoldList
         AddHandler btnClearAll.Click, AddressOf ClearAllBills
         pnlButtons.Controls.Add(btnClearAll)
 
-        gridHolds = New DataGridView With {.Dock = DockStyle.Top, .Height = 350, .ReadOnly = True, .SelectionMode = DataGridViewSelectionMode.FullRowSelect, .RowHeadersVisible = False, .BackgroundColor = Color.White, .AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.Fill}
+        gridHolds = New DataGridView With {.Dock = DockStyle.Fill, .ReadOnly = True, .SelectionMode = DataGridViewSelectionMode.FullRowSelect, .RowHeadersVisible = False, .BackgroundColor = Color.White, .AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.Fill}
         Me.Controls.Add(gridHolds)
+        gridHolds.BringToFront()
 
-        btnRecall = New Button With {.Text = "RECALL SELECTED", .Size = New Size(200, 40), .Location = New Point(230, 410), .BackColor = Color.SeaGreen, .ForeColor = Color.White, .FlatStyle = FlatStyle.Flat, .Font = New Font("Segoe UI", 10, FontStyle.Bold)}
+        btnRecall = New Button With {.Text = "RECALL SELECTED", .Height = 40, .Dock = DockStyle.Bottom, .BackColor = Color.SeaGreen, .ForeColor = Color.White, .FlatStyle = FlatStyle.Flat, .Font = New Font("Segoe UI", 10, FontStyle.Bold)}
         ' SelectAndClose and ClearAllBills take no parameters; VB's relaxed delegate conversion
         ' lets AddressOf wire them to Click and CellDoubleClick events.
         AddHandler btnRecall.Click, AddressOf SelectAndClose

@@ -50,6 +50,7 @@ Public Class frmUnitSelection
         AddHandler gridUnits.DoubleClick, AddressOf SelectItem
         AddHandler gridUnits.KeyDown, AddressOf gridUnits_KeyDown
         Me.Controls.Add(gridUnits)
+        gridUnits.BringToFront()
 
         LoadUnits()
     End Sub

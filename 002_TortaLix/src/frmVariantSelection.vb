@@ -47,6 +47,7 @@ Public Class frmVariantSelection
         flowMain.Padding = New Padding(10)
         flowMain.AutoScroll = True
         Me.Controls.Add(flowMain)
+        flowMain.BringToFront()
 
         ' An empty table produces no variant buttons, leaving only the title and Cancel. A DBNull
         ' sale_price makes Convert.ToDecimal throw here, during Load.

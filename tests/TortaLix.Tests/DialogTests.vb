@@ -61,4 +61,40 @@ Public Class DialogTests
         Assert.Equal(2, rows("frmUnitSelection")) : Assert.Equal("Box", unit.SelectedUnit) : Assert.Equal(12D, unit.SelectedMultiplier) : Assert.Equal(110D, unit.SelectedPrice)
         Assert.Equal(2, rows("frmVariantSelection")) : Assert.Equal("Large", vari.SelectedVariant) : Assert.Equal(12D, vari.SelectedPrice)
     End Sub
+
+    ' TL26: each dialog shows its title at the top, then its rows and its buttons, no part covered by
+    ' another or cut off by the window.
+    <Fact>
+    Public Sub Dialogs_ShowTitleRowsAndButtons()
+        App.SignInAdmin()
+        Dim tag = (Now.Ticks Mod 100000000).ToString("00000000")
+        TestDb.Exec(App.DbName, "INSERT INTO units (unit_name) VALUES (@p0)", "L" & tag)
+        TestDb.Exec(App.DbName, "INSERT INTO products (item_name, sale_price, unit_id) VALUES (@p0, 10, (SELECT MAX(unit_id) FROM units))", "Lay " & tag)
+        TestDb.Exec(App.DbName, "INSERT INTO sales_hold_header (hold_date, cust_name, total_amount, note) VALUES (NOW(), @p0, 30, 'later')", "Lay " & tag)
+        Dim pid = CInt(TestDb.Scalar(App.DbName, "SELECT MAX(prod_id) FROM products"))
+        Dim seen As New Dictionary(Of String, String)
+        Ui.Run(Sub()
+                   Dim look = Sub(f As Form)
+                                  Application.DoEvents()
+                                  Dim parts = f.Controls.Cast(Of Control)().Where(Function(c) c.Visible).ToList()
+                                  Dim covered = parts.Where(Function(c) Not f.ClientRectangle.Contains(c.Bounds) OrElse parts.Any(Function(o) f.Controls.GetChildIndex(o) < f.Controls.GetChildIndex(c) AndAlso o.Bounds.IntersectsWith(c.Bounds)))
+                                  Dim head = parts.Where(Function(c) c.Top = 0).SelectMany(Function(c) {c}.Concat(Ui.AllControls(c))).OfType(Of Label)()
+                                  seen(f.GetType().Name) = String.Join(" ", head.Select(Function(l) l.Text)) & "|" & String.Join(",", covered.Select(Function(c) c.GetType().Name & c.Text))
+                                  f.Close()
+                              End Sub
+                   For Each t In {GetType(frmUnitSelection), GetType(frmHoldList), GetType(frmVariantSelection)}
+                       Ui.Handlers(t) = look
+                   Next
+                   Dim dt As New DataTable()
+                   dt.Columns.Add("variant_name") : dt.Columns.Add("sale_price", GetType(Decimal))
+                   For i = 1 To 3 : dt.Rows.Add("Size " & i, 8D + i) : Next
+                   For Each f As Form In {New frmUnitSelection(pid), New frmHoldList(), New frmVariantSelection(dt)}
+                       f.ShowDialog()
+                   Next
+                   Ui.CloseAll()
+               End Sub)
+        Assert.Equal("Select Unit|", seen("frmUnitSelection"))
+        Assert.Equal("Held Transactions|", seen("frmHoldList"))
+        Assert.Equal("Select Variant:|", seen("frmVariantSelection"))
+    End Sub
 End Class
