@@ -71,6 +71,7 @@ Public Class frmDeliveryBoySummary
         }
         gridSummary.AlternatingRowsDefaultCellStyle.BackColor = Color.FromArgb(245, 245, 250)
         Me.Controls.Add(gridSummary)
+        gridSummary.BringToFront()
 
         ' 3. Footer Panel
         Dim pnlFooter As New Panel With {.Dock = DockStyle.Bottom, .Height = 60, .BackColor = Color.LightGray}

@@ -7,7 +7,7 @@ Public Class RestaurantTests
     End Function
 
     ' TL10, TL13, TL15, TL18: a delivery order sent to the kitchen, its driver assigned from the KOT
-    ' list, settled by split tender, then collected on the delivery summary.
+    ' list, settled by split tender, then collected on the delivery summary (its rows in view).
     <Fact>
     Public Sub Delivery_AssignDriverSettleSplitCollect()
         App.SignInAdmin()
@@ -19,7 +19,7 @@ Public Class RestaurantTests
         Dim boy = Id("SELECT db_id FROM delivery_boys WHERE name = @p0", "Ravi " & tag)
         Dim prod = Id("SELECT prod_id FROM products WHERE item_code = @p0", "R" & tag)
         Dim cust = Id("SELECT cust_id FROM customers WHERE name = @p0", "Dana " & tag)
-        Dim kot = 0, summaryRows = 0
+        Dim kot = 0, summaryRows = 0, gridClear = False
         Ui.Run(Sub()
                    Dim f As New frmPOS()
                    f.Show()
@@ -44,12 +44,15 @@ Public Class RestaurantTests
                    Ui.CallPrivate(s, "LoadReport")
                    Dim g = DirectCast(Ui.GetField(s, "gridSummary"), DataGridView)
                    summaryRows = g.Rows.Count
+                   Dim bars = s.Controls.OfType(Of Panel)().ToList()
+                   gridClear = g.Top >= bars.First(Function(b) b.Dock = DockStyle.Top).Bottom AndAlso g.Bottom <= bars.First(Function(b) b.Dock = DockStyle.Bottom).Top
                    g.Rows.Cast(Of DataGridViewRow)().First(Function(r) CInt(r.Cells("db_id").Value) = boy).Selected = True
                    Ui.Answers.Enqueue(DialogResult.Yes)
                    Ui.CallPrivate(s, "btnSettle_Click", Nothing, EventArgs.Empty)
                    Ui.CloseAll()
                End Sub)
         Assert.True(summaryRows > 0)
+        Assert.True(gridClear, "the drivers' rows lie below the header and above the footer")
         Dim inv = Id("SELECT MAX(invoice_id) FROM sales_header WHERE cust_id = @p0", cust)
         Assert.Equal(boy, Id("SELECT delivery_boy_id FROM sales_header WHERE invoice_id = @p0", inv))
         Assert.Equal("SPLIT|20.00|10.00|Collected", CStr(TestDb.Scalar(App.DbName, "SELECT CONCAT_WS('|', payment_type, cash_amt, card_amt, delivery_status) FROM sales_header WHERE invoice_id = @p0", inv)))
