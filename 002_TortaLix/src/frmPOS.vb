@@ -1392,7 +1392,6 @@ Public Class frmPOS
         SelectedDeliveryBoyID = 0
         SelectedOnlinePlatform = ""
         CurrentKOTID = 0
-        FinalCashTendered = 0D : FinalCardTendered = 0D : FinalChangeAmount = 0D
         btnSendKOT.Text = "👨‍🍳 SEND KOT"
         lblKOT.Text = "NEW ORDER"
         lblKOT.ForeColor = Color.DarkRed
@@ -2126,6 +2125,7 @@ Public Class frmPOS
         Catch ex As Exception
             MessageBox.Show("Error finalizing sale: " & ex.Message, "Settlement Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
         Finally
+            FinalCashTendered = 0D : FinalCardTendered = 0D : FinalChangeAmount = 0D
             DisconnectDB()
         End Try
     End Sub

@@ -51,8 +51,9 @@ Public Class ShortcutTests
         Assert.Equal(0L, CLng(TestDb.Scalar(App.DbName, "SELECT COUNT(*) FROM restaurant_kot_master WHERE kot_id = @p0", kot)))
     End Sub
 
-    ' TL15, TL17: a sale settled from the payment popup with a WhatsApp receipt (PNG saved, no
-    ' WhatsApp here), then the drawer, history, purchase, supplier payment and expense shortcuts.
+    ' TL15, TL17: two sales settled from the payment popup with a WhatsApp receipt (PNG saved, no
+    ' WhatsApp here), each image with its own bill's tenders, then the drawer, history, purchase,
+    ' supplier payment and expense shortcuts.
     <Fact>
     Public Sub WhatsAppReceipt_AndShortcuts()
         App.SignInAdmin()
@@ -62,22 +63,28 @@ Public Class ShortcutTests
         TestDb.Exec(App.DbName, "INSERT INTO customers (name, phone) VALUES (@p0, '050 123 4567')", "Omar " & tag)
         Dim prod = Id("SELECT prod_id FROM products WHERE item_code = @p0", "W" & tag)
         Dim cust = Id("SELECT cust_id FROM customers WHERE name = @p0", "Omar " & tag)
-        Dim waUrl = "", boxes = "", opened = ""
+        Dim waUrl = "", boxes = "", opened = "", pay = {"20", ""}
         Ui.Run(Sub()
                    Dim f As New frmPOS()
                    f.Show()
-                   Ui.CallPrivate(f, "LoadCustomerDetails", cust)
-                   Ui.CallPrivate(f, "AddItemToCartDirect", prod, "", "Karak", 18D, 0, "", 0)
-                   Application.DoEvents()
                    Ui.Handlers(GetType(frmPaymentPopup)) = Sub(p) p.BeginInvoke(New Action(Sub()
-                                                                                              DirectCast(Ui.GetField(p, "_txtCash"), TextBox).Text = "20"
+                                                                                              DirectCast(Ui.GetField(p, "_txtCash"), TextBox).Text = pay(0)
+                                                                                              DirectCast(Ui.GetField(p, "_txtCard"), TextBox).Text = pay(1)
                                                                                               Ui.CallPrivate(p, "btnConfirmA4_Click", Nothing, EventArgs.Empty)
                                                                                           End Sub))
                    Ui.Handlers(GetType(frmWhatsAppWait)) = Sub(w)
                                                                waUrl = DirectCast(w, frmWhatsAppWait).TargetUrl
                                                                w.BeginInvoke(New Action(Sub() Ui.CallPrivate(w, "lblCloseX_Click", Nothing, EventArgs.Empty)))
                                                            End Sub
-                   Ui.CallPrivate(f, "btnPayment_Click", f, EventArgs.Empty)
+                   ' Cash 20 on 18 (Cash Given and Change on its receipt), then card 18 (Card Paid alone).
+                   For Each tender In {({"20", ""}), ({"", "18"})}
+                       pay = tender
+                       Ui.CallPrivate(f, "LoadCustomerDetails", cust)
+                       Ui.CallPrivate(f, "AddItemToCartDirect", prod, "", "Karak", 18D, 0, "", 0)
+                       Application.DoEvents()
+                       Ui.CallPrivate(f, "btnPayment_Click", f, EventArgs.Empty)
+                       Threading.Thread.Sleep(1100) ' invoice numbers are stamped to the second
+                   Next
                    Ui.Seen.Clear()
                    For Each t In {"DRAWER", "HISTORY", "PURCH", "SUPP", "EXP"}
                        Ui.Find(Of Button)(f, t).PerformClick()
@@ -89,7 +96,10 @@ Public Class ShortcutTests
                End Sub)
         Dim inv = CStr(TestDb.Scalar(App.DbName, "SELECT MAX(invoice_no) FROM sales_header WHERE cust_id = @p0", cust))
         Assert.Contains("phone=0501234567&text=*TAX INVOICE*%0A%0AInvoice No: " & inv, waUrl)
-        Assert.True(IO.File.Exists(IO.Path.Combine(TestDb.Folder("bills"), "Omar " & tag, inv & ".png")))
+        Dim heights = CStr(TestDb.Scalar(App.DbName, "SELECT GROUP_CONCAT(invoice_no ORDER BY invoice_id) FROM sales_header WHERE cust_id = @p0", cust)).Split(","c).
+            Select(Function(n) Drawing.Image.FromFile(IO.Path.Combine(TestDb.Folder("bills"), "Omar " & tag, n & ".png")).Height).ToList()
+        ' The receipt grows 15 for Cash Given, 20 for Change and 15 for Card Paid: the first image is 20 taller.
+        Assert.Equal(20, heights(0) - heights(1))
         Assert.Contains("Cash Drawer Release Signal Sent", boxes)
         Assert.Contains("Total Sales: AED", boxes)
         Assert.EndsWith("frmPurchase,frmSupplierPayment,frmExpenseEntry", opened)
