@@ -705,7 +705,11 @@ Public Class frmPurchase
                     Dim dbImagePath As String = OldUploadedFile
                     ' dbImagePath starts as the stored path. An edit that attaches nothing, or
                     ' clears the attachment, therefore keeps the path the header already had.
-                    If UploadedFile <> "" AndAlso File.Exists(UploadedFile) Then
+                    ' With local copies of purchase documents off, the bill keeps the attached
+                    ' file's own path and nothing is copied.
+                    If UploadedFile <> "" AndAlso File.Exists(UploadedFile) AndAlso Not GlobalEnablePurchaseImages Then
+                        dbImagePath = UploadedFile
+                    ElseIf UploadedFile <> "" AndAlso File.Exists(UploadedFile) Then
                         ' Uses GlobalPurchaseImageFolder when it is set, or a PurchaseDocs folder
                         ' beside the executable when it is empty.
                         Dim targetFolder As String = If(GlobalPurchaseImageFolder = "", Path.Combine(Application.StartupPath, "PurchaseDocs"), GlobalPurchaseImageFolder)

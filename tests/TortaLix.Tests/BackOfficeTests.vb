@@ -75,6 +75,9 @@ Public Class BackOfficeTests
         r.Selected = True : g.CurrentCell = r.Cells(col)
     End Sub
 
+    ' TL19: a supplier bill with an attachment saved by F10 pressed in the form: with local copies of
+    ' purchase documents off the bill keeps the attached file's path, with them on a copy in the
+    ' documents folder; then voided from the history.
     <Fact>
     Public Sub Purchase_WithBillByF10_ThenVoidFromHistory()
         App.SignInAdmin()
@@ -85,29 +88,37 @@ Public Class BackOfficeTests
         IO.File.WriteAllBytes(bill, {137, 80, 78, 71})
         modSettings.GlobalPurchaseImageFolder = TestDb.Folder("docs")
         Dim bal = Function() CDec(TestDb.Scalar(App.DbName, "SELECT balance FROM suppliers WHERE supp_id = @p0", sid))
-        Ui.Run(Sub()
-                   Dim p As New frmPurchase() : p.Show()
-                   Ui.SetField(p, "SelectedSupplierID", sid)
-                   Ctl(Of TextBox)(p, "txtInvoiceNo").Text = inv : Ctl(Of ComboBox)(p, "cmbPaymentType").Text = "CREDIT"
-                   Ui.PickFile(bill)
-                   Ui.CallPrivate(p, "AttachFile", p, EventArgs.Empty)
-                   Ctl(Of TextBox)(p, "txtTaxableAmount").Text = "100" : Ctl(Of TextBox)(p, "txtVATAmount").Text = "5" : Ctl(Of TextBox)(p, "txtTotalAmount").Text = "105"
-                   Ui.Answers.Enqueue(DialogResult.Yes)
-                   Assert.True(p.KeyPreview)
-                   Ui.CallPrivate(p, "OnKeyDown", New KeyEventArgs(Keys.F10))
-                   Ui.CloseAll()
-               End Sub)
-        Assert.True(IO.File.Exists(CStr(TestDb.Scalar(App.DbName, "SELECT bill_image_path FROM purchase_header WHERE supp_inv_no = @p0", inv))))
-        Assert.Equal(105D, bal())
+        Dim stored As New List(Of String)
+        For Each copyDocs In {False, True}
+            modSettings.GlobalEnablePurchaseImages = copyDocs
+            Ui.Run(Sub()
+                       Dim p As New frmPurchase() : p.Show()
+                       Ui.SetField(p, "SelectedSupplierID", sid)
+                       Ctl(Of TextBox)(p, "txtInvoiceNo").Text = inv & copyDocs : Ctl(Of ComboBox)(p, "cmbPaymentType").Text = "CREDIT"
+                       Ui.PickFile(bill)
+                       Ui.CallPrivate(p, "AttachFile", p, EventArgs.Empty)
+                       Ctl(Of TextBox)(p, "txtTaxableAmount").Text = "100" : Ctl(Of TextBox)(p, "txtVATAmount").Text = "5" : Ctl(Of TextBox)(p, "txtTotalAmount").Text = "105"
+                       Ui.Answers.Enqueue(DialogResult.Yes)
+                       p.Activate() : Ctl(Of TextBox)(p, "txtTotalAmount").Focus()
+                       Application.DoEvents()
+                       Process.Start("xdotool", "key F10").WaitForExit()
+                       For i = 1 To 20 : Application.DoEvents() : Threading.Thread.Sleep(20) : Next
+                       Ui.CloseAll()
+                   End Sub)
+            stored.Add(CStr(TestDb.Scalar(App.DbName, "SELECT bill_image_path FROM purchase_header WHERE supp_inv_no = @p0", inv & copyDocs)))
+        Next
+        Assert.Equal(bill, stored(0))
+        Assert.StartsWith(TestDb.Folder("docs"), stored(1)) : Assert.True(IO.File.Exists(stored(1)))
+        Assert.Equal(210D, bal())
         Ui.Run(Sub()
                    Dim h As New frmPurchaseHistory() : h.Show()
-                   SelectRow(Ctl(Of DataGridView)(h, "gridHistory"), "supp_inv_no", inv)
+                   SelectRow(Ctl(Of DataGridView)(h, "gridHistory"), "supp_inv_no", inv & True)
                    Ui.Answers.Enqueue(DialogResult.Yes) : Ui.Answers.Enqueue(DialogResult.Yes)
                    h.DeletePurchase(Nothing, Nothing)
                    Ui.CloseAll()
                End Sub)
         Assert.Contains(Ui.Seen, Function(b) b.Contains("Voided Successfully"))
-        Assert.Equal(0D, bal())
+        Assert.Equal(105D, bal())
     End Sub
 
     <Fact>
