@@ -401,7 +401,8 @@ Module modDatabase
                     "purchase_details", "purchase_header",
                     "customer_ledger", "customer_payments",
                     "supplier_ledger", "supplier_payments",
-                    "activity_logs", "expenses", "business_expenses"
+                    "activity_logs", "expenses", "business_expenses",
+                    "restaurant_kot_details", "restaurant_kot_master", "pos_shifts"
                 }
 
                 For Each tbl As String In tablesToWipe

@@ -28,18 +28,31 @@ Public Class AdminTests
         Assert.Equal(bizBills, billsShown)
     End Sub
 
+    ' TL03: a transactions-only reset empties the sales, the running orders and the shifts (the
+    ' dashboard's Active Tables reads 0), and keeps products and users.
     <Fact>
     Public Sub FactoryReset_KeepMaster_WipesTortaLixTablesAndKeepsDefaults()
         App.SignInAdmin()
         TestDb.Exec(App.DbName, "INSERT INTO sales_header (invoice_no, cust_id, grand_total) VALUES (@p0, 1, 5)", "FR-" & (Now.Ticks Mod 100000000))
+        TestDb.Exec(App.DbName, "INSERT INTO restaurant_kot_master (kot_no, table_id, service_mode) VALUES ('FR', 1, 'DINE-IN')")
+        TestDb.Exec(App.DbName, "INSERT INTO pos_shifts (user_id, start_time, status) VALUES (1, NOW(), 'OPEN')")
+        Dim active = ""
         Ui.Run(Sub()
                    modDatabase.FactoryResetData(True)
+                   Dim d As New frmMainDashboard()
+                   d.Show()
+                   active = Ui.Find(Of Label)(DirectCast(Ui.GetField(d, "pnlDashboardStats"), Panel), "lblActiveTables").Text
+                   Ui.SetField(d, "IsLoggingOut", True)
                    Ui.CloseAll()
                End Sub)
         Assert.Contains(Ui.Seen, Function(b) b.Contains("Factory Reset Complete"))
         Assert.Equal(0L, CLng(TestDb.Scalar(App.DbName, "SELECT COUNT(*) FROM sales_header")))
+        Assert.Equal("0", active)
+        Assert.Equal(0L, CLng(TestDb.Scalar(App.DbName, "SELECT COUNT(*) FROM pos_shifts WHERE status = 'OPEN'")))
+        Assert.True(CLng(TestDb.Scalar(App.DbName, "SELECT COUNT(*) FROM products")) > 0)
         Assert.Equal("admin", TestDb.Scalar(App.DbName, "SELECT username FROM users WHERE user_id = 1"))
     End Sub
+
     ' A local SMTP server taking `count` messages; the task gives what it was sent.
     Public Shared Function Smtp(count As Integer, ByRef port As Integer) As Task(Of String)
         Dim l As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
