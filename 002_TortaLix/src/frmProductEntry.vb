@@ -36,6 +36,8 @@ Public Class frmProductEntry
         Me.Text = "Menu Item Creator"
         BackColor = Color.FromArgb(240, 242, 245)
         ApplyTheme(Me)
+        ' Mono does not maximise a dialog (the first-time wizard shows this one): there it takes the screen's working area.
+        If Type.GetType("Mono.Runtime") IsNot Nothing AndAlso Me.Modal Then Me.Bounds = Screen.PrimaryScreen.WorkingArea
         ReloadCategories()
         ReloadKOTLocations()
         ClearForm()

@@ -23,6 +23,8 @@ Partial Public Class frmSettings
 
         SetupLayout()
         ApplyTheme(Me)
+        ' Mono does not maximise a dialog (the first-time wizard shows this one): there it takes the screen's working area.
+        If Type.GetType("Mono.Runtime") IsNot Nothing AndAlso Me.Modal Then Me.Bounds = Screen.PrimaryScreen.WorkingArea
 
         ' These colours are assigned after ApplyTheme(Me), so they are the last values set on the
         ' card and the three buttons, whatever the theme assigned to them.

@@ -22,13 +22,22 @@ Public Class StartTests
             Loop
             Assert.True(CInt(TestDb.Scalar("information_schema", "SELECT COUNT(*) FROM tables WHERE table_schema=@p0", name)) > 20)
 
+            ' The first-time wizard's settings and product steps each take the screen's working area.
+            Dim steps As New List(Of String)
             Ui.Run(Sub()
+                       For Each t In {GetType(frmSettings), GetType(frmProductEntry)}
+                           Ui.Handlers(t) = Sub(f)
+                                                steps.Add(f.GetType().Name & " " & (f.Bounds = Screen.PrimaryScreen.WorkingArea))
+                                                f.DialogResult = DialogResult.Cancel
+                                            End Sub
+                       Next
                        DirectCast(Ui.GetField(login, "txtUser"), TextBox).Text = "admin"
                        DirectCast(Ui.GetField(login, "txtPass"), TextBox).Text = "admin123"
                        Ui.CallPrivate(login, "btnSignIn_Click", login, EventArgs.Empty)
                        Assert.Contains(Application.OpenForms.Cast(Of Form)(), Function(f) TypeOf f Is frmMainDashboard)
                        Ui.CloseAll()
                    End Sub)
+            Assert.Equal({"frmSettings True", "frmProductEntry True"}, steps)
             Assert.Equal("admin", modSettings.CurrentUserName)
             Assert.Equal("ADMIN", modSettings.CurrentUserRole.ToUpper())
             Assert.True(CanViewReports AndAlso CanEditItems AndAlso CanDeleteTransactions AndAlso CanAccessSettings AndAlso CanGiveDiscount AndAlso
