@@ -196,11 +196,14 @@ Public Class BackOfficeTests
         App.SignInAdmin()
         Dim name = "Shawarma " & Now.Ticks
         Dim csv = IO.Path.Combine(TestDb.Folder("csv"), name & ".csv")
+        ' Arabic names save from the entry screen and import from a CSV (the server runs utf8mb4).
+        Dim importCsv = IO.Path.Combine(TestDb.Folder("csv"), name & " in.csv")
+        IO.File.WriteAllLines(importCsv, {"item_code,barcode,item_name,arabic_name,category,unit,cost,price,stock,min", $"F{Now.Ticks},,Falafel {name},فلافل,General,PCS,1,5,0,10"})
         TestDb.Exec(App.DbName, "INSERT INTO kitchen_locations (location_name, is_active) VALUES (@p0, 1)", "Grill " & name)
         Dim kid = CInt(TestDb.Scalar(App.DbName, "SELECT MAX(kitchen_id) FROM kitchen_locations"))
         Ui.Run(Sub()
                    Dim f As New frmProductEntry() : f.Show()
-                   Ctl(Of TextBox)(f, "txtName").Text = name
+                   Ctl(Of TextBox)(f, "txtName").Text = name : Ctl(Of TextBox)(f, "txtArabicName").Text = "شاورما دجاج"
                    Ctl(Of ComboBox)(f, "cmbCategory").SelectedIndex = 0 : Ctl(Of ComboBox)(f, "cmbKOT").SelectedValue = kid
                    Ctl(Of TextBox)(f, "txtPrice").Text = "10" : Ctl(Of TextBox)(f, "txtPriceSmall").Text = "8" : Ctl(Of TextBox)(f, "txtPriceLarge").Text = "14"
                    Ui.CallPrivate(f, "btnSave_Click", f, EventArgs.Empty)
@@ -214,11 +217,15 @@ Public Class BackOfficeTests
                    SelectRow(g, "item_name", name)
                    Ui.Answers.Enqueue(DialogResult.Yes)
                    Ui.CallPrivate(l, "DeleteProduct", l, EventArgs.Empty)
+                   Ui.PickFile(importCsv)
+                   Ui.CallPrivate(l, "ImportFromCSV", l, EventArgs.Empty)
                    Ui.CloseAll()
                End Sub)
         Assert.Equal(kid, CInt(TestDb.Scalar(App.DbName, "SELECT kitchen_id FROM products WHERE item_name = @p0", name)))
         Assert.Equal(2L, CLng(TestDb.Scalar(App.DbName, "SELECT COUNT(*) FROM product_variants v JOIN products p ON p.prod_id = v.prod_id WHERE p.item_name = @p0", name)))
-        Assert.Contains(IO.File.ReadAllLines(csv), Function(x) x.Contains(name))
+        Assert.Contains(IO.File.ReadAllLines(csv), Function(x) x.Contains(name) AndAlso x.Contains("شاورما دجاج"))
+        Assert.Equal("شاورما دجاج", TestDb.Scalar(App.DbName, "SELECT arabic_name FROM products WHERE item_name = @p0", name))
+        Assert.Equal("فلافل", TestDb.Scalar(App.DbName, "SELECT arabic_name FROM products WHERE item_name = @p0", "Falafel " & name))
         Assert.Equal(0, CInt(TestDb.Scalar(App.DbName, "SELECT is_active FROM products WHERE item_name = @p0", name)))
     End Sub
 
