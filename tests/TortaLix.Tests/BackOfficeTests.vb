@@ -75,6 +75,9 @@ Public Class BackOfficeTests
         r.Selected = True : g.CurrentCell = r.Cells(col)
     End Sub
 
+    ' TL19: a supplier bill with an attachment saved by F10 pressed in the form: with local copies of
+    ' purchase documents off the bill keeps the attached file's path, with them on a copy in the
+    ' documents folder; then voided from the history.
     <Fact>
     Public Sub Purchase_WithBillByF10_ThenVoidFromHistory()
         App.SignInAdmin()
@@ -85,29 +88,37 @@ Public Class BackOfficeTests
         IO.File.WriteAllBytes(bill, {137, 80, 78, 71})
         modSettings.GlobalPurchaseImageFolder = TestDb.Folder("docs")
         Dim bal = Function() CDec(TestDb.Scalar(App.DbName, "SELECT balance FROM suppliers WHERE supp_id = @p0", sid))
-        Ui.Run(Sub()
-                   Dim p As New frmPurchase() : p.Show()
-                   Ui.SetField(p, "SelectedSupplierID", sid)
-                   Ctl(Of TextBox)(p, "txtInvoiceNo").Text = inv : Ctl(Of ComboBox)(p, "cmbPaymentType").Text = "CREDIT"
-                   Ui.PickFile(bill)
-                   Ui.CallPrivate(p, "AttachFile", p, EventArgs.Empty)
-                   Ctl(Of TextBox)(p, "txtTaxableAmount").Text = "100" : Ctl(Of TextBox)(p, "txtVATAmount").Text = "5" : Ctl(Of TextBox)(p, "txtTotalAmount").Text = "105"
-                   Ui.Answers.Enqueue(DialogResult.Yes)
-                   Assert.True(p.KeyPreview)
-                   Ui.CallPrivate(p, "OnKeyDown", New KeyEventArgs(Keys.F10))
-                   Ui.CloseAll()
-               End Sub)
-        Assert.True(IO.File.Exists(CStr(TestDb.Scalar(App.DbName, "SELECT bill_image_path FROM purchase_header WHERE supp_inv_no = @p0", inv))))
-        Assert.Equal(105D, bal())
+        Dim stored As New List(Of String)
+        For Each copyDocs In {False, True}
+            modSettings.GlobalEnablePurchaseImages = copyDocs
+            Ui.Run(Sub()
+                       Dim p As New frmPurchase() : p.Show()
+                       Ui.SetField(p, "SelectedSupplierID", sid)
+                       Ctl(Of TextBox)(p, "txtInvoiceNo").Text = inv & copyDocs : Ctl(Of ComboBox)(p, "cmbPaymentType").Text = "CREDIT"
+                       Ui.PickFile(bill)
+                       Ui.CallPrivate(p, "AttachFile", p, EventArgs.Empty)
+                       Ctl(Of TextBox)(p, "txtTaxableAmount").Text = "100" : Ctl(Of TextBox)(p, "txtVATAmount").Text = "5" : Ctl(Of TextBox)(p, "txtTotalAmount").Text = "105"
+                       Ui.Answers.Enqueue(DialogResult.Yes)
+                       p.Activate() : Ctl(Of TextBox)(p, "txtTotalAmount").Focus()
+                       Application.DoEvents()
+                       Process.Start("xdotool", "key F10").WaitForExit()
+                       For i = 1 To 20 : Application.DoEvents() : Threading.Thread.Sleep(20) : Next
+                       Ui.CloseAll()
+                   End Sub)
+            stored.Add(CStr(TestDb.Scalar(App.DbName, "SELECT bill_image_path FROM purchase_header WHERE supp_inv_no = @p0", inv & copyDocs)))
+        Next
+        Assert.Equal(bill, stored(0))
+        Assert.StartsWith(TestDb.Folder("docs"), stored(1)) : Assert.True(IO.File.Exists(stored(1)))
+        Assert.Equal(210D, bal())
         Ui.Run(Sub()
                    Dim h As New frmPurchaseHistory() : h.Show()
-                   SelectRow(Ctl(Of DataGridView)(h, "gridHistory"), "supp_inv_no", inv)
+                   SelectRow(Ctl(Of DataGridView)(h, "gridHistory"), "supp_inv_no", inv & True)
                    Ui.Answers.Enqueue(DialogResult.Yes) : Ui.Answers.Enqueue(DialogResult.Yes)
                    h.DeletePurchase(Nothing, Nothing)
                    Ui.CloseAll()
                End Sub)
         Assert.Contains(Ui.Seen, Function(b) b.Contains("Voided Successfully"))
-        Assert.Equal(0D, bal())
+        Assert.Equal(105D, bal())
     End Sub
 
     <Fact>
@@ -190,11 +201,14 @@ Public Class BackOfficeTests
         App.SignInAdmin()
         Dim name = "Shawarma " & Now.Ticks
         Dim csv = IO.Path.Combine(TestDb.Folder("csv"), name & ".csv")
+        ' Arabic names save from the entry screen and import from a CSV (the server runs utf8mb4).
+        Dim importCsv = IO.Path.Combine(TestDb.Folder("csv"), name & " in.csv")
+        IO.File.WriteAllLines(importCsv, {"item_code,barcode,item_name,arabic_name,category,unit,cost,price,stock,min", $"F{Now.Ticks},,Falafel {name},فلافل,General,PCS,1,5,0,10"})
         TestDb.Exec(App.DbName, "INSERT INTO kitchen_locations (location_name, is_active) VALUES (@p0, 1)", "Grill " & name)
         Dim kid = CInt(TestDb.Scalar(App.DbName, "SELECT MAX(kitchen_id) FROM kitchen_locations"))
         Ui.Run(Sub()
                    Dim f As New frmProductEntry() : f.Show()
-                   Ctl(Of TextBox)(f, "txtName").Text = name
+                   Ctl(Of TextBox)(f, "txtName").Text = name : Ctl(Of TextBox)(f, "txtArabicName").Text = "شاورما دجاج"
                    Ctl(Of ComboBox)(f, "cmbCategory").SelectedIndex = 0 : Ctl(Of ComboBox)(f, "cmbKOT").SelectedValue = kid
                    Ctl(Of TextBox)(f, "txtPrice").Text = "10" : Ctl(Of TextBox)(f, "txtPriceSmall").Text = "8" : Ctl(Of TextBox)(f, "txtPriceLarge").Text = "14"
                    Ui.CallPrivate(f, "btnSave_Click", f, EventArgs.Empty)
@@ -208,11 +222,15 @@ Public Class BackOfficeTests
                    SelectRow(g, "item_name", name)
                    Ui.Answers.Enqueue(DialogResult.Yes)
                    Ui.CallPrivate(l, "DeleteProduct", l, EventArgs.Empty)
+                   Ui.PickFile(importCsv)
+                   Ui.CallPrivate(l, "ImportFromCSV", l, EventArgs.Empty)
                    Ui.CloseAll()
                End Sub)
         Assert.Equal(kid, CInt(TestDb.Scalar(App.DbName, "SELECT kitchen_id FROM products WHERE item_name = @p0", name)))
         Assert.Equal(2L, CLng(TestDb.Scalar(App.DbName, "SELECT COUNT(*) FROM product_variants v JOIN products p ON p.prod_id = v.prod_id WHERE p.item_name = @p0", name)))
-        Assert.Contains(IO.File.ReadAllLines(csv), Function(x) x.Contains(name))
+        Assert.Contains(IO.File.ReadAllLines(csv), Function(x) x.Contains(name) AndAlso x.Contains("شاورما دجاج"))
+        Assert.Equal("شاورما دجاج", TestDb.Scalar(App.DbName, "SELECT arabic_name FROM products WHERE item_name = @p0", name))
+        Assert.Equal("فلافل", TestDb.Scalar(App.DbName, "SELECT arabic_name FROM products WHERE item_name = @p0", "Falafel " & name))
         Assert.Equal(0, CInt(TestDb.Scalar(App.DbName, "SELECT is_active FROM products WHERE item_name = @p0", name)))
     End Sub
 
