@@ -60,6 +60,8 @@ Partial Public Class frmPOS
                     txtBarcode.Focus()
 
                 ElseIf barcode <> "" Then
+                    ' Closed first: product entry loads its combos on the same connection.
+                    dr.Close()
                     ' ==========================================
                     ' --- CUSTOM "ITEM NOT FOUND" DIALOG ---
                     ' ==========================================
@@ -79,9 +81,10 @@ Partial Public Class frmPOS
                     If pMsg.ShowDialog() = DialogResult.Yes Then
                         Dim fProd As New frmProductEntry() With {.PreloadedBarcode = barcode}
                         fProd.ShowDialog()
-                        ' The product cache is refreshed after the entry form closes, but the new
-                        ' item is not put in the cart; it has to be scanned again.
+                        ' The product cache is refreshed after the entry form closes, and a saved
+                        ' item is put in the cart.
                         CacheProducts()
+                        If fProd.DialogResult = DialogResult.OK Then LoadItemData(0, barcode, True)
                         txtBarcode.Clear()
                         txtBarcode.Focus()
                     Else

@@ -104,6 +104,28 @@ Public Class PosTests
     End Sub
 
     <Fact>
+    Public Sub UnknownCode_ProductEntrySavesTheItemAndPutsItInTheCart()
+        Dim d = NewData()
+        Dim code = "55" & d.Tag, cart = ""
+        Ui.Run(Sub()
+                   Dim pos As New frmPOS() : pos.Show()
+                   Ui.Answers.Enqueue(DialogResult.Yes)
+                   ' SAVE runs from the entry form's own loop, where a "Missing Name/Category" box gets answered.
+                   Ui.Handlers(GetType(frmProductEntry)) = Sub(f) f.BeginInvoke(New Action(Sub()
+                                                                                                Ctl(Of ComboBox)(f, "cmbCategory").Text = "General" : Ctl(Of TextBox)(f, "txtName").Text = "Soap " & d.Tag
+                                                                                                Ctl(Of TextBox)(f, "txtCode").Text = "N" & d.Tag : Ctl(Of TextBox)(f, "txtPrice").Text = "3"
+                                                                                                Ui.CallPrivate(f, "btnSave_Click", f, EventArgs.Empty)
+                                                                                                If f.DialogResult <> DialogResult.OK Then f.DialogResult = DialogResult.Cancel
+                                                                                            End Sub))
+                   Scan(pos, code)
+                   cart = String.Join("|", pos.gridCart.Rows.Cast(Of DataGridViewRow)().Select(Function(r) $"{r.Cells("colName").Value} {Convert.ToDecimal(r.Cells("colTotal").Value):0.##}"))
+                   Ui.CloseAll()
+               End Sub)
+        Assert.Equal("Soap " & d.Tag, TestDb.Scalar(App.DbName, "SELECT item_name FROM products WHERE barcode=@p0", code))
+        Assert.Equal("Soap " & d.Tag & " 3", cart)
+    End Sub
+
+    <Fact>
     Public Sub Cart_NumpadUnitPinPriceRemoveHoldAndRecall()
         Dim d = NewData()
         Dim hold As Integer
