@@ -278,7 +278,7 @@ SkipPayModeLogic:
                 ' replaced right after the insert.
                 Dim TempInvoiceNo As String = Prefix & Now.ToString("HHmmss") & New Random().Next(1000, 9999).ToString()
 
-                Dim SqlHead As String = "INSERT INTO sales_header (invoice_no, invoice_date, cust_id, user_id, payment_type, total_amount_excl_vat, total_vat_amount, grand_total, remarks, round_off) VALUES (@inv, NOW(), @cust, @usr, @pay, @ex, @vt, @gt, @rem, @rnd)"
+                Dim SqlHead As String = "INSERT INTO sales_header (invoice_no, invoice_date, cust_id, user_id, payment_type, total_amount_excl_vat, total_vat_amount, grand_total, remarks, round_off, Other_Charges) VALUES (@inv, NOW(), @cust, @usr, @pay, @ex, @vt, @gt, @rem, @rnd, @other)"
                 Dim cmdHead As New MySqlCommand(SqlHead, dbConn, Tran)
 
                 cmdHead.Parameters.AddWithValue("@inv", TempInvoiceNo)

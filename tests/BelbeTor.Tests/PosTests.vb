@@ -126,6 +126,23 @@ Public Class PosTests
     End Sub
 
     <Fact>
+    Public Sub OtherCharges_AreStoredOnTheNewBill()
+        Dim d = NewData()
+        Ui.Run(Sub()
+                   Dim pos As New frmPOS() : pos.Show()
+                   Scan(pos, "66" & d.Tag)
+                   Ui.Handlers(GetType(frmNumPad)) = Sub(f)
+                                                         DirectCast(Ui.GetField(f, "txtDisplay"), TextBox).Text = "2.50"
+                                                         Ui.CallPrivate(f, "ConfirmAndClose")
+                                                     End Sub
+                   Ui.CallPrivate(pos, "btnOtherCharges_Click", pos, EventArgs.Empty)
+                   PayInPopup(pos, "3.50")
+                   Ui.CloseAll()
+               End Sub)
+        Assert.Equal(2.5D, Dec("SELECT h.Other_Charges FROM sales_header h JOIN sales_details d ON d.invoice_id=h.invoice_id WHERE d.prod_id=@p0", d.Piece))
+    End Sub
+
+    <Fact>
     Public Sub Cart_NumpadUnitPinPriceRemoveHoldAndRecall()
         Dim d = NewData()
         Dim hold As Integer
