@@ -104,6 +104,25 @@ Public Class PosTests
     End Sub
 
     <Fact>
+    Public Sub DeleteBill_PutsThePiecesBackIntoThePurchaseBatches()
+        Dim d = NewData()
+        TestDb.Exec(App.DbName, "INSERT INTO purchase_details (prod_id,qty,rem_qty,cost_price,expiry_date) VALUES (@p0,5,5,0.5,'2030-01-01'),(@p0,20,20,0.5,'2031-01-01')", d.Piece)
+        Dim batches = "SELECT GROUP_CONCAT(rem_qty ORDER BY detail_id) FROM purchase_details WHERE prod_id=@p0"
+        Ui.Run(Sub()
+                   Dim pos As New frmPOS() : pos.Show()
+                   Scan(pos, d.Pack)
+                   PayInPopup(pos, "10")
+                   Assert.Equal("0.00,13.00", TestDb.Scalar(App.DbName, batches, d.Piece))
+                   pos.LoadBillForEdit(CInt(TestDb.Scalar(App.DbName, "SELECT invoice_id FROM sales_details WHERE prod_id=@p0", d.Piece)))
+                   Ui.Answers.Enqueue(DialogResult.OK) : Ui.Answers.Enqueue(DialogResult.Yes)
+                   Ui.CallPrivate(pos, "DeleteInvoice_Click", pos, EventArgs.Empty)
+                   Ui.CloseAll()
+               End Sub)
+        Assert.Contains(Ui.Seen, Function(b) b.Contains("Invoice Deleted"))
+        Assert.Equal("5.00,20.00", TestDb.Scalar(App.DbName, batches, d.Piece))
+    End Sub
+
+    <Fact>
     Public Sub UnknownCode_ProductEntrySavesTheItemAndPutsItInTheCart()
         Dim d = NewData()
         Dim code = "55" & d.Tag, cart = ""
