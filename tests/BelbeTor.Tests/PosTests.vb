@@ -230,9 +230,7 @@ Public Class PosTests
                End Sub)
         Dim inv = CInt(TestDb.Scalar(App.DbName, "SELECT MAX(invoice_id) FROM sales_header WHERE cust_id=@p0", d.Cust))
         Assert.Equal("0501234567", phone)
-        Dim png = IO.Directory.GetFiles(TestDb.Folder(""), "*INV-" & inv & ".png", IO.SearchOption.AllDirectories).Concat(
-                  IO.Directory.GetFiles(Environment.CurrentDirectory, "*INV-" & inv & ".png"))
-        Assert.True(png.Any(), "receipt PNG saved")
+        Assert.True(IO.File.Exists(IO.Path.Combine(TestDb.Folder("bills"), "Cust " & d.Tag, "INV-" & inv & ".png")), "receipt PNG saved in the customer's bill folder")
     End Sub
 
     <Fact>
