@@ -104,6 +104,64 @@ Public Class PosTests
     End Sub
 
     <Fact>
+    Public Sub DeleteBill_PutsThePiecesBackIntoThePurchaseBatches()
+        Dim d = NewData()
+        TestDb.Exec(App.DbName, "INSERT INTO purchase_details (prod_id,qty,rem_qty,cost_price,expiry_date) VALUES (@p0,5,5,0.5,'2030-01-01'),(@p0,20,20,0.5,'2031-01-01')", d.Piece)
+        Dim batches = "SELECT GROUP_CONCAT(rem_qty ORDER BY detail_id) FROM purchase_details WHERE prod_id=@p0"
+        Ui.Run(Sub()
+                   Dim pos As New frmPOS() : pos.Show()
+                   Scan(pos, d.Pack)
+                   PayInPopup(pos, "10")
+                   Assert.Equal("0.00,13.00", TestDb.Scalar(App.DbName, batches, d.Piece))
+                   pos.LoadBillForEdit(CInt(TestDb.Scalar(App.DbName, "SELECT invoice_id FROM sales_details WHERE prod_id=@p0", d.Piece)))
+                   Ui.Answers.Enqueue(DialogResult.OK) : Ui.Answers.Enqueue(DialogResult.Yes)
+                   Ui.CallPrivate(pos, "DeleteInvoice_Click", pos, EventArgs.Empty)
+                   Ui.CloseAll()
+               End Sub)
+        Assert.Contains(Ui.Seen, Function(b) b.Contains("Invoice Deleted"))
+        Assert.Equal("5.00,20.00", TestDb.Scalar(App.DbName, batches, d.Piece))
+    End Sub
+
+    <Fact>
+    Public Sub UnknownCode_ProductEntrySavesTheItemAndPutsItInTheCart()
+        Dim d = NewData()
+        Dim code = "55" & d.Tag, cart = ""
+        Ui.Run(Sub()
+                   Dim pos As New frmPOS() : pos.Show()
+                   Ui.Answers.Enqueue(DialogResult.Yes)
+                   ' SAVE runs from the entry form's own loop, where a "Missing Name/Category" box gets answered.
+                   Ui.Handlers(GetType(frmProductEntry)) = Sub(f) f.BeginInvoke(New Action(Sub()
+                                                                                                Ctl(Of ComboBox)(f, "cmbCategory").Text = "General" : Ctl(Of TextBox)(f, "txtName").Text = "Soap " & d.Tag
+                                                                                                Ctl(Of TextBox)(f, "txtCode").Text = "N" & d.Tag : Ctl(Of TextBox)(f, "txtPrice").Text = "3"
+                                                                                                Ui.CallPrivate(f, "btnSave_Click", f, EventArgs.Empty)
+                                                                                                If f.DialogResult <> DialogResult.OK Then f.DialogResult = DialogResult.Cancel
+                                                                                            End Sub))
+                   Scan(pos, code)
+                   cart = String.Join("|", pos.gridCart.Rows.Cast(Of DataGridViewRow)().Select(Function(r) $"{r.Cells("colName").Value} {Convert.ToDecimal(r.Cells("colTotal").Value):0.##}"))
+                   Ui.CloseAll()
+               End Sub)
+        Assert.Equal("Soap " & d.Tag, TestDb.Scalar(App.DbName, "SELECT item_name FROM products WHERE barcode=@p0", code))
+        Assert.Equal("Soap " & d.Tag & " 3", cart)
+    End Sub
+
+    <Fact>
+    Public Sub OtherCharges_AreStoredOnTheNewBill()
+        Dim d = NewData()
+        Ui.Run(Sub()
+                   Dim pos As New frmPOS() : pos.Show()
+                   Scan(pos, "66" & d.Tag)
+                   Ui.Handlers(GetType(frmNumPad)) = Sub(f)
+                                                         DirectCast(Ui.GetField(f, "txtDisplay"), TextBox).Text = "2.50"
+                                                         Ui.CallPrivate(f, "ConfirmAndClose")
+                                                     End Sub
+                   Ui.CallPrivate(pos, "btnOtherCharges_Click", pos, EventArgs.Empty)
+                   PayInPopup(pos, "3.50")
+                   Ui.CloseAll()
+               End Sub)
+        Assert.Equal(2.5D, Dec("SELECT h.Other_Charges FROM sales_header h JOIN sales_details d ON d.invoice_id=h.invoice_id WHERE d.prod_id=@p0", d.Piece))
+    End Sub
+
+    <Fact>
     Public Sub Cart_NumpadUnitPinPriceRemoveHoldAndRecall()
         Dim d = NewData()
         Dim hold As Integer
@@ -172,9 +230,7 @@ Public Class PosTests
                End Sub)
         Dim inv = CInt(TestDb.Scalar(App.DbName, "SELECT MAX(invoice_id) FROM sales_header WHERE cust_id=@p0", d.Cust))
         Assert.Equal("0501234567", phone)
-        Dim png = IO.Directory.GetFiles(TestDb.Folder(""), "*INV-" & inv & ".png", IO.SearchOption.AllDirectories).Concat(
-                  IO.Directory.GetFiles(Environment.CurrentDirectory, "*INV-" & inv & ".png"))
-        Assert.True(png.Any(), "receipt PNG saved")
+        Assert.True(IO.File.Exists(IO.Path.Combine(TestDb.Folder("bills"), "Cust " & d.Tag, "INV-" & inv & ".png")), "receipt PNG saved in the customer's bill folder")
     End Sub
 
     <Fact>
