@@ -251,7 +251,7 @@ SkipPayModeLogic:
                 delDetCmd.ExecuteNonQuery()
 
                 ' 4. UPDATE HEADER
-                Dim updHeadSql As String = "UPDATE sales_header SET cust_id=@cust, user_id=@usr, payment_type=@pay, total_amount_excl_vat=@ex, total_vat_amount=@vt, grand_total=@gt, remarks=@rem, round_off=@rnd WHERE invoice_id=@invID"
+                Dim updHeadSql As String = "UPDATE sales_header SET cust_id=@cust, user_id=@usr, payment_type=@pay, total_amount_excl_vat=@ex, total_vat_amount=@vt, grand_total=@gt, remarks=@rem, round_off=@rnd, Other_Charges=@other WHERE invoice_id=@invID"
                 ' Overwrites customer, user, mode and totals in place. invoice_no and invoice_date
                 ' are not in the SET list, so they stay unchanged.
                 Dim updCmd As New MySqlCommand(updHeadSql, dbConn, Tran)

@@ -392,6 +392,7 @@ Partial Public Class frmPOS
                     ' -----------------------
                     ' --- LOAD REMARK ---
                     CurrentBillRemark = If(IsDBNull(r("remarks")), "", r("remarks").ToString())
+                    currentOtherCharges = If(IsDBNull(r("Other_Charges")), 0D, Convert.ToDecimal(r("Other_Charges")))
 
                     ' A remark starting with "DELETED" is handled like an empty one: the button
                     ' keeps its plain colour and the remark is dropped.

@@ -145,20 +145,31 @@ Public Class PosTests
     End Sub
 
     <Fact>
-    Public Sub OtherCharges_AreStoredOnTheNewBill()
+    Public Sub OtherCharges_AreStoredOnTheNewBill_AndComeBackForEdit()
         Dim d = NewData()
+        Dim stored = "SELECT h.Other_Charges FROM sales_header h JOIN sales_details d ON d.invoice_id=h.invoice_id WHERE d.prod_id=@p0"
+        Dim shown = ""
+        Dim charge = Sub(pos As frmPOS, amount As String)
+                         Ui.Handlers(GetType(frmNumPad)) = Sub(f)
+                                                               DirectCast(Ui.GetField(f, "txtDisplay"), TextBox).Text = amount
+                                                               Ui.CallPrivate(f, "ConfirmAndClose")
+                                                           End Sub
+                         Ui.CallPrivate(pos, "btnOtherCharges_Click", pos, EventArgs.Empty)
+                     End Sub
         Ui.Run(Sub()
                    Dim pos As New frmPOS() : pos.Show()
                    Scan(pos, "66" & d.Tag)
-                   Ui.Handlers(GetType(frmNumPad)) = Sub(f)
-                                                         DirectCast(Ui.GetField(f, "txtDisplay"), TextBox).Text = "2.50"
-                                                         Ui.CallPrivate(f, "ConfirmAndClose")
-                                                     End Sub
-                   Ui.CallPrivate(pos, "btnOtherCharges_Click", pos, EventArgs.Empty)
+                   charge(pos, "2.50")
                    PayInPopup(pos, "3.50")
+                   Assert.Equal(2.5D, Dec(stored, d.Piece))
+                   pos.LoadBillForEdit(CInt(TestDb.Scalar(App.DbName, "SELECT invoice_id FROM sales_details WHERE prod_id=@p0", d.Piece)))
+                   shown = Ctl(Of Label)(pos, "lblOtherCharges").Text
+                   charge(pos, "1.00")
+                   PayInPopup(pos, "2")
                    Ui.CloseAll()
                End Sub)
-        Assert.Equal(2.5D, Dec("SELECT h.Other_Charges FROM sales_header h JOIN sales_details d ON d.invoice_id=h.invoice_id WHERE d.prod_id=@p0", d.Piece))
+        Assert.Equal("Other: 2.50", shown)
+        Assert.Equal(1D, Dec(stored, d.Piece))
     End Sub
 
     <Fact>
