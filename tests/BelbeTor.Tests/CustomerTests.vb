@@ -134,9 +134,7 @@ Public Class CustomerTests
                    Ctl(Of ComboBox)(sl, "cmbSupplier").SelectedValue = sid
                    sl.LoadLedger(Nothing, Nothing)
                    Ui.CallPrivate(sl, "ShareLedger", sl, EventArgs.Empty)
-                   ' Mono's clipboard hands no image back (GetImage is Nothing): the image is read from its store.
-                   Dim clip = GetType(Form).Assembly.GetType("System.Windows.Forms.XplatUIX11").GetField("Clipboard", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing)
-                   widths.Add(DirectCast(Ui.GetField(clip, "image_source"), Image).Width)
+                   widths.Add(Ui.ClipboardImage().Width)
                    widths.Add(gridRight(Ctl(Of DataGridView)(sl, "gridLedger")))
                    Ui.CloseAll()
                End Sub)

@@ -89,6 +89,12 @@ Public Module Ui
         Return String.Join(" ", AllControls(f).OfType(Of Label)().Select(Function(l) l.Text))
     End Function
 
+    ' The image last put on the clipboard: Mono's Clipboard.GetImage gives Nothing, its X11 store keeps it.
+    Public Function ClipboardImage() As Image
+        Dim clip = GetType(Form).Assembly.GetType("System.Windows.Forms.XplatUIX11").GetField("Clipboard", BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing)
+        Return DirectCast(GetField(clip, "image_source"), Image)
+    End Function
+
     Public Function AllControls(root As Control) As IEnumerable(Of Control)
         Return root.Controls.Cast(Of Control)().SelectMany(Function(c) {c}.Concat(AllControls(c)))
     End Function

@@ -182,11 +182,9 @@ Public Class BackOfficeTests
                    sl.LoadLedger(Nothing, Nothing)
                    sl.SaveReport(Nothing, Nothing)
                    Ui.CallPrivate(sl, "ShareLedger", sl, EventArgs.Empty)
-                   ' Mono's clipboard hands no image back (GetImage is Nothing): the image is read from its store.
-                   Dim clip = GetType(Form).Assembly.GetType("System.Windows.Forms.XplatUIX11").GetField("Clipboard", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing)
                    Dim g = Ctl(Of DataGridView)(sl, "gridLedger")
                    Dim gridRight = g.Columns.Cast(Of DataGridViewColumn)().Where(Function(c) c.Visible).Max(Function(c) g.GetColumnDisplayRectangle(c.Index, False).Right)
-                   Assert.True(DirectCast(Ui.GetField(clip, "image_source"), Image).Width >= gridRight, "statement image narrower than the grid (" & gridRight & " px)")
+                   Assert.True(Ui.ClipboardImage().Width >= gridRight, "statement image narrower than the grid (" & gridRight & " px)")
                    Ui.Answers.Enqueue(DialogResult.Yes)
                    Ui.CallPrivate(sl, "RepairLedger", sl, EventArgs.Empty)
                    Ui.CloseAll()
