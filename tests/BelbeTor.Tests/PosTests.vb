@@ -25,18 +25,18 @@ Public Class PosTests
         Return d
     End Function
 
-    Private Shared Sub Scan(pos As frmPOS, code As String)
+    Friend Shared Sub Scan(pos As frmPOS, code As String)
         pos.txtBarcode.Text = code
         Ui.CallPrivate(pos, "txtBarcode_KeyDown", pos.txtBarcode, New KeyEventArgs(Keys.Enter))
     End Sub
 
-    Private Shared Sub PickCustomer(pos As frmPOS, custId As Integer)
+    Friend Shared Sub PickCustomer(pos As frmPOS, custId As Integer)
         pos.cmbCustomer.SelectedValue = custId
         pos.GetCustomerBalance(Nothing, Nothing)
     End Sub
 
     ' F9: the payment popup takes this much cash and confirms.
-    Private Shared Sub PayInPopup(pos As frmPOS, cash As String)
+    Friend Shared Sub PayInPopup(pos As frmPOS, cash As String)
         Ui.Handlers(GetType(frmPaymentPopup)) = Sub(f)
                                                      DirectCast(Ui.GetField(f, "_txtCash"), TextBox).Text = cash
                                                      Ui.CallPrivate(f, "btnConfirm_Click", f, EventArgs.Empty)

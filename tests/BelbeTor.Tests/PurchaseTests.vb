@@ -2,7 +2,7 @@ Imports BelbeTor
 
 Public Class PurchaseTests
 
-    Private Shared Function NewSupplier(name As String) As Integer
+    Friend Shared Function NewSupplier(name As String) As Integer
         TestDb.Exec(App.DbName, "INSERT INTO suppliers (company_name, balance) VALUES (@p0, 0)", name)
         Return CInt(TestDb.Scalar(App.DbName, "SELECT supp_id FROM suppliers WHERE company_name=@p0", name))
     End Function
@@ -12,7 +12,7 @@ Public Class PurchaseTests
     End Function
 
     ' A stock purchase through frmPurchase: supplier picked in the list, one line, saved with F10.
-    Private Shared Sub Buy(sid As Integer, inv As String, pay As String, barcode As String, unit As String, qty As String, Optional bill As String = "")
+    Friend Shared Sub Buy(sid As Integer, inv As String, pay As String, barcode As String, unit As String, qty As String, Optional bill As String = "")
         Ui.Run(Sub()
                    Dim p As New frmPurchase() : p.Show()
                    Ui.Handlers(GetType(frmSupplierList)) = Sub(sl)

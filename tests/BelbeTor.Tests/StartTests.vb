@@ -41,4 +41,33 @@ Public Class StartTests
                     modSettings.CanEditPrice AndAlso modSettings.CanEditPurchases)
         Assert.True(CInt(TestDb.Scalar(App.DbName, "SELECT COUNT(*) FROM activity_logs WHERE action_type='LOGIN'")) > 0)
     End Sub
+
+    <Fact>
+    Public Sub Activation_FromTheLogin_ShowsTheMachineId_RefusesAnInvalidKey_DbSetupAndCtrlShiftDOpenServerConfig()
+        App.Init()
+        TestDb.Exec(App.DbName, "DELETE FROM device_activations")
+        TestDb.Exec(App.DbName, "UPDATE company_info SET license_key = NULL")
+        Dim shownId As String = Nothing, configs = 0
+        Ui.Run(Sub()
+                   Ui.Handlers(GetType(frmServerConfig)) = Sub(c)
+                                                               configs += 1 : c.DialogResult = DialogResult.Cancel
+                                                           End Sub
+                   ' The boxes the activation screen opens are answered outside this handler (after it returns).
+                   Ui.Handlers(GetType(frmActivation)) = Sub(a) a.BeginInvoke(New Action(Sub()
+                                                                                            shownId = Ctl(Of TextBox)(a, "txtMachineID").Text
+                                                                                            Ctl(Of TextBox)(a, "txtLicenseKey").Text = "20991231-ABCD-ABCD-ABCD-ABCD"
+                                                                                            Ui.Find(Of Button)(a, "ACTIVATE NOW").PerformClick()
+                                                                                            Ui.Find(Of Button)(a, "DB Setup").PerformClick()
+                                                                                            Ui.CallPrivate(a, "frmActivation_KeyDown", a, New KeyEventArgs(Keys.Control Or Keys.Shift Or Keys.D))
+                                                                                            Ui.Find(Of Button)(a, "CLOSE").PerformClick()
+                                                                                        End Sub))
+                   Dim login As New frmLogin() : login.Show()
+                   Ui.CloseAll()
+               End Sub)
+        Assert.Equal(modLicense.GetMachineID(), shownId)
+        Assert.False(String.IsNullOrEmpty(shownId))
+        Assert.Contains(Ui.Seen, Function(b) b.Contains("Invalid or Expired Activation Key"))
+        Assert.Equal(2, configs)
+        Assert.Equal(0L, Convert.ToInt64(TestDb.Scalar(App.DbName, "SELECT COUNT(*) FROM device_activations")))
+    End Sub
 End Class
