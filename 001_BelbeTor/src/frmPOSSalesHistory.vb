@@ -352,16 +352,17 @@ Public Class frmPOSSalesHistory
                         Next
 
                         currentStep = "4. Reversing Credit & Ledger"
-                        ' Only credit sales that have a customer are reversed. For example, a
-                        ' balance of 500 on a 120 invoice drops to 380. Ledger rows with the same
-                        ' reference_no keep their text, gain " [VOIDED]" and have their debit and
+                        ' Only credit sales (also partly paid ones) that have a customer are reversed,
+                        ' by the part left on credit. For example, a balance of 500 on a 120 invoice
+                        ' with 20 paid upfront drops to 400. Ledger rows of the invoice and of its
+                        ' upfront payments keep their text, gain " [VOIDED]" and have their debit and
                         ' credit set to zero.
-                        If payMode = "CREDIT" And custID > 0 Then
-                            Dim cmdRevCred As New MySql.Data.MySqlClient.MySqlCommand("UPDATE customers SET current_balance = current_balance - @amt WHERE cust_id=@cid", dbConn, trans)
-                            cmdRevCred.Parameters.AddWithValue("@amt", total) : cmdRevCred.Parameters.AddWithValue("@cid", custID) : cmdRevCred.ExecuteNonQuery()
+                        If payMode.Contains("CREDIT") And custID > 0 Then
+                            Dim cmdRevCred As New MySql.Data.MySqlClient.MySqlCommand("UPDATE customers SET current_balance = current_balance - @amt + (SELECT COALESCE(SUM(credit), 0) FROM customer_ledger WHERE reference_no LIKE @refPay AND txn_type = 'Payment') WHERE cust_id=@cid", dbConn, trans)
+                            cmdRevCred.Parameters.AddWithValue("@amt", total) : cmdRevCred.Parameters.AddWithValue("@cid", custID) : cmdRevCred.Parameters.AddWithValue("@refPay", invNo & "-%") : cmdRevCred.ExecuteNonQuery()
 
-                            Dim cmdRevLedger As New MySql.Data.MySqlClient.MySqlCommand("UPDATE customer_ledger SET description = CONCAT(description, ' [VOIDED]'), debit=0, credit=0 WHERE reference_no = @ref", dbConn, trans)
-                            cmdRevLedger.Parameters.AddWithValue("@ref", invNo) : cmdRevLedger.ExecuteNonQuery()
+                            Dim cmdRevLedger As New MySql.Data.MySqlClient.MySqlCommand("UPDATE customer_ledger SET description = CONCAT(description, ' [VOIDED]'), debit=0, credit=0 WHERE reference_no = @ref OR reference_no LIKE @refPay", dbConn, trans)
+                            cmdRevLedger.Parameters.AddWithValue("@ref", invNo) : cmdRevLedger.Parameters.AddWithValue("@refPay", invNo & "-%") : cmdRevLedger.ExecuteNonQuery()
                         End If
                     End If
 

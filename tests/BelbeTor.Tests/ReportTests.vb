@@ -38,10 +38,10 @@ Public Class ReportTests
     End Function
 
     <Fact>
-    Public Sub PosSalesHistory_OfficialVoidOfACreditSale_GivesStockAndBalanceBack()
+    Public Sub PosSalesHistory_OfficialVoidOfAPartlyPaidCreditSale_GivesStockAndBalanceBack()
         Dim cust = NewData()
-        Dim inv = Sell(cust, "0")
-        Assert.Equal(21D, CDec(TestDb.Scalar(App.DbName, "SELECT current_balance FROM customers WHERE cust_id=@p0", cust)))
+        Dim inv = Sell(cust, "6")
+        Assert.Equal(15D, CDec(TestDb.Scalar(App.DbName, "SELECT current_balance FROM customers WHERE cust_id=@p0", cust)))
         Dim left = -1
         Ui.Run(Sub()
                    Dim h = Open(Of frmPOSSalesHistory)("POS SALES HISTORY")
@@ -57,6 +57,7 @@ Public Class ReportTests
         Assert.Equal(0, left)
         Assert.Equal(20D, CDec(TestDb.Scalar(App.DbName, "SELECT stock_qty FROM products WHERE item_code=@p0", "R" & Tag)))
         Assert.Equal(0D, CDec(TestDb.Scalar(App.DbName, "SELECT current_balance FROM customers WHERE cust_id=@p0", cust)))
+        Assert.Equal(0D, CDec(TestDb.Scalar(App.DbName, "SELECT SUM(debit-credit) FROM customer_ledger WHERE cust_id=@p0", cust)))
         Assert.Equal(0L, Convert.ToInt64(TestDb.Scalar(App.DbName, "SELECT COUNT(*) FROM sales_header WHERE invoice_no=@p0", inv)))
     End Sub
 
