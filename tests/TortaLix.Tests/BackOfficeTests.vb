@@ -136,7 +136,8 @@ Public Class BackOfficeTests
                    Ui.CallPrivate(f, "ExportToCSV", f, EventArgs.Empty)
                    TestDb.Exec(App.DbName, "UPDATE customers SET address = 'old' WHERE name = @p0", name)
                    Ui.PickFile(csv)
-                   Ui.Answers.Enqueue(DialogResult.Yes) : Ui.DefaultAnswer = DialogResult.No
+                   ' The file holds every customer: the first duplicate's Update is applied to all of them.
+                   Ui.Answers.Enqueue(DialogResult.Yes) : Ui.Answers.Enqueue(DialogResult.Yes) : Ui.DefaultAnswer = DialogResult.No
                    Ui.CallPrivate(f, "ImportFromCSV", f, EventArgs.Empty)
                    Ui.DefaultAnswer = DialogResult.OK
                    Dim cid = CInt(TestDb.Scalar(App.DbName, "SELECT cust_id FROM customers WHERE name = @p0", name))
