@@ -254,21 +254,8 @@ Partial Public Class frmPOS
                     cmdU.Parameters.AddWithValue("@qty", u(0))
                     cmdU.Parameters.AddWithValue("@pid", u(1))
                     cmdU.ExecuteNonQuery()
-                    ' The same pieces go back into the purchase batches that were drawn down, earliest
-                    ' expiry first, each up to its bought quantity (as an edit restores them).
-                    Dim dtB As New DataTable
-                    Dim daB As New MySqlDataAdapter(New MySqlCommand("SELECT detail_id, qty - rem_qty AS room FROM purchase_details WHERE prod_id=@pid AND rem_qty < qty ORDER BY expiry_date ASC, detail_id ASC", dbConn, tx))
-                    daB.SelectCommand.Parameters.AddWithValue("@pid", u(1))
-                    daB.Fill(dtB)
-                    Dim left As Decimal = Convert.ToDecimal(u(0))
-                    For Each b As DataRow In dtB.Rows
-                        Dim add As Decimal = Math.Min(Convert.ToDecimal(b("room")), left)
-                        Dim cmdBt As New MySqlCommand("UPDATE purchase_details SET rem_qty = rem_qty + @qty WHERE detail_id=@id", dbConn, tx)
-                        cmdBt.Parameters.AddWithValue("@qty", add)
-                        cmdBt.Parameters.AddWithValue("@id", b("detail_id"))
-                        cmdBt.ExecuteNonQuery()
-                        left -= add
-                    Next
+                    ' The same pieces go back into the purchase batches that were drawn down.
+                    RestoreBatchStock(CInt(u(1)), Convert.ToDecimal(u(0)), tx)
                 Next
 
                 ' 2. Adjust Balance

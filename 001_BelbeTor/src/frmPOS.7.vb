@@ -161,49 +161,7 @@ SkipPayModeLogic:
                 rdr.Close()
 
                 For Each item In RestoreItems
-                    Dim pid As Integer = item.Key
-
-                    ' Restore batch stock (FIFO: Oldest first)
-                    Dim TempQty As Decimal = item.Value
-
-                    ' Only batches that have had stock taken out (rem_qty below qty) can take
-                    ' stock back. They are filled earliest expiry first, with detail_id breaking
-                    ' ties, which mirrors the deduction order below.
-                    Dim cmdGetBatches As String = "SELECT detail_id, qty, rem_qty FROM purchase_details " &
-                                                  "WHERE prod_id=@pid AND rem_qty < qty " &
-                                                  "ORDER BY expiry_date ASC, detail_id ASC"
-
-                    Using batchCmd As MySqlCommand = New MySqlCommand(cmdGetBatches, dbConn, Tran)
-                        batchCmd.Parameters.AddWithValue("@pid", pid)
-                        Using batchRdr As MySqlDataReader = batchCmd.ExecuteReader()
-
-                            Dim BatchUpdateQueries As New List(Of String)
-                            ' Example: restoring 15 pieces with batch A missing 10 and batch B
-                            ' missing 8 adds 10 to A and 5 to B. If the batches have less room
-                            ' than needed, the rest is not written to any batch.
-                            While batchRdr.Read() AndAlso TempQty > 0
-                                Dim detID As Integer = CInt(batchRdr("detail_id"))
-                                Dim bQty As Decimal = CDec(batchRdr("qty"))
-                                Dim bRemQty As Decimal = CDec(batchRdr("rem_qty"))
-
-                                Dim spaceAvailable As Decimal = bQty - bRemQty
-                                Dim amountToAdd As Decimal = Math.Min(spaceAvailable, TempQty)
-
-                                BatchUpdateQueries.Add("UPDATE purchase_details SET rem_qty = rem_qty + " & amountToAdd & " WHERE detail_id = " & detID)
-                                TempQty -= amountToAdd
-                            End While
-                            ' Closed before the queued updates run, for the same one-open-reader
-                            ' reason.
-                            batchRdr.Close()
-
-                            ' Execute Batch Updates
-                            For Each q In BatchUpdateQueries
-                                Using cmdUpd As New MySqlCommand(q, dbConn, Tran)
-                                    cmdUpd.ExecuteNonQuery()
-                                End Using
-                            Next
-                        End Using
-                    End Using
+                    RestoreBatchStock(item.Key, item.Value, Tran)
                 Next
 
                 ' Execute Base Stock Updates
@@ -682,6 +640,53 @@ SkipPayModeLogic:
             CalculateTotals()
         End If
         txtBarcode.Focus()
+    End Sub
+
+    ''' <summary>
+    ''' Puts pieces of a product back into the purchase batches that were drawn down, inside the
+    ''' caller's transaction (a bill's edit and its delete).
+    ''' </summary>
+    Private Sub RestoreBatchStock(pid As Integer, qty As Decimal, Tran As MySql.Data.MySqlClient.MySqlTransaction)
+        ' Restore batch stock (FIFO: Oldest first)
+        Dim TempQty As Decimal = qty
+
+        ' Only batches that have had stock taken out (rem_qty below qty) can take
+        ' stock back. They are filled earliest expiry first, with detail_id breaking
+        ' ties, which mirrors the order a sale deducts them in.
+        Dim cmdGetBatches As String = "SELECT detail_id, qty, rem_qty FROM purchase_details " &
+                                      "WHERE prod_id=@pid AND rem_qty < qty " &
+                                      "ORDER BY expiry_date ASC, detail_id ASC"
+
+        Using batchCmd As MySqlCommand = New MySqlCommand(cmdGetBatches, dbConn, Tran)
+            batchCmd.Parameters.AddWithValue("@pid", pid)
+            Using batchRdr As MySqlDataReader = batchCmd.ExecuteReader()
+
+                Dim BatchUpdateQueries As New List(Of String)
+                ' Example: restoring 15 pieces with batch A missing 10 and batch B
+                ' missing 8 adds 10 to A and 5 to B. If the batches have less room
+                ' than needed, the rest is not written to any batch.
+                While batchRdr.Read() AndAlso TempQty > 0
+                    Dim detID As Integer = CInt(batchRdr("detail_id"))
+                    Dim bQty As Decimal = CDec(batchRdr("qty"))
+                    Dim bRemQty As Decimal = CDec(batchRdr("rem_qty"))
+
+                    Dim spaceAvailable As Decimal = bQty - bRemQty
+                    Dim amountToAdd As Decimal = Math.Min(spaceAvailable, TempQty)
+
+                    BatchUpdateQueries.Add("UPDATE purchase_details SET rem_qty = rem_qty + " & amountToAdd & " WHERE detail_id = " & detID)
+                    TempQty -= amountToAdd
+                End While
+                ' Closed before the queued updates run: a connection holds one open reader.
+                batchRdr.Close()
+
+                ' Execute Batch Updates
+                For Each q In BatchUpdateQueries
+                    Using cmdUpd As New MySqlCommand(q, dbConn, Tran)
+                        cmdUpd.ExecuteNonQuery()
+                    End Using
+                Next
+            End Using
+        End Using
     End Sub
 
 End Class
