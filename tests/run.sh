@@ -7,11 +7,13 @@ work=$(mktemp -d /tmp/pos-tests.XXXXXX)
 export PATH="$root/stubs/bin:$PATH" XDG_DATA_HOME="$work/xdg" HOME="${HOME:-/root}" MONO_IOMAP=all
 mkdir -p "$XDG_DATA_HOME"
 
+# On exit the servers this run started are stopped (the database waited out, so its port is free again).
+trap 'kill ${smtp_pid:-} 2>/dev/null; kill $(cat "$work/db/m.pid" 2>/dev/null) 2>/dev/null; while [ -e "$work/db/m.pid" ] && kill -0 $(cat "$work/db/m.pid" 2>/dev/null) 2>/dev/null; do sleep 0.2; done' EXIT
+
 port=3409
 while (echo > /dev/tcp/127.0.0.1/$port) 2>/dev/null; do port=$((port + 1)); done
 export TEST_DB_PORT=$port
 bash "$root/scripts/db.sh" "$work/db" "$port" || { echo "MariaDB did not start"; echo "0 passed, 1 failed"; exit 1; }
-trap 'kill $(cat "$work/db/m.pid") 2>/dev/null; while [ -e "$work/db/m.pid" ] && kill -0 $(cat "$work/db/m.pid" 2>/dev/null) 2>/dev/null; do sleep 0.2; done' EXIT
 
 # Receipts and reports print to a cups-pdf queue named POS-80 (each job becomes a PDF under ~/PDF).
 if ! lpstat -r 2>/dev/null | grep -q "is running"; then
@@ -27,7 +29,6 @@ export TEST_SMTP_PORT=$smtp TEST_SMTP_LOG="$work/smtp.log"
 /usr/bin/python3 -u -m aiosmtpd -n -l 127.0.0.1:$smtp >"$TEST_SMTP_LOG" 2>&1 &
 smtp_pid=$!
 for i in $(seq 1 50); do (echo > /dev/tcp/127.0.0.1/$smtp) 2>/dev/null && break; sleep 0.2; done
-trap 'kill $smtp_pid 2>/dev/null; kill $(cat "$work/db/m.pid") 2>/dev/null; while [ -e "$work/db/m.pid" ] && kill -0 $(cat "$work/db/m.pid" 2>/dev/null) 2>/dev/null; do sleep 0.2; done' EXIT
 
 passed=0; failed=0; status=0
 for proj in "$root"/tests/*.Tests/*.vbproj; do
