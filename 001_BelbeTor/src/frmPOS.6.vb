@@ -81,10 +81,9 @@ Partial Public Class frmPOS
                     If pMsg.ShowDialog() = DialogResult.Yes Then
                         Dim fProd As New frmProductEntry() With {.PreloadedBarcode = barcode}
                         fProd.ShowDialog()
-                        ' The product cache is refreshed after the entry form closes, and a saved
-                        ' item is put in the cart.
+                        ' The product cache is refreshed after the entry form closes, but the new
+                        ' item is not put in the cart; it has to be scanned again.
                         CacheProducts()
-                        If fProd.DialogResult = DialogResult.OK Then LoadItemData(0, barcode, True)
                         txtBarcode.Clear()
                         txtBarcode.Focus()
                     Else
