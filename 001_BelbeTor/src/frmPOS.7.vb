@@ -644,9 +644,9 @@ SkipPayModeLogic:
 
     ''' <summary>
     ''' Puts pieces of a product back into the purchase batches that were drawn down, inside the
-    ''' caller's transaction (a bill's edit and its delete).
+    ''' caller's transaction (a bill's edit and its delete, and Sales History's void).
     ''' </summary>
-    Private Sub RestoreBatchStock(pid As Integer, qty As Decimal, Tran As MySql.Data.MySqlClient.MySqlTransaction)
+    Friend Shared Sub RestoreBatchStock(pid As Integer, qty As Decimal, Tran As MySql.Data.MySqlClient.MySqlTransaction)
         ' Restore batch stock (FIFO: Oldest first)
         Dim TempQty As Decimal = qty
 

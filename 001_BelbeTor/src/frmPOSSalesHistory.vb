@@ -333,22 +333,29 @@ Public Class frmPOSSalesHistory
                         currentStep = "3. Returning Stock"
                         ' The inner JOIN skips lines whose product row is missing, so no stock
                         ' update is built for them.
-                        Dim cmdGet = New MySql.Data.MySqlClient.MySqlCommand("SELECT d.prod_id, d.qty, p.item_name FROM sales_details d JOIN products p ON d.prod_id = p.prod_id WHERE d.invoice_id=" & invID, dbConn, trans)
+                        Dim cmdGet = New MySql.Data.MySqlClient.MySqlCommand("SELECT d.prod_id, d.qty * COALESCE(pk.qty_multiplier, 1) AS qty, p.item_name FROM sales_details d JOIN products p ON d.prod_id = p.prod_id LEFT JOIN product_packaging pk ON d.prod_id = pk.prod_id AND d.unit_name = pk.pack_name WHERE d.invoice_id=" & invID, dbConn, trans)
                         Dim rdGet = cmdGet.ExecuteReader()
                         ' The UPDATE statements are collected first and run only after the reader
                         ' is closed, because the connection cannot execute commands while a reader
                         ' is open. For example, a line of qty 3 for prod_id 12 becomes stock_qty +
-                        ' 3 on product 12. Lines named "General Items" get no update.
+                        ' 3 on product 12; a pack line counts its pieces, as DELETE BILL does.
+                        ' Lines named "General Items" get no update.
                         Dim stockQueries As New List(Of String)
+                        Dim batchLines As New List(Of Object())
 
                         While rdGet.Read()
                             If rdGet("item_name").ToString() <> "General Items" Then
                                 stockQueries.Add("UPDATE products SET stock_qty = stock_qty + " & rdGet("qty") & " WHERE prod_id=" & rdGet("prod_id"))
+                                batchLines.Add(New Object() {rdGet("prod_id"), rdGet("qty")})
                             End If
                         End While
                         rdGet.Close()
                         For Each sq In stockQueries
                             Dim c = New MySql.Data.MySqlClient.MySqlCommand(sq, dbConn, trans) : c.ExecuteNonQuery()
+                        Next
+                        ' The same pieces go back into the purchase batches that were drawn down.
+                        For Each b In batchLines
+                            frmPOS.RestoreBatchStock(Convert.ToInt32(b(0)), Convert.ToDecimal(b(1)), trans)
                         Next
 
                         currentStep = "4. Reversing Credit & Ledger"
