@@ -102,6 +102,9 @@ Partial Public Class frmPOS
             Dim row As DataGridViewRow = gridCart.Rows(e.RowIndex)
 
             If colName = "colQty" Or colName = "colPrice" Or colName = "colUnit" Then
+                ' A click on the current row's cell starts its edit; it ends here, before the popup,
+                ' so the cell's old text is not written back over the popup's values.
+                gridCart.EndEdit()
                 Try
                     If colName = "colQty" Then
                         ShowQtyPopup(row)
