@@ -414,8 +414,8 @@ Public Class frmSalesReturn
                 ' 1. Disable the button so they don't click it again by accident
                 btnProcess.Enabled = False
                 ' 2. Prepare the printing variables
-                IsReturnReceipt = True
                 PrepareReturnPrintData(finalInv)
+                IsReturnReceipt = True
 
                 ' 3. Handle WhatsApp sharing if requested
                 If SendWhatsAppOnReturn Then
