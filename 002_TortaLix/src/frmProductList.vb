@@ -23,6 +23,8 @@ Partial Public Class frmProductList
         ' the screen opens maximised under its real caption.
         Me.Text = "Product Management"
         Me.WindowState = FormWindowState.Maximized
+        ' Mono does not maximise a dialog (Product Entry's Find & Edit shows this one): there it takes the screen's working area.
+        If Type.GetType("Mono.Runtime") IsNot Nothing AndAlso Me.Modal Then Me.Bounds = Screen.PrimaryScreen.WorkingArea
         Me.BackColor = Color.WhiteSmoke
 
         ' The order matters: SetupLayout creates txtSearch, gridProducts and touchScroll.
