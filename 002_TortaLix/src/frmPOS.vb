@@ -985,8 +985,8 @@ Public Class frmPOS
 
     ''' <summary>
     ''' ShowProductLookup returns a tuple whose Item1 is the product id, and 0 or less means nothing
-    ''' was chosen. The product is reread from the cached product view by that id, and its prod_id
-    ''' goes into the search box Tag for the Add button.
+    ''' was chosen. The product is reread from the cached product view by that id, and the row of
+    ''' the unit picked (Item2) goes into the search box Tag for the Add button.
     ''' </summary>
     Private Sub HandleProductSearch()
         Dim res = ShowProductLookup(Me, "")
@@ -994,9 +994,11 @@ Public Class frmPOS
             EnsureCacheLoaded()
             Dim dv = GetFilteredProducts("", False, "", res.Item1)
             If dv.Count > 0 Then
-                Dim row = dv(0)
+                ' The id matches the product's own row and each pack row; a product just added in
+                ' the lookup comes back without a unit and takes the first.
+                Dim row = If(dv.Cast(Of DataRowView)().FirstOrDefault(Function(r) r("unit").ToString() = res.Item2), dv(0))
                 txtProdSearch.Text = row("item_name").ToString()
-                txtProdSearch.Tag = row("prod_id")
+                txtProdSearch.Tag = row
                 txtQty.Text = "1"
                 txtQty.Focus()
                 txtQty.SelectAll()
@@ -1012,12 +1014,10 @@ Public Class frmPOS
     Private Sub HandleAddToCart()
         If txtProdSearch.Tag Is Nothing Then Return
         Try
-            Dim pID As Integer = CInt(txtProdSearch.Tag)
+            Dim row = DirectCast(txtProdSearch.Tag, DataRowView)
+            Dim pID As Integer = CInt(row("prod_id"))
             Dim pQty As Decimal = CDec(txtQty.Text)
 
-            Dim dv = GetFilteredProducts("", False, "", pID)
-            If dv.Count = 0 Then Return
-            Dim row = dv(0)
             Dim pName As String = row("item_name").ToString()
             Dim pPrice As Decimal = CDec(row("sale_price"))
 
@@ -1058,10 +1058,11 @@ Public Class frmPOS
                 End Using
             End If
 
-            ' Lines merge only on the same product, variant and exact note, so different notes
-            ' become separate lines and each note stays with its own quantity. Example: adding 2
-            ' to a matching line holding 1 at 4.00 gives qty 3 and amount 12.00.
-            Dim existing = dtCart.AsEnumerable().FirstOrDefault(Function(r) r.Field(Of Integer)("prod_id") = pID AndAlso r.Field(Of Integer)("variant_id") = variantID AndAlso r.Field(Of String)("note") = noteText)
+            ' Lines merge only on the same product, variant, price (a pack has its own) and exact
+            ' note, so different notes become separate lines and each note stays with its own
+            ' quantity. Example: adding 2 to a matching line holding 1 at 4.00 gives qty 3 and
+            ' amount 12.00.
+            Dim existing = dtCart.AsEnumerable().FirstOrDefault(Function(r) r.Field(Of Integer)("prod_id") = pID AndAlso r.Field(Of Integer)("variant_id") = variantID AndAlso r.Field(Of Decimal)("price") = pPrice AndAlso r.Field(Of String)("note") = noteText)
             If existing IsNot Nothing Then
                 existing("qty") = existing.Field(Of Decimal)("qty") + pQty
                 existing("amount") = existing.Field(Of Decimal)("qty") * existing.Field(Of Decimal)("price")
