@@ -81,13 +81,14 @@ Public Class CustomerTests
     End Sub
 
     <Fact>
-    Public Sub SalesReturn_ProcessAndShare_PutsTheCreditNotePngInTheCustomersFolder()
+    Public Sub SalesReturn_ProcessAndShare_PrintsTheCreditNoteAndPutsItsPngInTheCustomersFolder()
         App.SignInAdmin()
         Dim inv = "INV-S" & DateTime.Now.Ticks.ToString().Substring(8)
-        TestDb.Exec(App.DbName, "INSERT INTO customers (name,phone) VALUES (@p0,'0501234567')", "Return " & inv)
+        Dim since = Now.AddSeconds(-1)
+        TestDb.Exec(App.DbName, "INSERT INTO customers (name,phone,current_balance) VALUES (@p0,'0501234567',10)", "Return " & inv)
         TestDb.Exec(App.DbName, "INSERT INTO products (item_code,item_name,sale_price,stock_qty,is_active) VALUES (@p0,'Tea',10,5,1)", inv)
-        TestDb.Exec(App.DbName, "INSERT INTO sales_header (invoice_no,invoice_date,cust_id,user_id,payment_type,grand_total,is_return) VALUES (@p0,NOW(),(SELECT cust_id FROM customers WHERE name=@p1),1,'CASH',10.5,0)", inv, "Return " & inv)
-        TestDb.Exec(App.DbName, "INSERT INTO sales_details (invoice_id,prod_id,unit_name,qty,rate,vat_amt,total_amt) VALUES ((SELECT invoice_id FROM sales_header WHERE invoice_no=@p0),(SELECT prod_id FROM products WHERE item_code=@p0),'PCS',1,10,0.5,10.5)", inv)
+        TestDb.Exec(App.DbName, "INSERT INTO sales_header (invoice_no,invoice_date,cust_id,user_id,payment_type,grand_total,is_return) VALUES (@p0,NOW(),(SELECT cust_id FROM customers WHERE name=@p1),1,'CREDIT',10,0)", inv, "Return " & inv)
+        TestDb.Exec(App.DbName, "INSERT INTO sales_details (invoice_id,prod_id,unit_name,qty,rate,vat_amt,total_amt) VALUES ((SELECT invoice_id FROM sales_header WHERE invoice_no=@p0),(SELECT prod_id FROM products WHERE item_code=@p0),'PCS',1,10,0.48,10)", inv)
         Ui.Run(Sub()
                    Ui.Handlers(GetType(frmWhatsAppWait)) = Sub(w) Ui.CallPrivate(w, "lblCloseX_Click", w, EventArgs.Empty)
                    Dim f As New frmSalesReturn() : f.Show()
@@ -98,7 +99,18 @@ Public Class CustomerTests
                    Ui.CloseAll()
                End Sub)
         Dim ret = CStr(TestDb.Scalar(App.DbName, "SELECT invoice_no FROM sales_header WHERE return_ref=@p0", inv))
-        Assert.True(IO.File.Exists(IO.Path.Combine(TestDb.Folder("bills"), "Return " & inv, ret & ".png")), String.Join(" / ", Ui.Seen))
+        Dim png = IO.Path.Combine(TestDb.Folder("bills"), "Return " & inv, ret & ".png")
+        Assert.True(IO.File.Exists(png), String.Join(" / ", Ui.Seen))
+        Assert.Matches("CREDIT NOTE[\s\S]*Prev\. Balance[^\n]*\s+10\.00\s[\s\S]*New Balance[^\n]*\s+0\.00\s", Receipt("#: " & ret & " /", since))
+        ' The PNG is the credit note's own drawing (its heading and balances), pixel for pixel.
+        Dim again = IO.Path.Combine(TestDb.Folder("bills"), ret & "-again.png")
+        Ui.Run(Sub()
+                   modPrinting.IsReturnReceipt = True : modPrinting.SaveReceiptAsPNG(again) : modPrinting.IsReturnReceipt = False
+               End Sub)
+        Using a As New Bitmap(png), b As New Bitmap(again)
+            Assert.Equal(a.Size, b.Size)
+            Assert.True(Enumerable.Range(0, a.Height).All(Function(y) Enumerable.Range(0, a.Width).All(Function(x) a.GetPixel(x, y) = b.GetPixel(x, y))), "the PNG is headed as a credit note")
+        End Using
     End Sub
 
     <Fact>

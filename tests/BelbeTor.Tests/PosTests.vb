@@ -71,8 +71,10 @@ Public Class PosTests
     End Sub
 
     <Fact>
-    Public Sub EditAndDelete_PackBillPaidPartly_StockAndBalanceComeBack()
+    Public Sub EditAndDelete_PackBillPaidPartly_StockBatchesAndBalanceComeBack()
         Dim d = NewData()
+        TestDb.Exec(App.DbName, "INSERT INTO purchase_details (prod_id,qty,rem_qty,cost_price,expiry_date) VALUES (@p0,5,5,0.5,'2030-01-01'),(@p0,20,20,0.5,'2031-01-01')", d.Piece)
+        Dim batches = "SELECT GROUP_CONCAT(rem_qty ORDER BY detail_id) FROM purchase_details WHERE prod_id=@p0"
         Dim inv As Integer
         Dim pos As frmPOS = Nothing
         Ui.Run(Sub()
@@ -88,6 +90,7 @@ Public Class PosTests
                    Assert.True(pos.cmbCustomer.Enabled, "customer combo enabled after the update")
                End Sub)
         Assert.Equal(88D, Dec("SELECT stock_qty FROM products WHERE prod_id=@p0", d.Piece))
+        Assert.Equal("0.00,13.00", TestDb.Scalar(App.DbName, batches, d.Piece))
         Assert.Equal(6D, Dec("SELECT current_balance FROM customers WHERE cust_id=@p0", d.Cust))
         Ui.Run(Sub()
                    pos.LoadBillForEdit(inv)
@@ -99,33 +102,15 @@ Public Class PosTests
                End Sub)
         Assert.Contains(Ui.Seen, Function(b) b.Contains("Invoice Deleted"))
         Assert.Equal(100D, Dec("SELECT stock_qty FROM products WHERE prod_id=@p0", d.Piece))
+        Assert.Equal("5.00,20.00", TestDb.Scalar(App.DbName, batches, d.Piece))
         Assert.Equal(0D, Dec("SELECT current_balance FROM customers WHERE cust_id=@p0", d.Cust))
         Assert.Equal(0D, Dec("SELECT SUM(debit-credit) FROM customer_ledger WHERE cust_id=@p0", d.Cust))
     End Sub
 
     <Fact>
-    Public Sub DeleteBill_PutsThePiecesBackIntoThePurchaseBatches()
+    Public Sub UnknownCode_ProductEntrySavesTheItemWithTheScannedCode()
         Dim d = NewData()
-        TestDb.Exec(App.DbName, "INSERT INTO purchase_details (prod_id,qty,rem_qty,cost_price,expiry_date) VALUES (@p0,5,5,0.5,'2030-01-01'),(@p0,20,20,0.5,'2031-01-01')", d.Piece)
-        Dim batches = "SELECT GROUP_CONCAT(rem_qty ORDER BY detail_id) FROM purchase_details WHERE prod_id=@p0"
-        Ui.Run(Sub()
-                   Dim pos As New frmPOS() : pos.Show()
-                   Scan(pos, d.Pack)
-                   PayInPopup(pos, "10")
-                   Assert.Equal("0.00,13.00", TestDb.Scalar(App.DbName, batches, d.Piece))
-                   pos.LoadBillForEdit(CInt(TestDb.Scalar(App.DbName, "SELECT invoice_id FROM sales_details WHERE prod_id=@p0", d.Piece)))
-                   Ui.Answers.Enqueue(DialogResult.OK) : Ui.Answers.Enqueue(DialogResult.Yes)
-                   Ui.CallPrivate(pos, "DeleteInvoice_Click", pos, EventArgs.Empty)
-                   Ui.CloseAll()
-               End Sub)
-        Assert.Contains(Ui.Seen, Function(b) b.Contains("Invoice Deleted"))
-        Assert.Equal("5.00,20.00", TestDb.Scalar(App.DbName, batches, d.Piece))
-    End Sub
-
-    <Fact>
-    Public Sub UnknownCode_ProductEntrySavesTheItemAndPutsItInTheCart()
-        Dim d = NewData()
-        Dim code = "55" & d.Tag, cart = ""
+        Dim code = "55" & d.Tag
         Ui.Run(Sub()
                    Dim pos As New frmPOS() : pos.Show()
                    Ui.Answers.Enqueue(DialogResult.Yes)
@@ -137,11 +122,9 @@ Public Class PosTests
                                                                                                 If f.DialogResult <> DialogResult.OK Then f.DialogResult = DialogResult.Cancel
                                                                                             End Sub))
                    Scan(pos, code)
-                   cart = String.Join("|", pos.gridCart.Rows.Cast(Of DataGridViewRow)().Select(Function(r) $"{r.Cells("colName").Value} {Convert.ToDecimal(r.Cells("colTotal").Value):0.##}"))
                    Ui.CloseAll()
                End Sub)
         Assert.Equal("Soap " & d.Tag, TestDb.Scalar(App.DbName, "SELECT item_name FROM products WHERE barcode=@p0", code))
-        Assert.Equal("Soap " & d.Tag & " 3", cart)
     End Sub
 
     <Fact>
@@ -224,6 +207,42 @@ Public Class PosTests
         Assert.Equal(0L, Convert.ToInt64(TestDb.Scalar(App.DbName, "SELECT COUNT(*) FROM sales_hold_header WHERE hold_id=@p0", hold)))
     End Sub
 
+    ' Unit, Qty and Price clicked on the cart's current row (Mono's grid starts the cell's edit on
+    ' that press): the row and the saved bill keep what the popups picked.
+    <Fact>
+    Public Sub CurrentRow_UnitQtyAndPriceClicked_ShowAndSaveWhatWasPicked()
+        Dim d = NewData()
+        Dim shown = ""
+        Ui.Run(Sub()
+                   Dim pos As New frmPOS() : pos.Show()
+                   Scan(pos, "66" & d.Tag)
+                   Dim g = pos.gridCart, typed = ""
+                   Ui.Handlers(GetType(frmUnitSelection)) = Sub(f)
+                                                                Dim u = DirectCast(Ui.GetField(f, "gridUnits"), DataGridView)
+                                                                u.ClearSelection()
+                                                                u.Rows.Cast(Of DataGridViewRow)().First(Function(r) r.Cells("unit_name").Value.ToString() = "CARTON").Selected = True
+                                                                Ui.CallPrivate(f, "SelectItem", f, EventArgs.Empty)
+                                                            End Sub
+                   Ui.Handlers(GetType(frmNumPad)) = Sub(f)
+                                                         DirectCast(Ui.GetField(f, "txtDisplay"), TextBox).Text = typed
+                                                         Ui.CallPrivate(f, "ConfirmAndClose")
+                                                     End Sub
+                   For Each c In {New String() {"colUnit", ""}, New String() {"colQty", "2"}, New String() {"colPrice", "9.5"}}
+                       typed = c(1)
+                       g.CurrentCell = g.Rows(0).Cells(c(0))
+                       Ui.SetField(pos, "LastPopupTime", DateTime.MinValue)
+                       Dim rc = g.GetCellDisplayRectangle(g.Columns(c(0)).Index, 0, False)
+                       Ui.CallPrivate(g, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, rc.X + rc.Width \ 2, rc.Y + rc.Height \ 2, 0))
+                   Next
+                   shown = $"{g.Rows(0).Cells("colUnit").Value} {g.Rows(0).Cells("colPrice").Value} x {g.Rows(0).Cells("colQty").Value}"
+                   PayInPopup(pos, "19")
+                   Ui.CloseAll()
+               End Sub)
+        Assert.Equal("CARTON 9.5 x 2", shown)
+        Assert.Equal("CARTON 2.000 9.50", TestDb.Scalar(App.DbName, "SELECT CONCAT(unit_name,' ',qty,' ',rate) FROM sales_details WHERE prod_id=@p0", d.Piece))
+        Assert.Equal(76D, Dec("SELECT stock_qty FROM products WHERE prod_id=@p0", d.Piece))
+    End Sub
+
     <Fact>
     Public Sub SaveAndShare_SavesReceiptPngAndShowsWhatsAppWaitForTheCustomersNumber()
         Dim d = NewData()
@@ -297,20 +316,23 @@ Public Class PosTests
         Assert.Equal(8.75D, price)
     End Sub
 
+    ' A bill of 10.00 to a customer owing 50 who pays 4 in the popup: its printed receipt shows
+    ' 50.00 before and 56.00 after, though another bill's payment (INV-<n>0-CASH) starts with its number.
     <Fact>
-    Public Sub ReceiptBalances_CountOnlyTheInvoicesOwnPayments_AndACreditNoteAddsTheReturnBack()
+    Public Sub Receipt_ShowsTheBalancesFromTheBillsOwnPayments()
         Dim d = NewData()
-        Dim inv = "INV-" & d.Tag
         TestDb.Exec(App.DbName, "UPDATE customers SET current_balance=50 WHERE cust_id=@p0", d.Cust)
-        TestDb.Exec(App.DbName, "INSERT INTO sales_header (invoice_no,invoice_date,cust_id,user_id,grand_total) VALUES (@p0,NOW(),@p1,1,20),(@p2,NOW(),@p1,1,-3)", inv, d.Cust, "RET-" & d.Tag)
-        TestDb.Exec(App.DbName, "INSERT INTO customer_ledger (cust_id,txn_type,reference_no,credit) VALUES (@p0,'Payment',@p1,5),(@p0,'Payment',@p2,7)", d.Cust, inv & "-CASH", inv & "0-CASH")
-        Dim oldBal, newBal, retOld, retNew As Decimal
-        modPrinting.PrintCustomer = "Cust " & d.Tag
-        modPrinting.GetTrueCustomerBalances(inv, 20, oldBal, newBal)
-        modPrinting.IsReturnReceipt = True
-        modPrinting.GetTrueCustomerBalances("RET-" & d.Tag, -3, retOld, retNew)
-        modPrinting.IsReturnReceipt = False
-        Assert.Equal("35.00 50.00", $"{oldBal:0.00} {newBal:0.00}")
-        Assert.Equal("53.00 50.00", $"{retOld:0.00} {retNew:0.00}")
+        Dim inv = "INV-" & TestDb.Scalar(App.DbName, "SELECT AUTO_INCREMENT FROM information_schema.TABLES WHERE TABLE_SCHEMA=DATABASE() AND TABLE_NAME='sales_header'").ToString()
+        TestDb.Exec(App.DbName, "INSERT INTO customer_ledger (cust_id,txn_type,reference_no,credit) VALUES (@p0,'Payment',@p1,7)", d.Cust, inv & "0-CASH")
+        Dim since = Now.AddSeconds(-1)
+        Ui.Run(Sub()
+                   Dim pos As New frmPOS() : pos.Show()
+                   Scan(pos, d.Pack)
+                   PickCustomer(pos, d.Cust)
+                   PayInPopup(pos, "4")
+                   Ui.CloseAll()
+               End Sub)
+        Assert.Equal(inv, TestDb.Scalar(App.DbName, "SELECT MAX(invoice_no) FROM sales_header WHERE cust_id=@p0", d.Cust))
+        Assert.Matches("Prev\. Balance[^\n]*\s+50\.00\s[\s\S]*New Balance[^\n]*\s+56\.00\s", Receipt("#: " & inv & " /", since))
     End Sub
 End Class

@@ -44,6 +44,34 @@ Public Class ProductTests
         Assert.Equal("PCS", TestDb.Scalar(App.DbName, "SELECT u.unit_name FROM products p JOIN units u ON u.unit_id=p.unit_id WHERE p.prod_id=@p0", id))
     End Sub
 
+    ' Find & Edit in Product Entry: the product list, shown as a dialog, shows its search box and
+    ' every toolbar button whole; the picked product loads into the entry.
+    <Fact>
+    Public Sub ProductEntry_FindAndEdit_ListShowsItsWholeToolbarAndLoadsThePick()
+        App.SignInAdmin()
+        Dim name = "Rice " & DateTime.Now.Ticks
+        Dim id = AddProduct(name, "5" & DateTime.Now.Ticks Mod 100000000000L, "PCS", "5.25", "7.00")
+        Dim cut As New List(Of String), loaded = ""
+        Ui.Run(Sub()
+                   Dim f As New frmProductEntry() : f.Show()
+                   Ui.Handlers(GetType(frmProductList)) = Sub(l)
+                                                              Dim shown = Ui.AllControls(l).Where(Function(c) TypeOf c Is Button OrElse TypeOf c Is TextBox).Where(Function(c) c.Parent.Dock = DockStyle.Top OrElse c.Parent.Parent.Dock = DockStyle.Top).ToList()
+                                                              Dim area = l.RectangleToScreen(l.ClientRectangle)
+                                                              For Each c In shown
+                                                                  Dim r = c.RectangleToScreen(c.ClientRectangle)
+                                                                  If Not area.Contains(r) OrElse shown.Any(Function(o) o IsNot c AndAlso o.RectangleToScreen(o.ClientRectangle).IntersectsWith(r)) Then cut.Add(c.Text)
+                                                              Next
+                                                              Dim g = Ctl(Of DataGridView)(l, "gridProducts")
+                                                              Ui.CallPrivate(l, "Grid_Click", g, New DataGridViewCellEventArgs(0, g.Rows.Cast(Of DataGridViewRow)().First(Function(r) CInt(r.Cells("prod_id").Value) = id).Index))
+                                                          End Sub
+                   Ui.CallPrivate(f, "btnSearchEdit_Click", f, EventArgs.Empty)
+                   loaded = Ctl(Of TextBox)(f, "txtName").Text
+                   Ui.CloseAll()
+               End Sub)
+        Assert.Empty(cut)
+        Assert.Equal(name, loaded)
+    End Sub
+
     <Fact>
     Public Sub BarcodeLabels_PrintToTheBarcodePrinter()
         App.SignInAdmin()

@@ -14,11 +14,12 @@ Public Class ReportTests
         Return CInt(TestDb.Scalar(App.DbName, "SELECT cust_id FROM customers WHERE name=@p0", "Cust " & Tag))
     End Function
 
-    ' Two pieces (21.00) sold on the POS to the customer, who pays this much cash in the F9 popup.
-    Private Function Sell(cust As Integer, cash As String) As String
+    ' Two pieces (21.00), or the codes given, sold on the POS to the customer, who pays this much
+    ' cash in the F9 popup.
+    Private Function Sell(cust As Integer, cash As String, ParamArray codes() As String) As String
         Ui.Run(Sub()
                    Dim pos As New frmPOS() : pos.Show()
-                   PosTests.Scan(pos, "55" & Tag) : PosTests.Scan(pos, "55" & Tag)
+                   For Each code In If(codes.Length > 0, codes, {"55" & Tag, "55" & Tag}) : PosTests.Scan(pos, code) : Next
                    PosTests.PickCustomer(pos, cust)
                    PosTests.PayInPopup(pos, cash)
                    Ui.CloseAll()
@@ -38,10 +39,15 @@ Public Class ReportTests
     End Function
 
     <Fact>
-    Public Sub PosSalesHistory_OfficialVoidOfAPartlyPaidCreditSale_GivesStockAndBalanceBack()
+    Public Sub PosSalesHistory_OfficialVoidOfAPartlyPaidCreditSale_GivesStockBatchesAndBalanceBack()
         Dim cust = NewData()
-        Dim inv = Sell(cust, "6")
-        Assert.Equal(15D, CDec(TestDb.Scalar(App.DbName, "SELECT current_balance FROM customers WHERE cust_id=@p0", cust)))
+        Dim pid = CInt(TestDb.Scalar(App.DbName, "SELECT prod_id FROM products WHERE item_code=@p0", "R" & Tag))
+        TestDb.Exec(App.DbName, "INSERT INTO product_packaging (prod_id,pack_barcode,pack_name,qty_multiplier,pack_price) VALUES (@p0,@p1,'CARTON',12,100)", pid, "56" & Tag)
+        TestDb.Exec(App.DbName, "INSERT INTO purchase_details (prod_id,qty,rem_qty,cost_price,expiry_date) VALUES (@p0,5,5,4,'2030-01-01'),(@p0,20,20,4,'2031-01-01')", pid)
+        Dim batches = "SELECT GROUP_CONCAT(rem_qty ORDER BY detail_id) FROM purchase_details WHERE prod_id=@p0"
+        Dim inv = Sell(cust, "6", "55" & Tag, "56" & Tag)
+        Assert.Equal(104.5D, CDec(TestDb.Scalar(App.DbName, "SELECT current_balance FROM customers WHERE cust_id=@p0", cust)))
+        Assert.Equal("0.00,12.00", TestDb.Scalar(App.DbName, batches, pid))
         Dim left = -1
         Ui.Run(Sub()
                    Dim h = Open(Of frmPOSSalesHistory)("POS SALES HISTORY")
@@ -56,6 +62,7 @@ Public Class ReportTests
         Assert.Contains(Ui.Seen, Function(b) b.Contains("Official Void Successful"))
         Assert.Equal(0, left)
         Assert.Equal(20D, CDec(TestDb.Scalar(App.DbName, "SELECT stock_qty FROM products WHERE item_code=@p0", "R" & Tag)))
+        Assert.Equal("5.00,20.00", TestDb.Scalar(App.DbName, batches, pid))
         Assert.Equal(0D, CDec(TestDb.Scalar(App.DbName, "SELECT current_balance FROM customers WHERE cust_id=@p0", cust)))
         Assert.Equal(0D, CDec(TestDb.Scalar(App.DbName, "SELECT SUM(debit-credit) FROM customer_ledger WHERE cust_id=@p0", cust)))
         Assert.Equal(0L, Convert.ToInt64(TestDb.Scalar(App.DbName, "SELECT COUNT(*) FROM sales_header WHERE invoice_no=@p0", inv)))

@@ -23,6 +23,22 @@ Public Module TestDb
         Return n
     End Function
 
+    ' The text of a printed receipt holding `inv` (cups-pdf's files since the given time, read by
+    ' pdftotext); waits up to 30 s for it.
+    Public Function Receipt(inv As String, since As Date) As String
+        Dim dir = IO.Path.Combine(Environment.GetEnvironmentVariable("HOME"), "PDF")
+        For i = 1 To 300
+            For Each pdf In If(IO.Directory.Exists(dir), IO.Directory.GetFiles(dir, "*.pdf"), New String() {}).Where(Function(x) IO.File.GetLastWriteTime(x) >= since)
+                Using p = Process.Start(New ProcessStartInfo("pdftotext", $"""{pdf}"" -") With {.UseShellExecute = False, .RedirectStandardOutput = True})
+                    Dim text = p.StandardOutput.ReadToEnd()
+                    If text.Contains(inv) Then Return text
+                End Using
+            Next
+            Threading.Thread.Sleep(100)
+        Next
+        Return ""
+    End Function
+
     ' The SMTP server that tests/run.sh starts: its port, and what it has received (waits up to 10 s for `expect`).
     Public ReadOnly SmtpPort As String = If(Environment.GetEnvironmentVariable("TEST_SMTP_PORT"), "2525")
     Public Function Mail(expect As String) As String
