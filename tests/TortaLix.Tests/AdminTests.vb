@@ -65,14 +65,19 @@ Public Class AdminTests
                    Ui.CallPrivate(s, "btnTestEmail_Click", s, EventArgs.Empty)
                    PickFile(file)
                    Ui.CallPrivate(s, "btnBackup_Click", s, EventArgs.Empty)
-                   modSettings.OwnerEmails = "owner@cafe.test"
+                   Ui.CallPrivate(s, "btnSave_Click", s, EventArgs.Empty)
+                   Ui.CloseAll()
+               End Sub)
+        App.SignInAdmin() ' the next session reads the saved mail settings
+        Ui.Run(Sub()
                    Dim d As New frmDailySummary() : d.Show()
                    Ui.CallPrivate(d, "SendEmailReportHandler", d, EventArgs.Empty)
                    Ui.CloseAll()
                End Sub)
         Assert.Contains(Ui.Seen, Function(b) b.Contains("emailed successfully"))
-        Assert.Contains("Subject: Test Email", TestDb.Mail("Subject: Test Email"))
-        Assert.Contains("Z-Report", TestDb.Mail("Z-Report"))
+        Dim sent = "<pos@cafe.test>" & vbLf & "To: owner@cafe.test" & vbLf & "Subject: " ' TortaLix's own mail, not BelbeTor's
+        Assert.Contains(sent & "Test Email", TestDb.Mail(sent & "Test Email"))
+        Assert.Contains(sent & "Z-Report", TestDb.Mail(sent & "Z-Report"))
         Assert.Contains("Host: 127.0.0.1", IO.File.ReadAllText(file))
     End Sub
 
