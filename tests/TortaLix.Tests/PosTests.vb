@@ -24,6 +24,19 @@ Public Class PosTests
         Application.DoEvents()
     End Sub
 
+    ' The POS's TABLE button: the table tapped on the table screen (on its group's tab) and, when it
+    ' has a running order, OPEN chosen on the table's action screen.
+    Private Sub OpenTable(f As frmPOS, id As Integer)
+        Ui.Handlers(GetType(frmTableActionSelector)) = Sub(a) Ui.Find(Of Button)(a, "OPEN").PerformClick()
+        Ui.Handlers(GetType(frmTableManagement)) = Sub(t) t.BeginInvoke(New Action(Sub()
+                                                                                      Dim b = Ui.AllControls(t).OfType(Of Button)().First(Function(x) TypeOf x.Tag Is DataRow AndAlso CInt(DirectCast(x.Tag, DataRow)("table_id")) = id)
+                                                                                      DirectCast(b.Parent.Parent.Parent, TabControl).SelectedTab = DirectCast(b.Parent.Parent, TabPage)
+                                                                                      b.PerformClick()
+                                                                                  End Sub))
+        Ctl(Of Button)(f, "btnSelectTable").PerformClick()
+        Application.DoEvents()
+    End Sub
+
     ' TL10-TL12, TL14, TL15: a dine-in order to two kitchens, a line removed and sent again, the
     ' order reloaded from its table and settled on credit to a named customer.
     <Fact>
@@ -35,23 +48,20 @@ Public Class PosTests
         Ui.Run(Sub()
                    Dim f As New frmPOS()
                    f.Show()
-                   Ui.CallPrivate(f, "ServiceType_Click", Ui.GetField(f, "btnDinin"), EventArgs.Empty)
-                   Ui.SetField(f, "SelectedTableID", s.T)
+                   Ctl(Of Button)(f, "btnDinin").PerformClick()
+                   OpenTable(f, s.T)
                    Add(f, s.Grill, 21D, k1) : Add(f, s.Drink, 10.5D, k1 + 1) : Add(f, s.Drink, 10.5D, k1 + 1)
                    Ui.CallPrivate(f, "btnSendKOT_Click", f, EventArgs.Empty)
                    kot = CInt(TestDb.Scalar(App.DbName, "SELECT MAX(kot_id) FROM restaurant_kot_master WHERE table_id = @p0", s.T))
                    mode = CStr(TestDb.Scalar(App.DbName, "SELECT service_mode FROM restaurant_kot_master WHERE kot_id = @p0", kot))
-                   Ui.CallPrivate(f, "LoadOrderIntoCart", kot)
-                   Ui.SetField(f, "CurrentKOTID", kot)
-                   Application.DoEvents()
+                   OpenTable(f, s.T)
                    Assert.Equal("Table: T" & tag, DirectCast(Ui.GetField(f, "lblTableName"), Label).Text)
                    Dim grid = DirectCast(Ui.GetField(f, "cartGrid"), DataGridView)
                    grid.Rows(grid.Rows.Cast(Of DataGridViewRow)().First(Function(r) CInt(r.Cells("prod_id").Value) = s.Drink).Index).Selected = True
                    Ui.CallPrivate(f, "btnCartRemove_Click", f, EventArgs.Empty)
                    Ui.CallPrivate(f, "btnSendKOT_Click", f, EventArgs.Empty)
                    lines = CLng(TestDb.Scalar(App.DbName, "SELECT COUNT(*) FROM restaurant_kot_details WHERE kot_id = @p0", kot))
-                   Ui.CallPrivate(f, "LoadOrderIntoCart", kot)
-                   Ui.SetField(f, "CurrentKOTID", kot)
+                   OpenTable(f, s.T)
                    Ui.CallPrivate(f, "LoadCustomerDetails", s.Cust)
                    Application.DoEvents()
                    Assert.Equal("21.00", DirectCast(Ui.GetField(f, "lblGrandTotal"), Label).Text)

@@ -32,9 +32,15 @@ Public Class RestaurantTests
                                                                     Ui.SetField(l, "SelectedID", boy) : Ui.SetField(l, "SelectedName", "Ravi")
                                                                     l.DialogResult = DialogResult.OK
                                                                 End Sub
-                   Ui.CallPrivate(New frmKOTActionSelector(kot, "K", 30D), "AssignDriver_Click", Nothing, EventArgs.Empty)
-                   Ui.CallPrivate(f, "LoadOrderIntoCart", kot)
-                   Ui.SetField(f, "CurrentKOTID", kot)
+                   ' The POS's KOT LIST: the order's card tapped to assign its driver, then again to load it.
+                   Dim acts As New Queue(Of String)({"ASSIGN DRIVER", "LOAD"})
+                   Ui.Handlers(GetType(frmKOTActionSelector)) = Sub(a) a.BeginInvoke(New Action(Sub() Ui.Find(Of Button)(a, acts.Dequeue()).PerformClick()))
+                   Ui.Handlers(GetType(frmKOTList)) = Sub(l) l.BeginInvoke(New Action(Sub()
+                                                                                          For i = 1 To 2
+                                                                                              Ui.AllControls(l).OfType(Of Button)().First(Function(b) TypeOf b.Tag Is DataRow AndAlso CInt(DirectCast(b.Tag, DataRow)("invoice_id")) = kot).PerformClick()
+                                                                                          Next
+                                                                                      End Sub))
+                   Ctl(Of Button)(f, "btnKOTList").PerformClick()
                    Application.DoEvents()
                    frmPOS.FinalCashTendered = 20D : frmPOS.FinalCardTendered = 10D
                    Ui.CallPrivate(f, "ProcessSettlement", "SPLIT", False, 20D, 10D, False)
