@@ -185,4 +185,36 @@ Public Class PosTests
         Assert.Equal($"Zest Pizza {tag} (Large) x1 12.00 No Onion|Zest Cola {tag} x2 8.00 ", cart)
         Assert.Equal("20.00", total)
     End Sub
+
+    ' The product lookup's pick is what goes into the cart: a pack row at its pack price, then the
+    ' product's own row as a line of its own at the piece price.
+    <Fact>
+    Public Sub Lookup_PickedPackOrPieceIsTheCartLine()
+        App.SignInAdmin()
+        modSettings.GlobalEnableShift = False
+        Dim name = "Mango Juice " & (Now.Ticks Mod 100000000)
+        TestDb.Exec(App.DbName, "INSERT INTO products (item_name, sale_price, unit_id) SELECT @p0, 7, unit_id FROM units WHERE unit_name = 'PCS'", name)
+        TestDb.Exec(App.DbName, "INSERT INTO product_packaging (prod_id, pack_name, qty_multiplier, pack_price) SELECT prod_id, 'Crate', 12, 70 FROM products WHERE item_name = @p0 UNION ALL SELECT prod_id, 'Box of 6', 6, 36 FROM products WHERE item_name = @p0", name)
+        Dim cart = ""
+        Ui.Run(Sub()
+                   Dim f As New frmPOS() : f.Show()
+                   For Each unit In {"Box of 6", "PCS"}
+                       Dim lookup As Form = Nothing
+                       Ui.Handlers(GetType(frmProductLookup)) = Sub(l) l.BeginInvoke(New Action(Sub()
+                                                                                                  lookup = l
+                                                                                                  Ctl(Of TextBox)(l, "txtSearchName").Text = name
+                                                                                                  Dim g = Ctl(Of DataGridView)(l, "gridData")
+                                                                                                  g.ClearSelection()
+                                                                                                  g.Rows.Cast(Of DataGridViewRow)().First(Function(r) CStr(r.Cells("unit").Value) = unit).Selected = True
+                                                                                                  DirectCast(l, frmProductLookup).SelectItem()
+                                                                                              End Sub))
+                       Ui.CallPrivate(Ctl(Of TextBox)(f, "txtProdSearch"), "OnClick", EventArgs.Empty)
+                       Ctl(Of Button)(f, "btnAddProd").PerformClick()
+                       lookup.Dispose() ' the POS keeps its lookup for the next search: a new one is answered afresh
+                   Next
+                   cart = String.Join("|", Ctl(Of DataGridView)(f, "cartGrid").Rows.Cast(Of DataGridViewRow)().Select(Function(r) $"{r.Cells("item_name").Value}, {r.Cells("qty").Value:0.##} x {r.Cells("price").Value:0.00}"))
+                   Ui.CloseAll()
+               End Sub)
+        Assert.Equal($"{name}, 1 x 36.00|{name}, 1 x 7.00", cart)
+    End Sub
 End Class
