@@ -233,6 +233,27 @@ Public Class BackOfficeTests
         Assert.Equal(0, CInt(TestDb.Scalar(App.DbName, "SELECT is_active FROM products WHERE item_name = @p0", name)))
     End Sub
 
+    ' Product Entry's Find & Edit shows Product Management as a dialog: its search box and every
+    ' toolbar button lie whole inside the window, none over another.
+    <Fact>
+    Public Sub ProductEntry_FindAndEdit_ListShowsSearchAndButtonsWhole()
+        App.SignInAdmin()
+        Dim covered = "not shown"
+        Ui.Run(Sub()
+                   Dim f As New frmProductEntry() : f.Show()
+                   Ui.Handlers(GetType(frmProductList)) = Sub(l)
+                                                              Dim parts = Ui.AllControls(Ctl(Of TextBox)(l, "txtSearch").Parent).Where(Function(c) TypeOf c Is TextBox OrElse TypeOf c Is Button).ToList()
+                                                              Dim onScreen = Function(c As Control) c.Parent.RectangleToScreen(c.Bounds)
+                                                              Dim area = l.RectangleToScreen(l.ClientRectangle)
+                                                              covered = String.Join(",", parts.Where(Function(c) Not area.Contains(onScreen(c)) OrElse parts.Any(Function(o) o IsNot c AndAlso onScreen(o).IntersectsWith(onScreen(c)))).Select(Function(c) c.GetType().Name & c.Text))
+                                                              l.Close()
+                                                          End Sub
+                   Ui.CallPrivate(f, "btnSearchEdit_Click", f, EventArgs.Empty)
+                   Ui.CloseAll()
+               End Sub)
+        Assert.Equal("", covered)
+    End Sub
+
     <Fact>
     Public Sub Expense_NewCategory_ThenSaved()
         App.SignInAdmin()
