@@ -24,6 +24,19 @@ Public Class PosTests
         Application.DoEvents()
     End Sub
 
+    ' The POS's TABLE button: the table tapped on the table screen (on its group's tab) and, when it
+    ' has a running order, OPEN chosen on the table's action screen.
+    Private Sub OpenTable(f As frmPOS, id As Integer)
+        Ui.Handlers(GetType(frmTableActionSelector)) = Sub(a) Ui.Find(Of Button)(a, "OPEN").PerformClick()
+        Ui.Handlers(GetType(frmTableManagement)) = Sub(t) t.BeginInvoke(New Action(Sub()
+                                                                                      Dim b = Ui.AllControls(t).OfType(Of Button)().First(Function(x) TypeOf x.Tag Is DataRow AndAlso CInt(DirectCast(x.Tag, DataRow)("table_id")) = id)
+                                                                                      DirectCast(b.Parent.Parent.Parent, TabControl).SelectedTab = DirectCast(b.Parent.Parent, TabPage)
+                                                                                      b.PerformClick()
+                                                                                  End Sub))
+        Ctl(Of Button)(f, "btnSelectTable").PerformClick()
+        Application.DoEvents()
+    End Sub
+
     ' TL10-TL12, TL14, TL15: a dine-in order to two kitchens, a line removed and sent again, the
     ' order reloaded from its table and settled on credit to a named customer.
     <Fact>
@@ -35,23 +48,20 @@ Public Class PosTests
         Ui.Run(Sub()
                    Dim f As New frmPOS()
                    f.Show()
-                   Ui.CallPrivate(f, "ServiceType_Click", Ui.GetField(f, "btnDinin"), EventArgs.Empty)
-                   Ui.SetField(f, "SelectedTableID", s.T)
+                   Ctl(Of Button)(f, "btnDinin").PerformClick()
+                   OpenTable(f, s.T)
                    Add(f, s.Grill, 21D, k1) : Add(f, s.Drink, 10.5D, k1 + 1) : Add(f, s.Drink, 10.5D, k1 + 1)
                    Ui.CallPrivate(f, "btnSendKOT_Click", f, EventArgs.Empty)
                    kot = CInt(TestDb.Scalar(App.DbName, "SELECT MAX(kot_id) FROM restaurant_kot_master WHERE table_id = @p0", s.T))
                    mode = CStr(TestDb.Scalar(App.DbName, "SELECT service_mode FROM restaurant_kot_master WHERE kot_id = @p0", kot))
-                   Ui.CallPrivate(f, "LoadOrderIntoCart", kot)
-                   Ui.SetField(f, "CurrentKOTID", kot)
-                   Application.DoEvents()
+                   OpenTable(f, s.T)
                    Assert.Equal("Table: T" & tag, DirectCast(Ui.GetField(f, "lblTableName"), Label).Text)
                    Dim grid = DirectCast(Ui.GetField(f, "cartGrid"), DataGridView)
                    grid.Rows(grid.Rows.Cast(Of DataGridViewRow)().First(Function(r) CInt(r.Cells("prod_id").Value) = s.Drink).Index).Selected = True
                    Ui.CallPrivate(f, "btnCartRemove_Click", f, EventArgs.Empty)
                    Ui.CallPrivate(f, "btnSendKOT_Click", f, EventArgs.Empty)
                    lines = CLng(TestDb.Scalar(App.DbName, "SELECT COUNT(*) FROM restaurant_kot_details WHERE kot_id = @p0", kot))
-                   Ui.CallPrivate(f, "LoadOrderIntoCart", kot)
-                   Ui.SetField(f, "CurrentKOTID", kot)
+                   OpenTable(f, s.T)
                    Ui.CallPrivate(f, "LoadCustomerDetails", s.Cust)
                    Application.DoEvents()
                    Assert.Equal("21.00", DirectCast(Ui.GetField(f, "lblGrandTotal"), Label).Text)
@@ -174,5 +184,37 @@ Public Class PosTests
         Assert.Equal("Zest Cola " & tag, searched)
         Assert.Equal($"Zest Pizza {tag} (Large) x1 12.00 No Onion|Zest Cola {tag} x2 8.00 ", cart)
         Assert.Equal("20.00", total)
+    End Sub
+
+    ' The product lookup's pick is what goes into the cart: a pack row at its pack price, then the
+    ' product's own row as a line of its own at the piece price.
+    <Fact>
+    Public Sub Lookup_PickedPackOrPieceIsTheCartLine()
+        App.SignInAdmin()
+        modSettings.GlobalEnableShift = False
+        Dim name = "Mango Juice " & (Now.Ticks Mod 100000000)
+        TestDb.Exec(App.DbName, "INSERT INTO products (item_name, sale_price, unit_id) SELECT @p0, 7, unit_id FROM units WHERE unit_name = 'PCS'", name)
+        TestDb.Exec(App.DbName, "INSERT INTO product_packaging (prod_id, pack_name, qty_multiplier, pack_price) SELECT prod_id, 'Crate', 12, 70 FROM products WHERE item_name = @p0 UNION ALL SELECT prod_id, 'Box of 6', 6, 36 FROM products WHERE item_name = @p0", name)
+        Dim cart = ""
+        Ui.Run(Sub()
+                   Dim f As New frmPOS() : f.Show()
+                   For Each unit In {"Box of 6", "PCS"}
+                       Dim lookup As Form = Nothing
+                       Ui.Handlers(GetType(frmProductLookup)) = Sub(l) l.BeginInvoke(New Action(Sub()
+                                                                                                  lookup = l
+                                                                                                  Ctl(Of TextBox)(l, "txtSearchName").Text = name
+                                                                                                  Dim g = Ctl(Of DataGridView)(l, "gridData")
+                                                                                                  g.ClearSelection()
+                                                                                                  g.Rows.Cast(Of DataGridViewRow)().First(Function(r) CStr(r.Cells("unit").Value) = unit).Selected = True
+                                                                                                  DirectCast(l, frmProductLookup).SelectItem()
+                                                                                              End Sub))
+                       Ui.CallPrivate(Ctl(Of TextBox)(f, "txtProdSearch"), "OnClick", EventArgs.Empty)
+                       Ctl(Of Button)(f, "btnAddProd").PerformClick()
+                       lookup.Dispose() ' the POS keeps its lookup for the next search: a new one is answered afresh
+                   Next
+                   cart = String.Join("|", Ctl(Of DataGridView)(f, "cartGrid").Rows.Cast(Of DataGridViewRow)().Select(Function(r) $"{r.Cells("item_name").Value}, {r.Cells("qty").Value:0.##} x {r.Cells("price").Value:0.00}"))
+                   Ui.CloseAll()
+               End Sub)
+        Assert.Equal($"{name}, 1 x 36.00|{name}, 1 x 7.00", cart)
     End Sub
 End Class
