@@ -23,14 +23,15 @@ Partial Public Class frmProductList
         ' the screen opens maximised under its real caption.
         Me.Text = "Product Management"
         Me.WindowState = FormWindowState.Maximized
+        ' Mono does not maximise a dialog (Product Entry's Find & Edit shows this one): there it takes the screen's working area,
+        ' and the theme's font leaves the layout unscaled, as on Windows (the form has no AutoScaleDimensions).
+        If Type.GetType("Mono.Runtime") IsNot Nothing AndAlso Me.Modal Then Me.AutoScaleMode = AutoScaleMode.None : Me.Bounds = Screen.PrimaryScreen.WorkingArea
         Me.BackColor = Color.WhiteSmoke
 
         ' The order matters: SetupLayout creates txtSearch, gridProducts and touchScroll.
         ' ApplyTheme and LoadData both work on those controls, so they must run after it.
         SetupLayout()
         ApplyTheme(Me)
-        ' Mono does not maximise a dialog (Product Entry's Find & Edit shows this one): there, once the theme has set its font, it takes the screen's working area.
-        If Type.GetType("Mono.Runtime") IsNot Nothing AndAlso Me.Modal Then Me.Bounds = Screen.PrimaryScreen.WorkingArea
         LoadData()
     End Sub
 
