@@ -77,21 +77,6 @@ Public Class PosTests
         Assert.Equal(21D, CDec(TestDb.Scalar(App.DbName, "SELECT debit FROM customer_ledger WHERE cust_id = @p0 AND txn_type = 'Invoice'", s.Cust)))
     End Sub
 
-    ' The text of an invoice's printed receipt (cups-pdf's files since the given time, read by pdftotext).
-    Private Shared Function Receipt(inv As String, since As Date) As String
-        Dim dir = IO.Path.Combine(Environment.GetEnvironmentVariable("HOME"), "PDF")
-        For i = 1 To 300
-            For Each pdf In If(IO.Directory.Exists(dir), IO.Directory.GetFiles(dir, "*.pdf"), New String() {}).Where(Function(x) IO.File.GetLastWriteTime(x) >= since)
-                Using p = Process.Start(New ProcessStartInfo("pdftotext", $"""{pdf}"" -") With {.UseShellExecute = False, .RedirectStandardOutput = True})
-                    Dim text = p.StandardOutput.ReadToEnd()
-                    If text.Contains(inv) Then Return text
-                End Using
-            Next
-            Threading.Thread.Sleep(100)
-        Next
-        Return ""
-    End Function
-
     ' TL15: a cash sale to a customer owing 100, paid in the payment popup with 50 cash: its receipt
     ' shows the cash given, the change and the balance still 100; the next bill, settled by
     ' SETTLE & PRINT, prints no cash given or change of its own.
