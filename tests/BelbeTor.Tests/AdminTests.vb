@@ -29,8 +29,9 @@ Public Class AdminTests
         Assert.Contains("Host: 127.0.0.1", IO.File.ReadAllText(file))
     End Sub
 
+    ' The owner e-mails saved in Settings are what the program loads at sign-in; the Z report goes there.
     <Fact>
-    Public Sub Settings_SmtpTest_AndDailyClosingEmailed()
+    Public Sub Settings_SmtpTest_AndDailyClosingEmailedToTheSavedOwners()
         App.SignInAdmin()
         Ui.Run(Sub()
                    Dim s As New frmSettings() : s.Show()
@@ -38,14 +39,19 @@ Public Class AdminTests
                    Ctl(Of TextBox)(s, "txtSmtpUser").Text = "pos@shop.test" : Ctl(Of TextBox)(s, "txtOwnerEmails").Text = "owner@shop.test"
                    Ctl(Of CheckBox)(s, "chkSmtpSSL").Checked = False
                    Ui.CallPrivate(s, "btnTestEmail_Click", s, EventArgs.Empty)
-                   modSettings.OwnerEmails = "owner@shop.test"
+                   Ui.CallPrivate(s, "btnSave_Click", s, EventArgs.Empty)
+                   modSettings.LoadGlobalCompanySettings()
                    Dim d As New frmDailySummary() : d.Show()
                    Ui.CallPrivate(d, "SendEmailReportHandler", d, EventArgs.Empty)
                    Ui.CloseAll()
                End Sub)
         Assert.Contains(Ui.Seen, Function(b) b.Contains("Test email sent successfully"))
-        Assert.Contains("Subject: Test Email", TestDb.Mail("Subject: Test Email"))
-        Assert.Contains("Z-Report", TestDb.Mail("Z-Report"))
+        Assert.Contains(Ui.Seen, Function(b) b.Contains("Z-Report Summary emailed successfully"))
+        ' aiosmtpd logs each message's headers; BelbeTor's come from pos@shop.test to owner@shop.test.
+        Dim sent = TestDb.Mail("Subject: Z-Report").Split({"MESSAGE FOLLOWS"}, StringSplitOptions.None).
+            Where(Function(m) m.Contains("<pos@shop.test>") AndAlso m.Contains("To: owner@shop.test"))
+        Assert.Contains(sent, Function(m) m.Contains("Subject: Test Email"))
+        Assert.Contains(sent, Function(m) m.Contains("Subject: Z-Report"))
     End Sub
 
     <Fact>
