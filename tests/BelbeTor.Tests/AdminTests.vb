@@ -78,18 +78,31 @@ Public Class AdminTests
         App.SignInAdmin()
     End Sub
 
+    ' Test, then Save on a new database name: Save stores the settings and builds that database.
     <Fact>
-    Public Sub ServerConfig_TestOnANewServer_LetsSaveCreateTheDatabase()
+    Public Sub ServerConfig_SaveOnANewDatabase_BuildsItsTables()
         App.Init()
-        Dim saveOn As Boolean
-        Ui.Run(Sub()
-                   Dim f As New frmServerConfig() : f.Show()
-                   Ctl(Of TextBox)(f, "txtDatabase").Text = "bt_none_" & DateTime.Now.Ticks
-                   Ui.CallPrivate(f, "btnTest_Click", f, EventArgs.Empty)
-                   saveOn = Ctl(Of Button)(f, "btnSave").Enabled
-                   Ui.CloseAll()
-               End Sub)
-        Assert.True(saveOn, String.Join(" / ", Ui.Seen))
+        Dim db = "bt_new_" & DateTime.Now.Ticks
+        Try
+            Ui.Run(Sub()
+                       Dim f As New frmServerConfig() : f.Show()
+                       Ctl(Of TextBox)(f, "txtServer").Text = "127.0.0.1" : Ctl(Of TextBox)(f, "txtPort").Text = TestDb.Port
+                       Ctl(Of TextBox)(f, "txtUser").Text = "root" : Ctl(Of TextBox)(f, "txtPass").Text = ""
+                       Ctl(Of TextBox)(f, "txtDatabase").Text = db
+                       Ctl(Of Button)(f, "btnTest").PerformClick()
+                       Ui.Answers.Enqueue(DialogResult.Yes) ' a new installation: create the tables
+                       ' Save ends in Application.Restart, which xunit's own AppDomain refuses (no entry
+                       ' assembly): Save shows that error instead of closing every form.
+                       Ctl(Of Button)(f, "btnSave").PerformClick()
+                       Ui.CloseAll()
+                   End Sub)
+            Assert.Contains(Ui.Seen, Function(b) b.Contains("Setup Complete"))
+            Assert.Equal(db, Global.BelbeTor.My.MySettings.Default.db_name)
+            Assert.Equal(2L, CLng(TestDb.Scalar(App.DbName, "SELECT COUNT(*) FROM information_schema.tables WHERE table_schema = @p0 AND table_name IN ('products', 'sales_header')", db)))
+        Finally
+            App.Init() : Global.BelbeTor.My.MySettings.Default.Save()
+            TestDb.Exec(App.DbName, $"DROP DATABASE IF EXISTS `{db}`")
+        End Try
     End Sub
 
     <Fact>
