@@ -29,8 +29,9 @@ Public Class AdminTests
         Assert.Contains("Host: 127.0.0.1", IO.File.ReadAllText(file))
     End Sub
 
+    ' The owner e-mails saved in Settings are what the program loads at sign-in; the Z report goes there.
     <Fact>
-    Public Sub Settings_SmtpTest_AndDailyClosingEmailed()
+    Public Sub Settings_SmtpTest_AndDailyClosingEmailedToTheSavedOwners()
         App.SignInAdmin()
         Ui.Run(Sub()
                    Dim s As New frmSettings() : s.Show()
@@ -38,14 +39,19 @@ Public Class AdminTests
                    Ctl(Of TextBox)(s, "txtSmtpUser").Text = "pos@shop.test" : Ctl(Of TextBox)(s, "txtOwnerEmails").Text = "owner@shop.test"
                    Ctl(Of CheckBox)(s, "chkSmtpSSL").Checked = False
                    Ui.CallPrivate(s, "btnTestEmail_Click", s, EventArgs.Empty)
-                   modSettings.OwnerEmails = "owner@shop.test"
+                   Ui.CallPrivate(s, "btnSave_Click", s, EventArgs.Empty)
+                   modSettings.LoadGlobalCompanySettings()
                    Dim d As New frmDailySummary() : d.Show()
                    Ui.CallPrivate(d, "SendEmailReportHandler", d, EventArgs.Empty)
                    Ui.CloseAll()
                End Sub)
         Assert.Contains(Ui.Seen, Function(b) b.Contains("Test email sent successfully"))
-        Assert.Contains("Subject: Test Email", TestDb.Mail("Subject: Test Email"))
-        Assert.Contains("Z-Report", TestDb.Mail("Z-Report"))
+        Assert.Contains(Ui.Seen, Function(b) b.Contains("Z-Report Summary emailed successfully"))
+        ' aiosmtpd logs each message's headers; BelbeTor's come from pos@shop.test to owner@shop.test.
+        Dim sent = TestDb.Mail("Subject: Z-Report").Split({"MESSAGE FOLLOWS"}, StringSplitOptions.None).
+            Where(Function(m) m.Contains("<pos@shop.test>") AndAlso m.Contains("To: owner@shop.test"))
+        Assert.Contains(sent, Function(m) m.Contains("Subject: Test Email"))
+        Assert.Contains(sent, Function(m) m.Contains("Subject: Z-Report"))
     End Sub
 
     <Fact>
@@ -72,18 +78,31 @@ Public Class AdminTests
         App.SignInAdmin()
     End Sub
 
+    ' Test, then Save on a new database name: Save stores the settings and builds that database.
     <Fact>
-    Public Sub ServerConfig_TestOnANewServer_LetsSaveCreateTheDatabase()
+    Public Sub ServerConfig_SaveOnANewDatabase_BuildsItsTables()
         App.Init()
-        Dim saveOn As Boolean
-        Ui.Run(Sub()
-                   Dim f As New frmServerConfig() : f.Show()
-                   Ctl(Of TextBox)(f, "txtDatabase").Text = "bt_none_" & DateTime.Now.Ticks
-                   Ui.CallPrivate(f, "btnTest_Click", f, EventArgs.Empty)
-                   saveOn = Ctl(Of Button)(f, "btnSave").Enabled
-                   Ui.CloseAll()
-               End Sub)
-        Assert.True(saveOn, String.Join(" / ", Ui.Seen))
+        Dim db = "bt_new_" & DateTime.Now.Ticks
+        Try
+            Ui.Run(Sub()
+                       Dim f As New frmServerConfig() : f.Show()
+                       Ctl(Of TextBox)(f, "txtServer").Text = "127.0.0.1" : Ctl(Of TextBox)(f, "txtPort").Text = TestDb.Port
+                       Ctl(Of TextBox)(f, "txtUser").Text = "root" : Ctl(Of TextBox)(f, "txtPass").Text = ""
+                       Ctl(Of TextBox)(f, "txtDatabase").Text = db
+                       Ctl(Of Button)(f, "btnTest").PerformClick()
+                       Ui.Answers.Enqueue(DialogResult.Yes) ' a new installation: create the tables
+                       ' Save ends in Application.Restart, which xunit's own AppDomain refuses (no entry
+                       ' assembly): Save shows that error instead of closing every form.
+                       Ctl(Of Button)(f, "btnSave").PerformClick()
+                       Ui.CloseAll()
+                   End Sub)
+            Assert.Contains(Ui.Seen, Function(b) b.Contains("Setup Complete"))
+            Assert.Equal(db, Global.BelbeTor.My.MySettings.Default.db_name)
+            Assert.Equal(2L, CLng(TestDb.Scalar(App.DbName, "SELECT COUNT(*) FROM information_schema.tables WHERE table_schema = @p0 AND table_name IN ('products', 'sales_header')", db)))
+        Finally
+            App.Init() : Global.BelbeTor.My.MySettings.Default.Save()
+            TestDb.Exec(App.DbName, $"DROP DATABASE IF EXISTS `{db}`")
+        End Try
     End Sub
 
     <Fact>
