@@ -47,8 +47,9 @@ Partial Public Class frmProductList
         Me.Text = "Product Management"
         ' Maximizing at load replaces the 800x450 centered size set in InitializeComponent.
         Me.WindowState = FormWindowState.Maximized
-        ' Mono does not maximise a dialog (Find & Edit, a purchase's empty code): there it takes the screen's working area.
-        If Type.GetType("Mono.Runtime") IsNot Nothing AndAlso Me.Modal Then Me.Bounds = Screen.PrimaryScreen.WorkingArea
+        ' Mono does not maximise a dialog (Find & Edit, a purchase's empty code): there it takes the screen's working area,
+        ' and the theme's font leaves the layout unscaled, as on Windows (the form has no AutoScaleDimensions).
+        If Type.GetType("Mono.Runtime") IsNot Nothing AndAlso Me.Modal Then Me.AutoScaleMode = AutoScaleMode.None : Me.Bounds = Screen.PrimaryScreen.WorkingArea
         Me.BackColor = Color.WhiteSmoke
 
         ' Every field used by LoadData and the event handlers is assigned in this call. Moving it

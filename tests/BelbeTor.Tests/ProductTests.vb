@@ -56,7 +56,7 @@ Public Class ProductTests
                    Dim f As New frmProductEntry() : f.Show()
                    Ui.Handlers(GetType(frmProductList)) = Sub(l)
                                                               Dim shown = Ui.AllControls(l).Where(Function(c) TypeOf c Is Button OrElse TypeOf c Is TextBox).Where(Function(c) c.Parent.Dock = DockStyle.Top OrElse c.Parent.Parent.Dock = DockStyle.Top).ToList()
-                                                              Dim area = l.RectangleToScreen(l.ClientRectangle)
+                                                              Dim area = Rectangle.Intersect(l.RectangleToScreen(l.ClientRectangle), Screen.PrimaryScreen.WorkingArea)
                                                               For Each c In shown
                                                                   Dim r = c.RectangleToScreen(c.ClientRectangle)
                                                                   If Not area.Contains(r) OrElse shown.Any(Function(o) o IsNot c AndAlso o.RectangleToScreen(o.ClientRectangle).IntersectsWith(r)) Then cut.Add(c.Text)

@@ -244,7 +244,7 @@ Public Class BackOfficeTests
                    Ui.Handlers(GetType(frmProductList)) = Sub(l)
                                                               Dim parts = Ui.AllControls(Ctl(Of TextBox)(l, "txtSearch").Parent).Where(Function(c) TypeOf c Is TextBox OrElse TypeOf c Is Button).ToList()
                                                               Dim onScreen = Function(c As Control) c.Parent.RectangleToScreen(c.Bounds)
-                                                              Dim area = l.RectangleToScreen(l.ClientRectangle)
+                                                              Dim area = Rectangle.Intersect(l.RectangleToScreen(l.ClientRectangle), Screen.PrimaryScreen.WorkingArea)
                                                               covered = String.Join(",", parts.Where(Function(c) Not area.Contains(onScreen(c)) OrElse parts.Any(Function(o) o IsNot c AndAlso onScreen(o).IntersectsWith(onScreen(c)))).Select(Function(c) c.GetType().Name & c.Text))
                                                               l.Close()
                                                           End Sub
