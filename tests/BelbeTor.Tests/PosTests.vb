@@ -155,8 +155,20 @@ Public Class PosTests
         Assert.Equal(1D, Dec(stored, d.Piece))
     End Sub
 
+    ' A click on a cell of the cart's first row once it is the current cell, as Mono's grid takes
+    ' the press (it starts the cell's edit there); the popups' half-second guard has passed.
+    Private Shared Sub ClickCell(pos As frmPOS, column As String)
+        Dim g = pos.gridCart
+        g.CurrentCell = g.Rows(0).Cells(column)
+        Ui.SetField(pos, "LastPopupTime", DateTime.MinValue)
+        Dim rc = g.GetCellDisplayRectangle(g.Columns(column).Index, 0, False)
+        Ui.CallPrivate(g, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, rc.X + rc.Width \ 2, rc.Y + rc.Height \ 2, 0))
+    End Sub
+
+    ' Qty, Unit and (with a PIN) Price clicked on the current row, a line removed, the bill held,
+    ' recalled and paid: the bill keeps what the popups picked.
     <Fact>
-    Public Sub Cart_NumpadUnitPinPriceRemoveHoldAndRecall()
+    Public Sub Cart_ClickedQtyUnitPinPrice_RemoveHoldRecallAndPay()
         Dim d = NewData()
         Dim hold As Integer
         Ui.Run(Sub()
@@ -167,21 +179,20 @@ Public Class PosTests
                                                          DirectCast(Ui.GetField(f, "txtDisplay"), TextBox).Text = typed
                                                          Ui.CallPrivate(f, "ConfirmAndClose")
                                                      End Sub
-                   Ui.CallPrivate(pos, "ShowQtyPopup", pos.gridCart.Rows(0))
                    Ui.Handlers(GetType(frmUnitSelection)) = Sub(f)
                                                                 Dim g = DirectCast(Ui.GetField(f, "gridUnits"), DataGridView)
                                                                 g.ClearSelection()
                                                                 g.Rows.Cast(Of DataGridViewRow)().First(Function(r) r.Cells("unit_name").Value.ToString() = "CARTON").Selected = True
                                                                 Ui.CallPrivate(f, "SelectItem", f, EventArgs.Empty)
                                                             End Sub
-                   Ui.CallPrivate(pos, "ShowUnitPopup", pos.gridCart.Rows(0))
+                   ClickCell(pos, "colQty") : ClickCell(pos, "colUnit")
                    Dim role = modSettings.CurrentUserRole
                    modSettings.CurrentUserRole = "Cashier" : modSettings.CanEditPrice = False
                    Ui.Handlers(GetType(frmAdminPIN)) = Sub(f)
                                                            For Each k In "1234" : Ui.CallPrivate(f, "Key_Click", New Button With {.Text = k}, EventArgs.Empty) : Next
                                                        End Sub
                    typed = "9.5"
-                   Ui.CallPrivate(pos, "ShowPricePopup", pos.gridCart.Rows(0))
+                   ClickCell(pos, "colPrice")
                    modSettings.CurrentUserRole = role : modSettings.CanEditPrice = True
                    Assert.Equal("CARTON 9.5 x 3 = 28.5", String.Format("{0} {1} x {2} = {3}", pos.gridCart.Rows(0).Cells("colUnit").Value, pos.gridCart.Rows(0).Cells("colPrice").Value, pos.gridCart.Rows(0).Cells("colQty").Value, pos.gridCart.Rows(0).Cells("colTotal").Value))
                    Scan(pos, d.Pack)
@@ -201,46 +212,13 @@ Public Class PosTests
                                                        End Sub
                    Ui.CallPrivate(pos, "frmPOS_KeyDown", pos, New KeyEventArgs(Keys.F5))
                    Assert.Equal("1 CARTON 12.00 28.5|2 KG 1.00 8", String.Join("|", pos.gridCart.Rows.Cast(Of DataGridViewRow)().Select(Function(r) $"{r.Cells("colSNo").Value} {r.Cells("colUnit").Value} {r.Cells("colMultiplier").Value} {Convert.ToDecimal(r.Cells("colTotal").Value):0.##}")))
+                   PayInPopup(pos, "36.5")
                    Ui.CloseAll()
                End Sub)
         Assert.Contains("PIN_OVERRIDE", CStr(TestDb.Scalar(App.DbName, "SELECT GROUP_CONCAT(action_type) FROM activity_logs WHERE description LIKE '%Edit Item Price%'")))
         Assert.Equal(0L, Convert.ToInt64(TestDb.Scalar(App.DbName, "SELECT COUNT(*) FROM sales_hold_header WHERE hold_id=@p0", hold)))
-    End Sub
-
-    ' Unit, Qty and Price clicked on the cart's current row (Mono's grid starts the cell's edit on
-    ' that press): the row and the saved bill keep what the popups picked.
-    <Fact>
-    Public Sub CurrentRow_UnitQtyAndPriceClicked_ShowAndSaveWhatWasPicked()
-        Dim d = NewData()
-        Dim shown = ""
-        Ui.Run(Sub()
-                   Dim pos As New frmPOS() : pos.Show()
-                   Scan(pos, "66" & d.Tag)
-                   Dim g = pos.gridCart, typed = ""
-                   Ui.Handlers(GetType(frmUnitSelection)) = Sub(f)
-                                                                Dim u = DirectCast(Ui.GetField(f, "gridUnits"), DataGridView)
-                                                                u.ClearSelection()
-                                                                u.Rows.Cast(Of DataGridViewRow)().First(Function(r) r.Cells("unit_name").Value.ToString() = "CARTON").Selected = True
-                                                                Ui.CallPrivate(f, "SelectItem", f, EventArgs.Empty)
-                                                            End Sub
-                   Ui.Handlers(GetType(frmNumPad)) = Sub(f)
-                                                         DirectCast(Ui.GetField(f, "txtDisplay"), TextBox).Text = typed
-                                                         Ui.CallPrivate(f, "ConfirmAndClose")
-                                                     End Sub
-                   For Each c In {New String() {"colUnit", ""}, New String() {"colQty", "2"}, New String() {"colPrice", "9.5"}}
-                       typed = c(1)
-                       g.CurrentCell = g.Rows(0).Cells(c(0))
-                       Ui.SetField(pos, "LastPopupTime", DateTime.MinValue)
-                       Dim rc = g.GetCellDisplayRectangle(g.Columns(c(0)).Index, 0, False)
-                       Ui.CallPrivate(g, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, rc.X + rc.Width \ 2, rc.Y + rc.Height \ 2, 0))
-                   Next
-                   shown = $"{g.Rows(0).Cells("colUnit").Value} {g.Rows(0).Cells("colPrice").Value} x {g.Rows(0).Cells("colQty").Value}"
-                   PayInPopup(pos, "19")
-                   Ui.CloseAll()
-               End Sub)
-        Assert.Equal("CARTON 9.5 x 2", shown)
-        Assert.Equal("CARTON 2.000 9.50", TestDb.Scalar(App.DbName, "SELECT CONCAT(unit_name,' ',qty,' ',rate) FROM sales_details WHERE prod_id=@p0", d.Piece))
-        Assert.Equal(76D, Dec("SELECT stock_qty FROM products WHERE prod_id=@p0", d.Piece))
+        Assert.Equal("CARTON 3.000 9.50", TestDb.Scalar(App.DbName, "SELECT CONCAT(unit_name,' ',qty,' ',rate) FROM sales_details WHERE prod_id=@p0", d.Piece))
+        Assert.Equal(64D, Dec("SELECT stock_qty FROM products WHERE prod_id=@p0", d.Piece))
     End Sub
 
     <Fact>
