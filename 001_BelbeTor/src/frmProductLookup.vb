@@ -23,8 +23,8 @@ Public Class frmProductLookup
     Private lblSelectedItem As Label
     Private _isInitialized As Boolean = False
     ''' <summary>
-    ''' Lets ApplyGridFormatting run only once, the first time the bound grid actually has columns;
-    ''' later rebinds keep the same column setup.
+    ''' Lets ApplyGridFormatting run once for the columns the bound grid has; a rebind that makes new
+    ''' columns (Mono does so for each new DataView) clears it, so those are formatted again.
     ''' </summary>
     Private _gridFormatted As Boolean = False
 
@@ -207,6 +207,7 @@ Public Class frmProductLookup
 
         ' --- GRID & SCROLLBAR ---
         gridData = New DataGridView()
+        AddHandler gridData.ColumnAdded, Sub(s, ev) _gridFormatted = False
         gridData.Dock = DockStyle.Fill
         gridData.ReadOnly = True
         gridData.SelectionMode = DataGridViewSelectionMode.FullRowSelect

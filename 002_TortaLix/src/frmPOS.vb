@@ -2489,12 +2489,13 @@ Public Class frmPOS
         Dim displayName As String = name
         If Not String.IsNullOrEmpty(variantName) Then displayName &= " (" & variantName & ")"
 
-        ' Search for existing item with SAME product ID AND variant ID to increase quantity directly if identical
+        ' Search for existing item with SAME product ID, variant ID AND price (a pack line picked in
+        ' the lookup has its own) to increase quantity directly if identical
         Dim exists = False
         For Each row As DataRow In dtCart.Rows
             ' A matching line loaded as PRINTED also merges and turns PENDING, so the next send
             ' updates that detail's quantity instead of adding a new one.
-            If Convert.ToInt32(row("prod_id")) = prodID AndAlso Convert.ToInt32(row("variant_id")) = variantID Then
+            If Convert.ToInt32(row("prod_id")) = prodID AndAlso Convert.ToInt32(row("variant_id")) = variantID AndAlso Convert.ToDecimal(row("price")) = price Then
                 row("qty") = Convert.ToDecimal(row("qty")) + 1
                 row("amount") = Convert.ToDecimal(row("qty")) * Convert.ToDecimal(row("price"))
                 row("kot_status") = "PENDING"  ' Reset so user must re-send KOT

@@ -171,8 +171,9 @@ Public Class PosTests
         Assert.Equal("20.00", total)
     End Sub
 
-    ' The product lookup's pick is what goes into the cart: a pack row at its pack price, then the
-    ' product's own row as a line of its own at the piece price.
+    ' The product lookup's pick is what goes into the cart: a pack row at its pack price; a tap on the
+    ' product's tile then adds a line of its own at the piece price, where the lookup's piece row
+    ' goes too. After its search the lookup still shows only its own columns, under its headers.
     <Fact>
     Public Sub Lookup_PickedPackOrPieceIsTheCartLine()
         App.SignInAdmin()
@@ -180,15 +181,18 @@ Public Class PosTests
         Dim name = "Mango Juice " & (Now.Ticks Mod 100000000)
         TestDb.Exec(App.DbName, "INSERT INTO products (item_name, sale_price, unit_id) SELECT @p0, 7, unit_id FROM units WHERE unit_name = 'PCS'", name)
         TestDb.Exec(App.DbName, "INSERT INTO product_packaging (prod_id, pack_name, qty_multiplier, pack_price) SELECT prod_id, 'Crate', 12, 70 FROM products WHERE item_name = @p0 UNION ALL SELECT prod_id, 'Box of 6', 6, 36 FROM products WHERE item_name = @p0", name)
-        Dim cart = ""
+        Dim tapped = "", total = "", cart = "", columns As New List(Of String)
         Ui.Run(Sub()
                    Dim f As New frmPOS() : f.Show()
+                   Dim lines = Function() String.Join("|", Ctl(Of DataGridView)(f, "cartGrid").Rows.Cast(Of DataGridViewRow)().Select(Function(r) $"{r.Cells("item_name").Value}, {r.Cells("qty").Value:0.##} x {r.Cells("price").Value:0.00}"))
                    For Each unit In {"Box of 6", "PCS"}
                        Dim lookup As Form = Nothing
                        Ui.Handlers(GetType(frmProductLookup)) = Sub(l) l.BeginInvoke(New Action(Sub()
                                                                                                   lookup = l
                                                                                                   Ctl(Of TextBox)(l, "txtSearchName").Text = name
+                                                                                                  Application.DoEvents()
                                                                                                   Dim g = Ctl(Of DataGridView)(l, "gridData")
+                                                                                                  columns.Add(String.Join(",", g.Columns.Cast(Of DataGridViewColumn)().Where(Function(c) c.Visible).Select(Function(c) c.HeaderText)))
                                                                                                   g.ClearSelection()
                                                                                                   g.Rows.Cast(Of DataGridViewRow)().First(Function(r) CStr(r.Cells("unit").Value) = unit).Selected = True
                                                                                                   DirectCast(l, frmProductLookup).SelectItem()
@@ -196,10 +200,19 @@ Public Class PosTests
                        Ui.CallPrivate(Ctl(Of TextBox)(f, "txtProdSearch"), "OnClick", EventArgs.Empty)
                        Ctl(Of Button)(f, "btnAddProd").PerformClick()
                        lookup.Dispose() ' the POS keeps its lookup for the next search: a new one is answered afresh
+                       If tapped = "" Then
+                           Ui.CallPrivate(f, "LoadProducts", 0, name)
+                           Ctl(Of FlowLayoutPanel)(f, "rightFP2").Controls.OfType(Of Button)().Single().PerformClick()
+                           Application.DoEvents()
+                           tapped = lines() : total = Ctl(Of Label)(f, "lblGrandTotal").Text
+                       End If
                    Next
-                   cart = String.Join("|", Ctl(Of DataGridView)(f, "cartGrid").Rows.Cast(Of DataGridViewRow)().Select(Function(r) $"{r.Cells("item_name").Value}, {r.Cells("qty").Value:0.##} x {r.Cells("price").Value:0.00}"))
+                   cart = lines()
                    Ui.CloseAll()
                End Sub)
-        Assert.Equal($"{name}, 1 x 36.00|{name}, 1 x 7.00", cart)
+        Assert.Equal($"{name}, 1 x 36.00|{name}, 1 x 7.00", tapped)
+        Assert.Equal("43.00", total)
+        Assert.Equal($"{name}, 1 x 36.00|{name}, 2 x 7.00", cart)
+        Assert.All(columns, Sub(c) Assert.Equal("Code,Barcode,Item Name,Unit,Price", c))
     End Sub
 End Class
