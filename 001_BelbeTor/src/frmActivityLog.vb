@@ -72,14 +72,14 @@ Public Class frmActivityLog
     Sub LoadUsers()
         Try
             Dim dt As New DataTable
-            ' This query runs on dbConn without calling ConnectDB first. On any error the empty
-            ' Catch ends the method and the combo stays unfilled.
+            ' This query runs on dbConn without calling ConnectDB first. On any error the Catch
+            ' shows a message and the combo stays unfilled.
             Dim da As New MySql.Data.MySqlClient.MySqlDataAdapter("SELECT user_id, username FROM users", dbConn)
             da.Fill(dt)
             ' Add "All Users" option manually at index 0
             Dim r = dt.NewRow() : r("user_id") = 0 : r("username") = "- All Users -" : dt.Rows.InsertAt(r, 0)
             cmbUser.DataSource = dt : cmbUser.DisplayMember = "username" : cmbUser.ValueMember = "user_id"
-        Catch : End Try
+        Catch ex As Exception : MsgBox("Error loading users: " & ex.Message) : End Try
     End Sub
 
     Sub LoadLogs(sender As Object, e As EventArgs)
