@@ -106,9 +106,13 @@ Public Class frmAdminPIN
         Dim startX = (pnlDots.Width - (4 * dSize + 3 * gap)) \ 2
         For i = 0 To 3
             If i < pinValue.Length Then
-                g.FillEllipse(New SolidBrush(Color.FromArgb(0, 176, 255)), startX + i * (dSize + gap), (pnlDots.Height - dSize) \ 2, dSize, dSize) 'on screen DOts size and color 
+                Using b As New SolidBrush(Color.FromArgb(0, 176, 255))
+                    g.FillEllipse(b, startX + i * (dSize + gap), (pnlDots.Height - dSize) \ 2, dSize, dSize) 'on screen DOts size and color 
+                End Using
             Else
-                g.FillEllipse(New SolidBrush(Color.FromArgb(60, 60, 60)), startX + i * (dSize + gap), (pnlDots.Height - dSize) \ 2, dSize, dSize)
+                Using b As New SolidBrush(Color.FromArgb(60, 60, 60))
+                    g.FillEllipse(b, startX + i * (dSize + gap), (pnlDots.Height - dSize) \ 2, dSize, dSize)
+                End Using
             End If
         Next
     End Sub
@@ -145,9 +149,10 @@ Public Class frmAdminPIN
 
     Protected Overrides Sub OnPaint(ByVal e As PaintEventArgs)
         MyBase.OnPaint(e)
-        Dim p As New Pen(Color.FromArgb(60, 60, 60), 1)
-        ' Width - 1 and Height - 1 keep the right and bottom edges of the one-pixel outline inside
-        ' the drawable area of the borderless form.
-        e.Graphics.DrawRectangle(p, 0, 0, Me.Width - 1, Me.Height - 1)
+        Using p As New Pen(Color.FromArgb(60, 60, 60), 1)
+            ' Width - 1 and Height - 1 keep the right and bottom edges of the one-pixel outline inside
+            ' the drawable area of the borderless form.
+            e.Graphics.DrawRectangle(p, 0, 0, Me.Width - 1, Me.Height - 1)
+        End Using
     End Sub
 End Class
