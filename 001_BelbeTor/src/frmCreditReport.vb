@@ -25,7 +25,12 @@ Public Class frmCreditReport
     ''' </summary>
     Private Sub frmCreditReport_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         ' 1. Clear existing controls from Designer
+        Dim oldControls(Me.Controls.Count - 1) As Control
+        Me.Controls.CopyTo(oldControls, 0)
         Me.Controls.Clear()
+        For Each oldControl As Control In oldControls
+            oldControl.Dispose()
+        Next
 
         ' 2. Setup Layout (Adds gridCredit back)
         SetupModernLayout()
