@@ -156,9 +156,11 @@ Public Class frmCustomerLookup
                 gridData.Columns("current_balance").DefaultCellStyle.Format = "N2"
             End If
         Catch ex As Exception
+            gridData.DataSource = Nothing
+            MsgBox("Error loading customers: " & ex.Message, MsgBoxStyle.Critical)
         Finally
-            ' The empty Catch means a failed query shows no message, and the grid keeps whatever
-            ' rows it already had.
+            ' A failed query empties the grid and shows a message, so no rows from an earlier
+            ' search remain to be picked.
             DisconnectDB()
         End Try
     End Sub
