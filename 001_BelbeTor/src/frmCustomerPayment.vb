@@ -578,16 +578,18 @@ Public Class frmCustomerPayment
     Private Sub SelectFilterCustomer(sender As Object, e As EventArgs)
         Dim f As New frmCustomerLookup
         If f.ShowDialog() = DialogResult.OK Then
-            SelectedFilterCustID = f.SelectedCustID
+            Dim newFilterCustID As Integer = f.SelectedCustID
             Try
                 If ConnectDB() Then
-                    Dim name As String = Convert.ToString(New MySqlCommand("SELECT name FROM customers WHERE cust_id=" & SelectedFilterCustID, dbConn).ExecuteScalar())
+                    Dim name As String = Convert.ToString(New MySqlCommand("SELECT name FROM customers WHERE cust_id=" & newFilterCustID, dbConn).ExecuteScalar())
+                    SelectedFilterCustID = newFilterCustID
                     lblFilterCustomer.Text = name
                     ' LoadPaymentHistory is called while this method's connection is open, and its
                     ' own Finally disconnects before this method's Finally runs.
                     LoadPaymentHistory()
                 End If
-            Catch
+            Catch ex As Exception
+                MsgBox(ex.Message)
             Finally
                 DisconnectDB()
             End Try
@@ -662,9 +664,12 @@ Public Class frmCustomerPayment
 
                 If EditPaymentID > 0 Then
                     ' --- EDIT MODE ---
+                    Dim cmdOrig As New MySqlCommand("SELECT cust_id FROM customer_payments WHERE payment_id=@id", dbConn, tx)
+                    cmdOrig.Parameters.AddWithValue("@id", EditPaymentID)
+                    Dim origCustID As Integer = Convert.ToInt32(cmdOrig.ExecuteScalar())
                     Dim cmdRevert As New MySqlCommand("UPDATE customers SET current_balance = current_balance + @oa WHERE cust_id = @c", dbConn, tx)
                     cmdRevert.Parameters.AddWithValue("@oa", OriginalAmount)
-                    cmdRevert.Parameters.AddWithValue("@c", SelectedCustID)
+                    cmdRevert.Parameters.AddWithValue("@c", origCustID)
                     cmdRevert.ExecuteNonQuery()
 
                     Dim cmdNew As New MySqlCommand("UPDATE customers SET current_balance = current_balance - @na WHERE cust_id = @c", dbConn, tx)
@@ -672,8 +677,9 @@ Public Class frmCustomerPayment
                     cmdNew.Parameters.AddWithValue("@c", SelectedCustID)
                     cmdNew.ExecuteNonQuery()
 
-                    Dim sql As String = "UPDATE customer_payments SET payment_date=@d, amount=@a, payment_mode=@m, received_by_user_id=@rv, remarks=@rem WHERE payment_id=" & EditPaymentID
+                    Dim sql As String = "UPDATE customer_payments SET payment_date=@d, cust_id=@c, amount=@a, payment_mode=@m, received_by_user_id=@rv, remarks=@rem WHERE payment_id=" & EditPaymentID
                     Dim cmdP As New MySqlCommand(sql, dbConn, tx)
+                    cmdP.Parameters.AddWithValue("@c", SelectedCustID)
                     cmdP.Parameters.AddWithValue("@d", dtpDate.Value)
                     cmdP.Parameters.AddWithValue("@a", amt)
                     cmdP.Parameters.AddWithValue("@m", cmbMode.Text)
