@@ -182,6 +182,7 @@ Public Class frmExpenseEntry
                 cmbCategory.SelectedIndex = -1
             End If
         Catch ex As Exception
+            MsgBox("Error loading categories: " & ex.Message, MsgBoxStyle.Critical)
         Finally
             DisconnectDB()
         End Try
@@ -296,11 +297,13 @@ Public Class frmExpenseEntry
                 r.Close()
             End If
         Catch ex As Exception
+            MsgBox("Error loading expense: " & ex.Message, MsgBoxStyle.Critical)
+            Exit Sub
         Finally
             DisconnectDB()
         End Try
-        ' The card is shown after the read attempt; when a row is found its fields hold that
-        ' expense's stored values.
+        ' The card is shown after a read attempt that raised no error; when a row is found its
+        ' fields hold that expense's stored values.
         pnlEntry.Visible = True
     End Sub
 
