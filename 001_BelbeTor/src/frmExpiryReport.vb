@@ -260,6 +260,9 @@ Public Class frmExpiryReport
                 lblTotalItems.Text = "Batches Listed: " & dt.Rows.Count
             End If
         Catch ex As Exception
+            gridExpiry.DataSource = Nothing
+            lblTotalItems.Text = "Batches Listed: 0"
+            MsgBox("Error loading expiry data: " & ex.Message)
         Finally
             ' Runs after success or failure alike, so the shared connection is closed before the
             ' next keystroke starts another load.
