@@ -163,6 +163,8 @@ Partial Public Class frmHoldList
                 End If
             Catch ex As Exception
                 MsgBox(ex.Message)
+            Finally
+                DisconnectDB()
             End Try
         End If
     End Sub
