@@ -80,6 +80,7 @@ Public Class frmMainDashboard
         ' The timer is only a local variable, but it keeps ticking after Load returns.
         AddHandler clockTimer.Tick, AddressOf UpdateTime
         clockTimer.Start()
+        AddHandler Me.FormClosed, Sub(s, args) clockTimer.Dispose()
 
         ' --- Setup License Status Logic ---
         Dim days = GetDaysRemaining()
