@@ -194,9 +194,16 @@ Public Class frmNumPad
     End Sub
 
     Private Sub ConfirmAndClose()
-        ' Text that does not parse, such as "." or "1.2.3", sets EnteredValue to 0 and still
-        ' returns OK.
-        Decimal.TryParse(txtDisplay.Text, EnteredValue)
+        ' Text that does not parse, such as "." or "1.2.3", keeps the dialog open. The keypad
+        ' point is read as the current culture's decimal separator.
+        Dim culture = System.Globalization.CultureInfo.CurrentCulture
+        Dim value As Decimal
+        If Not Decimal.TryParse(txtDisplay.Text.Replace(".", culture.NumberFormat.NumberDecimalSeparator), System.Globalization.NumberStyles.Number, culture, value) Then
+            txtDisplay.SelectAll()
+            ActiveControl = txtDisplay
+            Return
+        End If
+        EnteredValue = value
         DialogResult = DialogResult.OK
         Close()
     End Sub
