@@ -281,7 +281,7 @@ Partial Class frmPOS
     ' === NEW: OPEN OTHER CHARGES BOX ===
     Private Sub btnOtherCharges_Click(sender As Object, e As EventArgs)
         ' Open Calculator with current value
-        Dim frm As New frmNumPad("*Only to print Not in Report", currentOtherCharges)
+        Using frm As New frmNumPad("*Only to print Not in Report", currentOtherCharges)
 
         If frm.ShowDialog() = DialogResult.OK Then
             currentOtherCharges = frm.EnteredValue
@@ -299,6 +299,7 @@ Partial Class frmPOS
             ' Re-Calculate Totals (This uses the variable)
             CalculateTotals()
         End If
+        End Using
         txtBarcode.Focus()
     End Sub
     ' Clock functionality added 12 feb
