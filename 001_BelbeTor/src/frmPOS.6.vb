@@ -78,9 +78,13 @@ Partial Public Class frmPOS
                     pMsg.Controls.Add(btnNo)
 
                     ' The dialog has no close button, so only YES or NO dismisses it.
-                    If pMsg.ShowDialog() = DialogResult.Yes Then
+                    Dim pMsgResult As DialogResult = pMsg.ShowDialog()
+                    pMsg.Dispose()
+                    lblMsg.Font.Dispose() : btnYes.Font.Dispose() : btnNo.Font.Dispose()
+                    If pMsgResult = DialogResult.Yes Then
                         Dim fProd As New frmProductEntry() With {.PreloadedBarcode = barcode}
                         fProd.ShowDialog()
+                        fProd.Dispose()
                         ' The product cache is refreshed after the entry form closes, but the new
                         ' item is not put in the cart; it has to be scanned again.
                         CacheProducts()
