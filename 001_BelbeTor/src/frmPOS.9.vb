@@ -47,6 +47,7 @@ Partial Public Class frmPOS
                     rd.Close()
                 End If
             Catch ex As Exception
+                Alert("Error updating unit price: " & ex.Message, "")
             End Try
             ' This runs even when the lookup fails or finds nothing, so the totals always match
             ' the grid as it stands.
