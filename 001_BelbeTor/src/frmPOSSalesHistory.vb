@@ -151,9 +151,8 @@ Public Class frmPOSSalesHistory
                 UserPaperType = "A4"
                 UserPrinter = dlgPrint.PrinterSettings.PrinterName
 
-                ' PreparePrintDataFromHistory catches and reports its own errors instead of
-                ' throwing. The Try here therefore only sees exceptions from PrintReceipt and from
-                ' the settings assignments.
+                ' PreparePrintDataFromHistory throws when the invoice cannot be loaded, so the
+                ' Catch here reports it and PrintReceipt is not reached.
                 PreparePrintDataFromHistory(invNo, invID)
                 PrintReceipt()
 
@@ -245,9 +244,11 @@ Public Class frmPOSSalesHistory
                 ' PrintItems is replaced only when the connection succeeded; otherwise it keeps
                 ' whatever it held before.
                 PrintItems = dt
+            Else
+                Throw New Exception("Could not connect to the database.")
             End If
         Catch ex As Exception
-            MsgBox("Error preparing print data: " & ex.Message, MsgBoxStyle.Critical)
+            Throw New Exception("Error preparing print data: " & ex.Message, ex)
         Finally
             DisconnectDB()
         End Try
@@ -289,7 +290,9 @@ Public Class frmPOSSalesHistory
         ' ShowDialog blocks until one of the button handlers closes the form, so Tag is final when
         ' it is read below.
         frm.ShowDialog()
-        Return Convert.ToInt32(frm.Tag)
+        Dim action As Integer = Convert.ToInt32(frm.Tag)
+        frm.Dispose()
+        Return action
     End Function
 
     Private Sub DeleteSale(sender As Object, e As EventArgs)
