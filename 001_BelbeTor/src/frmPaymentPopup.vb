@@ -199,7 +199,7 @@ Public Class frmPaymentPopup
 
     Private Sub Numpad_Click(sender As Object, e As EventArgs)
         ' Ensure we have a valid target for the virtual keypad
-        If activeTextBox Is Nothing Then activeTextBox = txtCash
+        If activeTextBox Is Nothing Then activeTextBox = If(PreselectedMode = "CARD", txtCard, txtCash)
 
         Dim v = CType(sender, Button).Text
         ' Clicking a keypad button takes focus from the box, so focus is handed back before the
@@ -278,7 +278,9 @@ Public Class frmPaymentPopup
     Private Sub btnConfirmA4_Click(sender As Object, e As EventArgs) Handles btnConfirmA4.Click
         ' A4 output always enables printing, overriding the toggle, and then runs the same
         ' validation and mode logic as the normal confirm.
+        Dim prevPrint = PrintEnabled
         PrintEnabled = True : IsA4Request = True : btnConfirm_Click(Nothing, Nothing)
+        If Me.DialogResult <> DialogResult.OK Then PrintEnabled = prevPrint : IsA4Request = False
     End Sub
 
     Private Sub btnCancel_Click(sender As Object, e As EventArgs) Handles btnCancel.Click
