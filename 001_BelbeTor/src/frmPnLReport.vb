@@ -16,6 +16,8 @@ Public Class frmPnLReport
     ''' </summary>
     Private dSales As Decimal = 0, dCogs As Decimal = 0, dExpenses As Decimal = 0, dNet As Decimal = 0
     Private dAssetValue As Decimal = 0
+    Private ReadOnly fontGridBold As New Font("Segoe UI", 11, FontStyle.Bold)
+    Private ReadOnly fontGridNet As New Font("Segoe UI", 14, FontStyle.Bold)
 
     Private Sub frmPnLReport_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         Me.DoubleBuffered = True
@@ -124,6 +126,7 @@ Public Class frmPnLReport
     }
 
         pnlGridHolder.Controls.Add(gridPnL)
+        pnlControls.BringToFront()
         ' Brings the Fill-docked holder to the front of the z-order so docking lays it out last.
         ' It then takes only the space left below the two top-docked panels instead of sliding
         ' under them.
@@ -261,14 +264,14 @@ Public Class frmPnLReport
             ' Section headers are matched by their exact labels. This event fires once per cell,
             ' so both cells of a matching row get the style.
             If rowText = "REVENUE & INCOME" Or rowText = "COST OF GOODS SOLD (COGS)" Or rowText = "OPERATING EXPENSES" Or rowText = "INVENTORY VALUATION (ASSETS)" Then
-                e.CellStyle.Font = New Font("Segoe UI", 11, FontStyle.Bold)
+                e.CellStyle.Font = fontGridBold
                 e.CellStyle.ForeColor = Color.FromArgb(0, 120, 215)
                 e.CellStyle.BackColor = Color.WhiteSmoke
             ElseIf rowText = "TOTAL REVENUE" Or rowText = "TOTAL COGS" Or rowText = "TOTAL OPERATING EXPENSES" Or rowText = "GROSS MARGIN (Sales - COGS)" Then
-                e.CellStyle.Font = New Font("Segoe UI", 11, FontStyle.Bold)
+                e.CellStyle.Font = fontGridBold
                 e.CellStyle.BackColor = Color.FromArgb(240, 240, 245)
             ElseIf rowText = "NET INCOME FOR THE PERIOD" Then
-                e.CellStyle.Font = New Font("Segoe UI", 14, FontStyle.Bold)
+                e.CellStyle.Font = fontGridNet
                 ' The colour comes from dNet, the value of the last calculation, rather than from
                 ' the cell text.
                 If dNet >= 0 Then
@@ -364,6 +367,7 @@ Public Class frmPnLReport
         ' follows the last row wherever it falls.
         gY += 50
         e.Graphics.DrawString("Printed on: " & Now.ToString("dd-MMM-yyyy hh:mm tt"), fNormal, Brushes.Gray, gX, gY)
+        fHuge.Dispose() : fNormal.Dispose() : fBold.Dispose() : fItem.Dispose()
     End Sub
 
 End Class
