@@ -34,6 +34,8 @@ Partial Public Class frmProductList
 
     ' Selection Logic
     Public SelectedID As Integer = 0 ' Holds the selected product ID in modal mode
+    ' Set when LoadData shows its error box, so the reactivation that follows does not reload.
+    Private skipNextActivatedLoad As Boolean = False
 
     ''' <summary>
     ''' The layout is built in code at load time. SetupLayout must run before the theme is applied
@@ -71,7 +73,11 @@ Partial Public Class frmProductList
     Private Sub frmProductList_Activated(sender As Object, e As EventArgs) Handles MyBase.Activated
         ' Fast refresh when switching back from Entry screen
         ' Skip if layout not yet initialized
-        If txtSearch IsNot Nothing Then LoadData()
+        If skipNextActivatedLoad Then
+            skipNextActivatedLoad = False
+        ElseIf txtSearch IsNot Nothing Then
+            LoadData()
+        End If
     End Sub
 
     ''' <summary>
@@ -265,13 +271,13 @@ Partial Public Class frmProductList
             ' User Request: Clean search if it's a number (Item Code/Barcode Scan)
             ' remove any non-numeric characters.
             Dim rawText As String = txtSearch.Text.Trim()
-            ' Every non-digit is removed, letters included. A scanned " 12-34 " becomes "1234",
-            ' and a typed "Milk 1L" becomes "1".
+            ' Text without letters is reduced to digits. A scanned " 12-34 " becomes "1234",
+            ' while a typed "Milk 1L" is left as typed.
             Dim cleanText As String = System.Text.RegularExpressions.Regex.Replace(rawText, "[^0-9]", "")
 
             ' Only changed text is assigned back. Assigning fires TextChanged, which already calls
             ' LoadData once before the explicit call below.
-            If cleanText <> rawText Then
+            If cleanText <> rawText AndAlso Not System.Text.RegularExpressions.Regex.IsMatch(rawText, "\p{L}") Then
                 txtSearch.Text = cleanText
             End If
 
@@ -326,6 +332,7 @@ Partial Public Class frmProductList
         Catch ex As Exception
             ' The scrollbar setup below still runs after a load error and works with whatever rows
             ' the grid holds.
+            skipNextActivatedLoad = True
             MsgBox("Error loading products: " & ex.Message, vbCritical)
         End Try
 
@@ -545,6 +552,9 @@ Partial Public Class frmProductList
                             sb.AppendLine(line)
                         End While
                     End Using
+                Else
+                    MsgBox("Export Failed: Could not connect to the database.", vbCritical)
+                    Return
                 End If
 
                 ' Use Encoding.UTF8 to be Excel/Arabic friendly
@@ -580,7 +590,7 @@ Partial Public Class frmProductList
         If input Is Nothing OrElse IsDBNull(input) Then Return ""
         Dim s As String = input.ToString().Trim()
         If s.Contains(",") Then
-            Return """" & s & """" ' Quote it if it has commas
+            Return """" & s.Replace("""", """""") & """" ' Quote it if it has commas
         End If
         Return s
     End Function
@@ -632,7 +642,7 @@ Partial Public Class frmProductList
                                 Dim fields As String() = parser.ReadFields()
 
                                 ' Skip header if detected
-                                If lineNum = 1 AndAlso (fields(0).ToLower().Contains("code") Or fields(1).ToLower().Contains("barcode")) Then
+                                If lineNum = 1 AndAlso (fields(0).ToLower().Contains("code") OrElse (fields.Length > 1 AndAlso fields(1).ToLower().Contains("barcode"))) Then
                                     ' Only record 1 is tested. It is skipped when its first field
                                     ' contains "code" or its second contains "barcode", in any
                                     ' case, which matches the export header.
