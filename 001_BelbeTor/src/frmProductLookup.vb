@@ -367,13 +367,18 @@ Public Class frmProductLookup
     ''' throws before the form exists the Catch swallows it and the Load handler formats instead.
     ''' </summary>
     Public Sub LoadData(ByVal nameQuery As String, Optional ByVal barcodeQuery As String = "")
+        Dim dv As DataView = Nothing
         Try
-            Dim dv As DataView = modProductCache.GetFilteredProducts(nameQuery, False, barcodeQuery)
+            dv = modProductCache.GetFilteredProducts(nameQuery, False, barcodeQuery)
             gridData.DataSource = dv
             If Not _gridFormatted AndAlso gridData.Columns.Count > 0 Then
                 BeginInvoke(New MethodInvoker(AddressOf ApplyGridFormatting))
             End If
         Catch ex As Exception
+            If dv Is Nothing Then
+                gridData.DataSource = Nothing
+                MsgBox("Error loading products: " & ex.Message, vbCritical)
+            End If
         End Try
 
         Try
