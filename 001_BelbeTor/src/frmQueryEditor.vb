@@ -22,8 +22,9 @@ Public Class frmQueryEditor
     ''' </summary>
     Private Sub SetupLayout()
         ' 1. Main Split (Tree View left, Editor/Grid right)
-        splitMain = New SplitContainer With {.Dock = DockStyle.Fill, .SplitterDistance = 250, .FixedPanel = FixedPanel.Panel1}
+        splitMain = New SplitContainer With {.Dock = DockStyle.Fill, .FixedPanel = FixedPanel.Panel1}
         Me.Controls.Add(splitMain)
+        splitMain.SplitterDistance = 250
 
         ' 2. Setup the Left Panel (Tree View)
         Dim pnlTree As New Panel With {.Dock = DockStyle.Fill, .Padding = New Padding(10)}
@@ -142,7 +143,7 @@ Public Class frmQueryEditor
                 ' Only the trimmed prefix picks the path. For example, "  select * from items"
                 ' becomes "SELECT…" and fills the grid, while "update items set qty=0" goes to
                 ' ExecuteNonQuery.
-                If sql.ToUpper().StartsWith("SELECT") Or sql.ToUpper().StartsWith("SHOW") Or sql.ToUpper().StartsWith("DESCRIBE") Then
+                If sql.ToUpper().StartsWith("SELECT") Or sql.ToUpper().StartsWith("SHOW") Or sql.ToUpper().StartsWith("DESCRIBE") Or sql.ToUpper().StartsWith("DESC") Or sql.ToUpper().StartsWith("EXPLAIN") Or sql.ToUpper().StartsWith("WITH") Then
                     Dim cmd As New MySqlCommand(sql, conn)
                     Dim da As New MySqlDataAdapter(cmd)
                     Dim dt As New DataTable()
