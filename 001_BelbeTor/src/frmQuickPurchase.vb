@@ -179,7 +179,7 @@ Public Class frmQuickPurchase
     ' ==========================================
     Private Sub txtAmount_Click(sender As Object, e As EventArgs) Handles txtAmount.Click
         ' Open the NumPad
-        Dim p As New frmNumPad("Enter Bill Amount", modHelpers.GetSafeDec(txtAmount.Text))
+        Using p As New frmNumPad("Enter Bill Amount", modHelpers.GetSafeDec(txtAmount.Text))
 
         ' The NumPad opens with the current amount; on cancel the box keeps its old text.
         If p.ShowDialog() = DialogResult.OK Then
@@ -187,6 +187,7 @@ Public Class frmQuickPurchase
             ' GetSafeDec.
             txtAmount.Text = p.EnteredValue.ToString("N2")
         End If
+        End Using
     End Sub
 
     Private Sub btnChangeDate_Click(sender As Object, e As EventArgs) Handles btnChangeDate.Click
@@ -474,6 +475,8 @@ Public Class frmQuickPurchase
                 r.Close()
             End If
         Catch ex As Exception
+            MsgBox("Database Error: " & ex.Message, vbCritical)
+            btnSave.Enabled = False
         Finally
             ' Runs on every path, whether the record was found or not.
             DisconnectDB()
