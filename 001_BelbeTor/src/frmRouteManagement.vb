@@ -48,8 +48,8 @@ Public Class frmRouteManagement
 
     ''' <summary>
     ''' Binds the grid to a fresh DataTable; it runs on load and after each add or delete. If
-    ''' ConnectDB returns False or the query throws, the grid keeps its previous rows and no message
-    ''' is shown.
+    ''' ConnectDB returns False or the query throws, the grid keeps its previous rows; a thrown
+    ''' error is shown in a message.
     ''' </summary>
     Private Sub LoadRoutes()
         Try
@@ -64,6 +64,7 @@ Public Class frmRouteManagement
                 gridRoutes.Columns(1).AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill
             End If
         Catch ex As Exception
+            MsgBox(ex.Message)
         End Try
     End Sub
 
@@ -93,6 +94,7 @@ Public Class frmRouteManagement
         If gridRoutes.SelectedRows.Count = 0 Then Exit Sub
         Dim id As Integer = CInt(gridRoutes.SelectedRows(0).Cells(0).Value)
         If MsgBox("Delete this Route?", MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
+            Dim deleted As Boolean = False
             Try
                 If ConnectDB() Then
                     ' The name is read before the delete because LoadRoutes rebinds the grid
@@ -101,13 +103,19 @@ Public Class frmRouteManagement
                     Dim cmd As New MySql.Data.MySqlClient.MySqlCommand("DELETE FROM routes WHERE route_id=@id", dbConn)
                     cmd.Parameters.AddWithValue("@id", id)
                     cmd.ExecuteNonQuery()
+                    deleted = True
                     LogActivity("ROUTE_DELETE", "Deleted Route: " & rName & " (ID: " & id & ")")
                     LoadRoutes()
                 End If
             Catch ex As Exception
-                ' Every exception from ConnectDB, the delete or the logging shows this same fixed
-                ' message, and the grid is not reloaded.
-                MsgBox("Cannot delete. Route is currently assigned to customers or vans.")
+                ' If the delete already ran, the error is shown and the grid is reloaded;
+                ' otherwise the error is shown as the reason the route was not deleted.
+                If deleted Then
+                    MsgBox(ex.Message)
+                    LoadRoutes()
+                Else
+                    MsgBox("Cannot delete. " & ex.Message)
+                End If
             End Try
         End If
     End Sub
