@@ -147,7 +147,8 @@ Partial Public Class frmSalesHistory
                 AddHandler cmbVanFilter.SelectedIndexChanged, AddressOf LoadInvoices
                 AddHandler cmbDriverFilter.SelectedIndexChanged, AddressOf LoadInvoices
             End If
-        Catch
+        Catch ex As Exception
+            MsgBox("Error loading filters: " & ex.Message)
         End Try
     End Sub
 
@@ -200,11 +201,14 @@ Partial Public Class frmSalesHistory
     End Sub
 
     ''' <summary>
-    ''' Uses the first selected invoice. With no selection it returns early, and the item grid keeps
-    ''' whatever it showed before.
+    ''' Uses the first selected invoice. With no selection it clears the item grid and returns
+    ''' early.
     ''' </summary>
     Private Sub LoadInvoiceItems()
-        If gridInvoices.SelectedRows.Count = 0 Then Exit Sub
+        If gridInvoices.SelectedRows.Count = 0 Then
+            gridItems.DataSource = Nothing
+            Exit Sub
+        End If
         ' Reads the invoice id through the 'Bill #' alias set in LoadInvoices, so the two must
         ' stay in step.
         Dim invId As Integer = Convert.ToInt32(gridInvoices.SelectedRows(0).Cells("Bill #").Value)
@@ -221,6 +225,8 @@ Partial Public Class frmSalesHistory
                 gridItems.DataSource = dtItems
             End If
         Catch ex As Exception
+            gridItems.DataSource = Nothing
+            MsgBox("Error loading invoice items: " & ex.Message)
         End Try
     End Sub
 End Class
