@@ -157,9 +157,9 @@ Public Class frmScalePrices
 
                 gridScale.ReadOnly = False
                 For Each col As DataGridViewColumn In gridScale.Columns
-                    ' Every column except the tick box and the price becomes read-only, so staff
-                    ' can only tick rows or change prices.
-                    If col.Name <> "colSelect" And col.Name <> "Sale Price" Then col.ReadOnly = True
+                    ' Every column except the tick box becomes read-only, so staff can only tick
+                    ' rows. Prices change through the pop-up editor.
+                    If col.Name <> "colSelect" Then col.ReadOnly = True
                 Next
 
                 ' N2 affects display only. The push rounds the price again, to one decimal.
@@ -362,7 +362,12 @@ Public Class frmScalePrices
                                           ' copied into the captured locals, so they outlive the
                                           ' dialog.
                                           scaleIP = txtIp.Text.Trim()
-                                          scalePort = Convert.ToInt32(txtPort.Text.Trim())
+                                          Dim portValue As Integer
+                                          If Not Integer.TryParse(txtPort.Text.Trim(), portValue) Then
+                                              MsgBox("Please enter a valid TCP port number.", vbExclamation)
+                                              Return
+                                          End If
+                                          scalePort = portValue
                                           runDiagnostic = False
                                           ' Setting DialogResult on a modal form closes it, and
                                           ' ShowDialog then returns OK.
@@ -372,7 +377,12 @@ Public Class frmScalePrices
             ' Trigger a diagnostic READ to look at the raw scale data
             AddHandler btnDiag.Click, Sub()
                                           scaleIP = txtIp.Text.Trim()
-                                          scalePort = Convert.ToInt32(txtPort.Text.Trim())
+                                          Dim portValue As Integer
+                                          If Not Integer.TryParse(txtPort.Text.Trim(), portValue) Then
+                                              MsgBox("Please enter a valid TCP port number.", vbExclamation)
+                                              Return
+                                          End If
+                                          scalePort = portValue
                                           runDiagnostic = True
                                           dlgConn.DialogResult = DialogResult.OK
                                       End Sub
@@ -427,14 +437,18 @@ Public Class frmScalePrices
                                 ' is attempted.
                                 If networkStream.DataAvailable Then
                                     Dim reply As New IO.StreamReader(networkStream)
-                                    ' ReadToEnd keeps reading until the stream ends. Each blocking
-                                    ' read is capped by the 3000 ms ReceiveTimeout set above.
-                                    diagResult = reply.ReadToEnd()
+                                    ' Read returns the characters that have arrived without waiting
+                                    ' for the stream to end. A blocking read is capped by the 3000 ms
+                                    ' ReceiveTimeout set above.
+                                    Dim replyChars(tcpClient.Available - 1) As Char
+                                    Dim replyLength As Integer = reply.Read(replyChars, 0, replyChars.Length)
+                                    diagResult = New String(replyChars, 0, replyLength)
                                 End If
 
                                 MsgBox("DIAGNOSTIC READ COMPLETE:" & vbCrLf & "Raw Output:" & vbCrLf & diagResult, vbInformation)
+                                lblTitleChange("⚖️ SCALE ITEMS MANAGER", Color.FromArgb(40, 44, 52))
                                 ' The Using blocks still dispose the connection and Finally still
-                                ' restores the cursor, but the title keeps its "Syncing" text.
+                                ' restores the cursor.
                                 Exit Sub ' Skip actually modifying the scale
                             End If
 
