@@ -73,7 +73,7 @@ Public Class frmServerConfig
         Me.Controls.Add(pnlCard)
 
         ' --- HEADER ---
-        Dim pnlHeader As New Panel With {.Dock = DockStyle.Top, .Height = 20, .BackColor = Color.FromArgb(216, 221, 231)}
+        Dim pnlHeader As New Panel With {.Dock = DockStyle.Top, .Height = 80, .BackColor = Color.FromArgb(216, 221, 231)}
         pnlCard.Controls.Add(pnlHeader)
 
         Dim lblTitle As New Label With {.Text = "Database Connection", .ForeColor = Color.White, .Font = New Font("Segoe UI", 16, FontStyle.Bold), .AutoSize = True, .Location = New Point(25, 15)}
