@@ -317,7 +317,11 @@ Public Class frmSettings
         If ofd.ShowDialog() = DialogResult.OK Then
             ' Loads the chosen file into the preview only; it reaches the database and GlobalLogo
             ' only when Save is pressed.
-            picLogo.Image = Image.FromFile(ofd.FileName)
+            Dim oldImg As Image = picLogo.Image
+            Using img As Image = Image.FromFile(ofd.FileName)
+                picLogo.Image = New Bitmap(img)
+            End Using
+            If oldImg IsNot Nothing AndAlso oldImg IsNot GlobalLogo Then oldImg.Dispose()
         End If
     End Sub
 
@@ -341,8 +345,8 @@ Public Class frmSettings
 
     ''' <summary>
     ''' Opens a connection, reads the first company_info row into the profile fields, then fills the
-    ''' local-settings and global-variable controls. All of this filling happens only when a row
-    ''' exists, so on an empty table every control keeps what SetupLayout gave it. The Finally block
+    ''' local-settings and global-variable controls. The profile fields are filled only when a row
+    ''' exists; the local settings and globals are filled either way. The Finally block
     ''' disconnects whether or not ConnectDB succeeded.
     ''' </summary>
     Public Sub LoadCompanyData()
@@ -361,6 +365,7 @@ Public Class frmSettings
                     txtAddress.Text = rdr("address").ToString
                     txtAddressArabic.Text = rdr("address_arabic").ToString
                     txtFooter.Text = rdr("terms_conditions").ToString
+                End If
 
                     ' An empty setting falls back to a default folder; the default is only shown
                     ' here and becomes stored only if the user saves.
@@ -433,7 +438,6 @@ Public Class frmSettings
                     ' columns, so the screen shows what the running session uses.
                     chkUseFifoPricing.Checked = UseFifoPricing
                     txtAdminPIN.Text = AdminOverridePIN
-                End If
                 ' Closes the reader before DisconnectDB runs in Finally.
                 rdr.Close()
             End If
