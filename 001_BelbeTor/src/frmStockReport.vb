@@ -138,7 +138,7 @@ Public Class frmStockReport
                     ' Appended after the closing parenthesis of the search group, so it is ANDed
                     ' with the whole search condition. The threshold of 5 is the same one used for
                     ' the alert count and the row colouring.
-                    q &= " AND p.stock_qty <= 5 "
+                    q &= " AND COALESCE(p.stock_qty, 0) <= 5 "
                 End If
 
                 ' Relevance ordering is used only when there is search text. Otherwise rows run
