@@ -152,7 +152,7 @@ Partial Public Class frmSupplier
     Sub LoadSuppliers(filter As String)
         Try
             ' If ConnectDB returns False, nothing is queried and the grid keeps what it showed
-            ' before; any exception below has the same effect.
+            ' before; any exception below also leaves the grid as it was and shows its message.
             If modDatabase.ConnectDB = True Then
                 Dim sql As String = "SELECT supp_id, company_name, contact_person, phone, trn, balance FROM suppliers"
                 If filter <> "" Then sql += " WHERE company_name LIKE @f OR phone LIKE @f"
@@ -172,7 +172,8 @@ Partial Public Class frmSupplier
                 ' an English culture.
                 gridSuppliers.Columns("balance").DefaultCellStyle.Format = "N2"
             End If
-        Catch
+        Catch ex As Exception
+            MsgBox(ex.Message)
         End Try
     End Sub
 
@@ -189,12 +190,12 @@ Partial Public Class frmSupplier
         ' Address is not part of the grid's query, so it is fetched separately below.
         txtName.Text = r.Cells("company_name").Value.ToString() : txtContact.Text = r.Cells("contact_person").Value.ToString() : txtPhone.Text = r.Cells("phone").Value.ToString() : txtTRN.Text = r.Cells("trn").Value.ToString()
 
+        txtAddress.Clear()
         Try
-            ' If ConnectDB fails or the query throws, txtAddress keeps whatever text it had
-            ' before.
-            Dim cmd As MySqlCommand = New MySqlCommand("SELECT address FROM suppliers WHERE supp_id=" & CurrentSuppID, dbConn) : If (ConnectDB()) Then txtAddress.Text = cmd.ExecuteScalar().ToString()
-        Catch
-
+            ' If ConnectDB fails or the query throws, the entry panel is not opened.
+            Dim cmd As MySqlCommand = New MySqlCommand("SELECT address FROM suppliers WHERE supp_id=" & CurrentSuppID, dbConn) : If (ConnectDB()) Then txtAddress.Text = cmd.ExecuteScalar().ToString() Else Return
+        Catch ex As Exception
+            MsgBox(ex.Message) : Return
         End Try
         pnlEntry.Visible = True : pnlEntry.BringToFront()
     End Sub
