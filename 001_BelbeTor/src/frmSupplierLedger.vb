@@ -383,22 +383,38 @@ Partial Public Class frmSupplierLedger
             Dim totalWidth = gridLedger.Columns.Cast(Of DataGridViewColumn)().Where(Function(c) c.Visible).Sum(Function(c) c.Width) + gridLedger.RowHeadersWidth + 20
             Dim totalHeight = gridLedger.Rows.GetRowsHeight(DataGridViewElementStates.Visible) + gridLedger.ColumnHeadersHeight + 20
 
-            Dim bmp As New Bitmap(totalWidth, totalHeight)
-            gridLedger.DrawToBitmap(bmp, New Rectangle(0, 0, totalWidth, totalHeight))
+            Using bmp As New Bitmap(totalWidth, totalHeight)
+                ' The grid only paints what fits its current size, so it is undocked and sized to
+                ' hold every row while drawing, then restored.
+                Dim oldDock As DockStyle = gridLedger.Dock
+                Dim oldSize As Size = gridLedger.Size
+                gridLedger.Dock = DockStyle.None
+                gridLedger.Size = New Size(totalWidth, totalHeight)
+                Try
+                    gridLedger.DrawToBitmap(bmp, New Rectangle(0, 0, totalWidth, totalHeight))
+                Finally
+                    gridLedger.Size = oldSize
+                    gridLedger.Dock = oldDock
+                End Try
 
-            ' The band holds three text lines drawn at y 20, 50 and 75, so the grid image is
-            ' placed at y 100 beneath them.
-            Dim headerHeight As Integer = 100
-            Dim finalBmp As New Bitmap(totalWidth, totalHeight + headerHeight)
-            Using g As Graphics = Graphics.FromImage(finalBmp)
-                g.Clear(Color.WhiteSmoke)
-                g.DrawString("SUPPLIER STATEMENT", New Font("Segoe UI", 16, FontStyle.Bold), Brushes.Black, 20, 20)
-                g.DrawString("Supplier: " & cmbSupplier.Text, New Font("Segoe UI", 12), Brushes.Black, 20, 50)
-                g.DrawString("Period: " & dtpFrom.Value.ToString("dd MMM yyyy") & " to " & dtpTo.Value.ToString("dd MMM yyyy"), New Font("Segoe UI", 10), Brushes.Gray, 20, 75)
-                g.DrawImage(bmp, 0, headerHeight)
+                ' The band holds three text lines drawn at y 20, 50 and 75, so the grid image is
+                ' placed at y 100 beneath them.
+                Dim headerHeight As Integer = 100
+                ' The clipboard keeps this image itself under Mono, so it stays undisposed.
+                Dim finalBmp As New Bitmap(totalWidth, totalHeight + headerHeight)
+                Using g As Graphics = Graphics.FromImage(finalBmp),
+                      titleFont As New Font("Segoe UI", 16, FontStyle.Bold),
+                      suppFont As New Font("Segoe UI", 12),
+                      periodFont As New Font("Segoe UI", 10)
+                    g.Clear(Color.WhiteSmoke)
+                    g.DrawString("SUPPLIER STATEMENT", titleFont, Brushes.Black, 20, 20)
+                    g.DrawString("Supplier: " & cmbSupplier.Text, suppFont, Brushes.Black, 20, 50)
+                    g.DrawString("Period: " & dtpFrom.Value.ToString("dd MMM yyyy") & " to " & dtpTo.Value.ToString("dd MMM yyyy"), periodFont, Brushes.Gray, 20, 75)
+                    g.DrawImage(bmp, 0, headerHeight)
+                End Using
+
+                Clipboard.SetImage(finalBmp)
             End Using
-
-            Clipboard.SetImage(finalBmp)
             MsgBox("Statement image copied to clipboard. You can now paste it into WhatsApp or Email.", MsgBoxStyle.Information)
 
         Catch ex As Exception
