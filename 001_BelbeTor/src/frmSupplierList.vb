@@ -61,8 +61,8 @@ Public Class frmSupplierList
     End Sub
 
     Sub LoadData(sender As Object, e As EventArgs)
-        ' Any failure while connecting or querying is swallowed, leaving the previous rows on
-        ' screen.
+        ' Any failure while connecting or querying is reported to the user, leaving the previous
+        ' rows on screen.
         Try
             If ConnectDB() = True Then
                 Dim filter = txtSearch.Text.Trim()
@@ -89,7 +89,8 @@ Public Class frmSupplierList
                     gridData.Columns("trn").HeaderText = "TRN No"
                 End If
             End If
-        Catch
+        Catch ex As Exception
+            MessageBox.Show("Search failed: " & ex.Message, "Select Supplier", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
     End Sub
 
