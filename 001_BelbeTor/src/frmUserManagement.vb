@@ -172,13 +172,14 @@ Public Class frmUserManagement
                     Select Case c.Name.ToLower
                         Case "user_id" : c.HeaderText = "S.No" : c.Visible = True
                         Case "username" : c.HeaderText = "Staff Name" : c.Visible = True
-                        Case "password_hash" : c.HeaderText = "Password" : c.Visible = True
+                        Case "password_hash" : c.HeaderText = "Password" : c.Visible = False
                         Case "role" : c.HeaderText = "Role" : c.Visible = True
                         Case Else : c.Visible = False
                     End Select
                 Next
             End If
-        Catch
+        Catch ex As Exception
+            MsgBox(ex.Message)
         End Try
     End Sub
 
@@ -201,6 +202,7 @@ Public Class frmUserManagement
         SelectedUserID = r.Cells("user_id").Value
         txtUsername.Text = r.Cells("username").Value.ToString() : txtPassword.Text = ""
 
+        cmbPrinter.SelectedIndex = -1 : cmbTemplate.SelectedIndex = -1
         If Not IsDBNull(r.Cells("assigned_printer").Value) Then cmbPrinter.Text = r.Cells("assigned_printer").Value.ToString()
         If Not IsDBNull(r.Cells("print_template").Value) Then cmbTemplate.Text = r.Cells("print_template").Value.ToString()
 
@@ -232,8 +234,8 @@ Public Class frmUserManagement
     Public Sub SaveUser(sender As Object, e As EventArgs)
         If txtUsername.Text = "" Then MsgBox("Username required") : Return
 
-        ' GUARD CODE: Prevent User from naming a new user "admin"
-        If txtUsername.Text.Trim().ToLower() = "admin" And SelectedUserID = 0 Then
+        ' GUARD CODE: Prevent User from naming a user "admin"
+        If txtUsername.Text.Trim().ToLower() = "admin" Then
             MsgBox("System Reserved Name: You cannot create a user named 'admin'.", MsgBoxStyle.Exclamation)
             Return
         End If
@@ -315,7 +317,8 @@ Public Class frmUserManagement
                 If ConnectDB() Then
                     Dim cmd As New MySqlCommand("DELETE FROM users WHERE user_id=" & id, dbConn) : cmd.ExecuteNonQuery() : LoadUsers()
                 End If
-            Catch
+            Catch ex As Exception
+                MsgBox(ex.Message)
             End Try
         End If
     End Sub
