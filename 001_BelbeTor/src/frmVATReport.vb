@@ -8,6 +8,7 @@ Imports System.Windows.Forms
 ''' created in SetupLayout.
 ''' </summary>
 Public Class frmVATReport
+    Private loadedFrom, loadedTo As Date
 
     ''' <summary>
     ''' The order matters here. SetupLayout creates dtpFrom and dtpTo, so the picker values can only
@@ -307,6 +308,8 @@ Public Class frmVATReport
                     lblNetStatus.ForeColor = Color.SeaGreen
                     lblNetPayable.ForeColor = Color.SeaGreen
                 End If
+                loadedFrom = dtpFrom.Value
+                loadedTo = dtpTo.Value
 
             End If
         Catch ex As Exception
@@ -351,7 +354,7 @@ Public Class frmVATReport
 
     ''' <summary>
     ''' Writes the detailed CSV from the rows currently in the grids, so it reflects the last
-    ''' LoadData and does not run a new query. The Period line reads the pickers at export time.
+    ''' LoadData and does not run a new query. The Period line shows the range of that load.
     ''' </summary>
     Private Sub ExportToCSV(ByVal sender As Object, ByVal e As EventArgs)
         Dim sfd As New SaveFileDialog()
@@ -393,7 +396,7 @@ Public Class frmVATReport
                 sb.AppendLine("DETAILED VAT TRANSACTION REPORT")
                 sb.AppendLine("Company: " & latestCName)
                 sb.AppendLine("TRN: " & latestTRN)
-                sb.AppendLine("Period: " & dtpFrom.Value.ToString("dd-MMM-yyyy") & " to " & dtpTo.Value.ToString("dd-MMM-yyyy"))
+                sb.AppendLine("Period: " & loadedFrom.ToString("dd-MMM-yyyy") & " to " & loadedTo.ToString("dd-MMM-yyyy"))
                 sb.AppendLine()
 
                 ' 3. OUTPUT VAT (SALES)
@@ -454,7 +457,7 @@ Public Class frmVATReport
                 sb.AppendLine("--- FINAL SUMMARY ---")
                 ' The last line copies the on-screen label texts, so it carries LoadData's N2
                 ' formatting and AED prefix, as in "NET VAT PAYABLE (TO GOVT): AED 1,250.00".
-                sb.AppendLine(lblNetStatus.Text & ": " & lblNetPayable.Text)
+                sb.AppendLine("""" & lblNetStatus.Text & ": " & lblNetPayable.Text & """")
 
                 ' WriteAllText replaces any existing file at that path and writes UTF-8 without a
                 ' byte-order mark.
@@ -462,7 +465,7 @@ Public Class frmVATReport
                 MsgBox("Full Detailed Export Successful!", MsgBoxStyle.Information)
                 ' Passing the file path to explorer.exe opens the file with whatever program is
                 ' associated with .csv.
-                Process.Start("explorer.exe", sfd.FileName)
+                Process.Start("explorer.exe", """" & sfd.FileName & """")
             Catch ex As Exception
                 MsgBox("Export Failed: " & ex.Message, MsgBoxStyle.Critical)
             End Try
@@ -504,7 +507,7 @@ Public Class frmVATReport
                 sb.AppendLine("VAT RETURN SUMMARY (AUTHORITY SUBMISSION)")
                 sb.AppendLine("Company: " & latestCName)
                 sb.AppendLine("TRN: " & latestTRN)
-                sb.AppendLine("Period: " & dtpFrom.Value.ToString("dd-MMM-yyyy") & " to " & dtpTo.Value.ToString("dd-MMM-yyyy"))
+                sb.AppendLine("Period: " & loadedFrom.ToString("dd-MMM-yyyy") & " to " & loadedTo.ToString("dd-MMM-yyyy"))
                 sb.AppendLine()
 
                 ' 3. CALCULATE TOTALS FROM GRID ROWS
@@ -552,7 +555,7 @@ Public Class frmVATReport
 
                 IO.File.WriteAllText(sfd.FileName, sb.ToString())
                 MsgBox("Simple Summary Export Successful!", MsgBoxStyle.Information)
-                Process.Start("explorer.exe", sfd.FileName)
+                Process.Start("explorer.exe", """" & sfd.FileName & """")
             Catch ex As Exception
                 MsgBox("Export Failed: " & ex.Message, MsgBoxStyle.Critical)
             End Try
