@@ -147,7 +147,9 @@ Public Class frmVanManagement
                 Dim defRoute = dtRoutes.NewRow() : defRoute(0) = 0 : defRoute(1) = "-- Unassigned --" : dtRoutes.Rows.InsertAt(defRoute, 0)
                 cmbRoute.DataSource = dtRoutes : cmbRoute.DisplayMember = "route_name" : cmbRoute.ValueMember = "route_id"
             End If
-        Catch : End Try
+        Catch ex As Exception
+            MsgBox("Error: " & ex.Message)
+        End Try
     End Sub
 
     Sub LoadVans()
@@ -175,7 +177,7 @@ Public Class frmVanManagement
                 Dim dtBals As New DataTable : Dim daBals As New MySqlDataAdapter(sqlBals, dbConn) : daBals.Fill(dtBals)
                 gridBalances.DataSource = dtBals
                 ' These column lookups depend on the exact alias text in the query. If a lookup
-                ' finds nothing, the resulting error lands in the silent Catch and the later grids
+                ' finds nothing, the resulting error lands in the Catch, which shows it, and the later grids
                 ' are not filled.
                 gridBalances.Columns("Total Outstanding (AED)").DefaultCellStyle.Format = "N2"
                 gridBalances.Columns("Total Outstanding (AED)").DefaultCellStyle.ForeColor = Color.Red
@@ -190,7 +192,9 @@ Public Class frmVanManagement
                 gridCollections.Columns("Amount Collected").DefaultCellStyle.ForeColor = Color.Green
 
             End If
-        Catch : End Try
+        Catch ex As Exception
+            MsgBox("Error: " & ex.Message)
+        End Try
     End Sub
 
     Private Sub btnRefresh_Click(sender As Object, e As EventArgs) Handles btnRefresh.Click
@@ -210,7 +214,8 @@ Public Class frmVanManagement
         txtVanName.Clear() : txtPlateNumber.Clear()
         ' Index 0 is the '-- Unassigned --' row that LoadDropdowns inserted at the top of each
         ' list.
-        cmbDriver.SelectedIndex = 0 : cmbRoute.SelectedIndex = 0
+        If cmbDriver.Items.Count > 0 Then cmbDriver.SelectedIndex = 0
+        If cmbRoute.Items.Count > 0 Then cmbRoute.SelectedIndex = 0
         pnlEntry.Visible = True
     End Sub
 
@@ -240,7 +245,9 @@ Public Class frmVanManagement
                 dr.Close()
                 pnlEntry.Visible = True
             End If
-        Catch : End Try
+        Catch ex As Exception
+            MsgBox("Error: " & ex.Message)
+        End Try
     End Sub
 
     Private Sub btnSave_Click(sender As Object, e As EventArgs) Handles btnSave.Click
@@ -309,13 +316,17 @@ Public Class frmVanManagement
                 ' keeps the row for its references but removes it from the vans grid, whose query
                 ' filters on is_active=1.
                 If MsgBox("Cannot completely delete this van because it is linked to past sales or inventory." & vbCrLf & vbCrLf & "Would you like to DEACTIVATE it instead? (It will be hidden from the mobile app)", vbYesNo + vbCritical + vbQuestion, "Foreign Key Conflict") = vbYes Then
-                    If ConnectDB() = True Then
-                        Dim cmd As New MySqlCommand("UPDATE vans SET is_active=0 WHERE van_id=@id", dbConn)
-                        cmd.Parameters.AddWithValue("@id", delID)
-                        cmd.ExecuteNonQuery()
-                        LogActivity("VAN_DEACTIVATE", "Deactivated Van: " & vName)
-                        LoadVans()
-                    End If
+                    Try
+                        If ConnectDB() = True Then
+                            Dim cmd As New MySqlCommand("UPDATE vans SET is_active=0 WHERE van_id=@id", dbConn)
+                            cmd.Parameters.AddWithValue("@id", delID)
+                            cmd.ExecuteNonQuery()
+                            LogActivity("VAN_DEACTIVATE", "Deactivated Van: " & vName)
+                            LoadVans()
+                        End If
+                    Catch ex2 As Exception
+                        MsgBox("Error: " & ex2.Message)
+                    End Try
                 End If
             End Try
         End If
