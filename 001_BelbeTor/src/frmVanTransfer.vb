@@ -129,7 +129,9 @@ Public Class frmVanTransfer
                 cmbVan.DisplayMember = "van_name"
                 cmbVan.ValueMember = "van_id"
             End If
-        Catch : End Try
+        Catch ex As Exception
+            MsgBox("Error loading vans: " & ex.Message)
+        End Try
     End Sub
 
     ' --- FLOW 1: SCANNER INPUT ---
@@ -372,9 +374,9 @@ Public Class frmVanTransfer
                             vi.ExecuteNonQuery()
                         Else
                             ' Return: Decrease Van Inv, Increase WH Stock
-                            Dim vRem As New MySqlCommand("UPDATE van_inventory SET qty = qty - @q WHERE van_id=@v AND prod_id=@p", dbConn, trans)
+                            Dim vRem As New MySqlCommand("UPDATE van_inventory SET qty = qty - @q WHERE van_id=@v AND prod_id=@p AND qty >= @q", dbConn, trans)
                             vRem.Parameters.AddWithValue("@v", vanID) : vRem.Parameters.AddWithValue("@p", pid) : vRem.Parameters.AddWithValue("@q", qtyPieces)
-                            vRem.ExecuteNonQuery()
+                            If vRem.ExecuteNonQuery() = 0 Then Throw New Exception("Not enough van stock for " & row.Cells("colName").Value.ToString())
 
                             Dim wIns As New MySqlCommand("UPDATE products SET stock_qty = stock_qty + @q WHERE prod_id=@p", dbConn, trans)
                             wIns.Parameters.AddWithValue("@q", qtyPieces) : wIns.Parameters.AddWithValue("@p", pid)
@@ -394,7 +396,8 @@ Public Class frmVanTransfer
                     trans.Rollback() : MsgBox("Failed to save: " & ex.Message)
                 End Try
             End If
-        Catch
+        Catch ex As Exception
+            MsgBox("Failed to save: " & ex.Message)
         End Try
     End Sub
 
