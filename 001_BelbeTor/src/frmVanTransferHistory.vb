@@ -134,7 +134,9 @@ Public Class frmVanTransferHistory
                 cmbVanFilter.ValueMember = "van_id"
                 AddHandler cmbVanFilter.SelectedIndexChanged, AddressOf LoadTransfers
             End If
-        Catch : End Try
+        Catch ex As Exception
+            MsgBox("Failed to load vans: " & ex.Message, MsgBoxStyle.Critical)
+        End Try
     End Sub
 
     Private Sub LoadTransfers(Optional sender As Object = Nothing, Optional e As EventArgs = Nothing)
@@ -180,6 +182,7 @@ Public Class frmVanTransferHistory
                 Next
             End If
         Catch ex As Exception
+            MsgBox("Failed to load transfers: " & ex.Message, MsgBoxStyle.Critical)
         End Try
     End Sub
 
@@ -204,7 +207,10 @@ Public Class frmVanTransferHistory
                 da.Fill(dt)
                 gridItems.DataSource = dt
             End If
-        Catch : End Try
+        Catch ex As Exception
+            gridItems.DataSource = Nothing
+            MsgBox("Failed to load transfer items: " & ex.Message, MsgBoxStyle.Critical)
+        End Try
     End Sub
 
     ' =========================================================
@@ -286,8 +292,8 @@ Public Class frmVanTransferHistory
 
                     ' The status change belongs to the same transaction, so a transfer is marked
                     ' Voided only if all its stock reversals succeed.
-                    Dim cmdVoid As New MySqlCommand("UPDATE van_transfers SET status='Voided' WHERE transfer_id=" & transID, dbConn, tran)
-                    cmdVoid.ExecuteNonQuery()
+                    Dim cmdVoid As New MySqlCommand("UPDATE van_transfers SET status='Voided' WHERE transfer_id=" & transID & " AND COALESCE(status,'') <> 'Voided'", dbConn, tran)
+                    If cmdVoid.ExecuteNonQuery() = 0 Then Throw New Exception("This transfer is already voided!")
 
                     tran.Commit()
                     ' LogActivity runs only after the commit, so it records only completed voids
