@@ -338,15 +338,15 @@ Module modDatabaseBuilder
             ExecuteSQL(conn, "UPDATE purchase_details pd JOIN products p ON pd.prod_id = p.prod_id SET pd.sale_price = p.sale_price WHERE pd.sale_price IS NULL")
 
             ' Ensure columns are correct types
-            AlterColumn(conn, "sales_details", "qty", "DECIMAL(10,3)")
+            AlterColumn(conn, "sales_details", "qty", "DECIMAL(10,3) NOT NULL")
             ' MODIFY COLUMN redefines the column from the type string alone. The qty change just
             ' above keeps three decimals, so 0.125 is stored as 0.125 rather than 0.13. These run
             ' on every full pass, even when the type already matches.
-            AlterColumn(conn, "sales_details", "rate", "DECIMAL(10,2)")
-            AlterColumn(conn, "sales_details", "total_amt", "DECIMAL(10,2)")
-            AlterColumn(conn, "sales_header", "total_amount_excl_vat", "DECIMAL(10,2)")
-            AlterColumn(conn, "sales_header", "total_vat_amount", "DECIMAL(10,2)")
-            AlterColumn(conn, "sales_header", "grand_total", "DECIMAL(10,2)")
+            AlterColumn(conn, "sales_details", "rate", "DECIMAL(10,2) NOT NULL")
+            AlterColumn(conn, "sales_details", "total_amt", "DECIMAL(10,2) NOT NULL")
+            AlterColumn(conn, "sales_header", "total_amount_excl_vat", "DECIMAL(10,2) DEFAULT 0.00")
+            AlterColumn(conn, "sales_header", "total_vat_amount", "DECIMAL(10,2) DEFAULT 0.00")
+            AlterColumn(conn, "sales_header", "grand_total", "DECIMAL(10,2) DEFAULT 0.00")
             ' Like every AlterColumn call, a failure here is swallowed, so it cannot stop the
             ' version stamp.
             AlterColumn(conn, "customer_ledger", "txn_type", "VARCHAR(50)")
@@ -392,6 +392,8 @@ Module modDatabaseBuilder
             ' Any error from Open, ExecuteSQL or the version insert lands here and ends the run
             ' without a stamp. Statements that had already executed stay applied.
             MsgBox("MySQL Upgrade Error: " & ex.Message, MsgBoxStyle.Critical, "Builder Debug")
+        Finally
+            conn.Dispose()
         End Try
     End Sub
 
