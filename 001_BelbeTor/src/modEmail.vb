@@ -9,7 +9,7 @@ Module modEmail
         If SmtpUser = "" Then Return "SMTP User not configured."
 
         Try
-            Dim mail As New MailMessage()
+            Using mail As New MailMessage()
 
             ' 2. Set Sender
             mail.From = New MailAddress(SmtpUser, GlobalCompanyName)
@@ -26,13 +26,15 @@ Module modEmail
             mail.IsBodyHtml = (body.Contains("<html>") Or body.Contains("<div"))
 
             ' 5. Setup SMTP Client
-            Dim smtp As New SmtpClient(SmtpHost, SmtpPort)
+            Using smtp As New SmtpClient(SmtpHost, SmtpPort)
             smtp.Credentials = New NetworkCredential(SmtpUser, SmtpPass)
             smtp.EnableSsl = SmtpSSL
 
             ' 6. Send
             smtp.Send(mail)
             Return "Success"
+            End Using
+            End Using
         Catch ex As Exception
             Return ex.Message
         End Try
