@@ -94,13 +94,13 @@ Module modProductCache
         If Not String.IsNullOrWhiteSpace(barcodeQuery) Then
             ' Doubling single quotes keeps user text inside the quoted RowFilter literal, e.g.
             ' O'Neil becomes O''Neil.
-            Dim bq = barcodeQuery.Replace("'", "''")
+            Dim bq = EscapeLikeValue(barcodeQuery)
             parts.Add($"(barcode LIKE '%{bq}%' OR item_code LIKE '%{bq}%')")
         End If
 
         ' General Text Search: name, code, or barcode
         If Not String.IsNullOrWhiteSpace(query) Then
-            Dim q = query.Replace("'", "''")
+            Dim q = EscapeLikeValue(query)
             ' With a dedicated barcode term, the general term no longer matches barcode, and both
             ' terms must match because the parts are joined with AND.
             If String.IsNullOrWhiteSpace(barcodeQuery) Then
@@ -189,5 +189,24 @@ Module modProductCache
             ' With 200 or fewer rows, the returned view is over dtCache itself.
             Return dv
         End If
+    End Function
+
+    ''' <summary>
+    ''' Doubles single quotes and wraps LIKE wildcard and bracket characters in brackets so they
+    ''' match literally inside a RowFilter pattern.
+    ''' </summary>
+    Private Function EscapeLikeValue(value As String) As String
+        Dim sb As New System.Text.StringBuilder(value.Length)
+        For Each c As Char In value
+            Select Case c
+                Case "["c, "]"c, "*"c, "%"c
+                    sb.Append("[").Append(c).Append("]")
+                Case "'"c
+                    sb.Append("''")
+                Case Else
+                    sb.Append(c)
+            End Select
+        Next
+        Return sb.ToString()
     End Function
 End Module
