@@ -112,7 +112,9 @@ Module modSettings
                             ' loading continues.
                             Dim byteData As Byte() = CType(r("logo_data"), Byte())
                             Using ms As New MemoryStream(byteData)
-                                GlobalLogo = Image.FromStream(ms)
+                                Using img As Image = Image.FromStream(ms)
+                                    GlobalLogo = New Bitmap(img)
+                                End Using
                             End Using
                         Catch ex As Exception
                             GlobalLogo = Nothing
