@@ -202,6 +202,7 @@ Module modTheme
         ' ShowDialog blocks until the form closes, so the scanner refocus runs only after the
         ' dialog is gone.
         f.ShowDialog()
+        f.Dispose()
 
         ' Refocus Scanner
         RefocusScanner()
@@ -262,6 +263,7 @@ Module modTheme
         panFoot.Controls.Add(btnNo)
 
         Dim result = f.ShowDialog()
+        f.Dispose()
 
         ' Refocus Scanner
         RefocusScanner()
@@ -322,6 +324,7 @@ Module modTheme
 
         Dim lbl As New Label() With {.Text = prompt, .ForeColor = Color.White, .Font = New Font("Segoe UI", 12), .Dock = DockStyle.Top, .Height = 50, .TextAlign = ContentAlignment.BottomLeft, .Padding = New Padding(20, 0, 0, 5)}
         f.Controls.Add(lbl)
+        lbl.BringToFront()
 
         ' The box is placed at a fixed position rather than docked. At x 30 and 540 wide, it
         ' leaves a 30-pixel margin on each side of the 600-pixel dialog.
@@ -368,6 +371,7 @@ Module modTheme
         ' Cancel and ✖ both return an empty string, the same as confirming an empty box, so the
         ' return value cannot tell the two apart.
         If f.ShowDialog() = DialogResult.OK Then result = txt.Text
+        f.Dispose()
 
         ' Refocus Scanner
         RefocusScanner()
@@ -433,6 +437,7 @@ Module modTheme
         ' came from Now. OK returns SelectionStart, which is the single chosen day because
         ' MaxSelectionCount is 1.
         If f.ShowDialog() = DialogResult.OK Then result = cal.SelectionStart
+        f.Dispose()
 
         ' Refocus Scanner
         RefocusScanner()
