@@ -51,6 +51,7 @@ Public Class frmDeliveryBoyLookup
                 Next
             End If
         Catch ex As Exception
+            MessageBox.Show("Could not load delivery boys: " & ex.Message, "Select Delivery Boy", MessageBoxButtons.OK, MessageBoxIcon.Error)
         Finally
             ' Runs whether or not the connection opened or the query failed.
             DisconnectDB()
