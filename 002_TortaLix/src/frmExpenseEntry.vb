@@ -194,6 +194,7 @@ Public Class frmExpenseEntry
                 cmbCategory.SelectedIndex = -1
             End If
         Catch ex As Exception
+            MsgBox("Error loading categories: " & ex.Message, MsgBoxStyle.Critical, Nothing)
         Finally
             DisconnectDB()
         End Try
@@ -319,6 +320,8 @@ Public Class frmExpenseEntry
                 rd.Close()
             End If
         Catch ex As Exception
+            MsgBox("Error loading expense: " & ex.Message, MsgBoxStyle.Critical, Nothing)
+            Return
         Finally
             DisconnectDB()
         End Try
