@@ -126,6 +126,7 @@ Public Class frmHoldList
                 End If
             Catch ex As Exception
                 MsgBox(ex.Message)
+                DisconnectDB()
             End Try
         End If
     End Sub
