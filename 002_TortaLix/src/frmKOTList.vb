@@ -174,6 +174,12 @@ Public Class frmKOTList
     Private Sub LoadActiveOrders()
         ' Cards are cleared before connecting, so a failed connection or query leaves the board
         ' empty rather than showing old tickets.
+        For i As Integer = flowOrders.Controls.Count - 1 To 0 Step -1
+            Dim oldCtl As Control = flowOrders.Controls(i)
+            Dim oldFont As Font = oldCtl.Font
+            oldCtl.Dispose()
+            If oldFont IsNot flowOrders.Font Then oldFont.Dispose()
+        Next
         flowOrders.Controls.Clear()
 
         Try
