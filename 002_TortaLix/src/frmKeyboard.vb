@@ -56,6 +56,7 @@ Public Class frmKeyboard
         ' Left Container (Full Width Panel)
         Dim pnlLeft As New Panel With {.Dock = DockStyle.Fill, .Padding = New Padding(10)}
         Me.Controls.Add(pnlLeft)
+        pnlLeft.BringToFront()
 
         ' Display (Now goes at the TOP of the left area)
         txtPreview = New TextBox With {.Dock = DockStyle.Top, .Height = 50, .Font = New Font("Segoe UI", 20), .BackColor = Color.White, .ForeColor = Color.Black, .BorderStyle = BorderStyle.FixedSingle, .TextAlign = HorizontalAlignment.Center}
