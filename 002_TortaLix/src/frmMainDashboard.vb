@@ -80,6 +80,7 @@ Public Class frmMainDashboard
         Dim t As New System.Windows.Forms.Timer With {.Interval = 1000}
         AddHandler t.Tick, AddressOf UpdateTime
         t.Start()
+        AddHandler Me.FormClosed, Sub() t.Dispose()
 
         ' --- LICENSE / TRIAL CHECK ---
         If modLicense.IsAppActivated() = False Then
@@ -1038,7 +1039,9 @@ Public Class frmMainDashboard
         f.Controls.Add(btnY)
         Dim btnN As New Button With {.Text = "❌ NO", .Font = New Font("Segoe UI", 16, FontStyle.Bold), .BackColor = Color.IndianRed, .ForeColor = Color.White, .Size = New Size(220, 90), .Location = New Point(295, 120), .FlatStyle = FlatStyle.Flat, .DialogResult = DialogResult.No}
         f.Controls.Add(btnN)
-        Return (f.ShowDialog() = DialogResult.Yes)
+        Dim ok As Boolean = (f.ShowDialog() = DialogResult.Yes)
+        f.Dispose() : lbl.Font.Dispose() : btnY.Font.Dispose() : btnN.Font.Dispose()
+        Return ok
     End Function
 
 #Region "RESPONSIVE LAYOUT & DYNAMIC RESIZING"
