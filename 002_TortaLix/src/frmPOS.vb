@@ -1065,6 +1065,7 @@ Public Class frmPOS
             Dim existing = dtCart.AsEnumerable().FirstOrDefault(Function(r) r.Field(Of Integer)("prod_id") = pID AndAlso r.Field(Of Integer)("variant_id") = variantID AndAlso r.Field(Of Decimal)("price") = pPrice AndAlso r.Field(Of String)("note") = noteText)
             If existing IsNot Nothing Then
                 existing("qty") = existing.Field(Of Decimal)("qty") + pQty
+                existing("kot_status") = "PENDING"
                 existing("amount") = existing.Field(Of Decimal)("qty") * existing.Field(Of Decimal)("price")
             Else
                 Dim nr As DataRow = dtCart.NewRow()
@@ -1338,7 +1339,7 @@ Public Class frmPOS
         Dim row As DataRow = GetSelectedCartRow()
         If row IsNot Nothing Then
             Dim currentPrice As Decimal = Convert.ToDecimal(row("price"))
-            Dim nf As New frmNumPad("ENTER NEW PRICE", currentPrice)
+            Using nf As New frmNumPad("ENTER NEW PRICE", currentPrice)
             If nf.ShowDialog() = DialogResult.OK Then
                 ' The amount is recomputed from the new price. Example: qty 2 at a new price of
                 ' 7.50 gives 15.00. RowChanged has already refreshed the totals, and the explicit
@@ -1348,6 +1349,7 @@ Public Class frmPOS
                 row("kot_status") = "PENDING"  ' Reset to PENDING so user must re-send KOT
                 UpdateTotals()
             End If
+            End Using
         Else
             MessageBox.Show("Please select an item from the cart first.", "Selection Required", MessageBoxButtons.OK, MessageBoxIcon.Information)
         End If
@@ -1891,6 +1893,7 @@ Public Class frmPOS
                 ' Every write below passes tx, so any failure before Commit undoes the header, the
                 ' lines, the KOT deletion and the balance change together.
                 Dim tx As MySqlTransaction = dbConn.BeginTransaction()
+                Dim committed As Boolean = False
                 Try
                     ' 1. Calculate Tender Distribution
                     Dim grandTotal As Decimal = CDec(lblGrandTotal.Text)
@@ -2027,6 +2030,7 @@ Public Class frmPOS
                     ' The sale is committed before printing and WhatsApp, so problems in those
                     ' later steps do not undo the saved sale.
                     tx.Commit()
+                    committed = True
 
                     If shouldPrint Then
                         ' Print data is built from the saved invoice id, so the receipt reflects
@@ -2117,9 +2121,10 @@ Public Class frmPOS
                     End If
 
                 Catch ex As Exception
-                    ' Rolls back and rethrows, so the outer Catch shows the error. The connection
+                    ' Rolls back an uncommitted sale, or clears the bill of a committed one, and
+                    ' rethrows, so the outer Catch shows the error. The connection
                     ' is still closed in Finally.
-                    tx.Rollback()
+                    If committed Then ClearBillNoConfirm() Else tx.Rollback()
                     Throw ex
                 End Try
             End If
@@ -2310,6 +2315,11 @@ Public Class frmPOS
     ''' category and does not overwrite currentCategoryID.
     ''' </summary>
     Private Sub LoadProducts(Optional catID As Integer = 0, Optional keyword As String = "")
+        For Each oldBtn As Button In allProductButtons
+            Dim oldFont As Font = oldBtn.Font
+            oldBtn.Dispose()
+            oldFont.Dispose()
+        Next
         allProductButtons.Clear()
         currentProductPage = 0
 
