@@ -224,8 +224,8 @@ Public Class frmProductEntry
     End Sub
     ''' <summary>
     ''' Fills a combo from any two-column query, binding the display column and the id column, then
-    ''' sets SelectedIndex to -1 so nothing is preselected. Errors are swallowed, which leaves the
-    ''' combo as it was, and the connection is always closed.
+    ''' sets SelectedIndex to -1 so nothing is preselected. Errors are shown in a message, which
+    ''' leaves the combo as it was, and the connection is always closed.
     ''' </summary>
     Sub LoadCombo(cmb As ComboBox, sql As String, disp As String, val As String)
         Try
@@ -233,7 +233,8 @@ Public Class frmProductEntry
                 Dim t As New DataTable : Dim da As New MySqlDataAdapter(sql, dbConn) : da.Fill(t)
                 cmb.DataSource = t : cmb.DisplayMember = disp : cmb.ValueMember = val : cmb.SelectedIndex = -1
             End If
-        Catch
+        Catch ex As Exception
+            MsgBox("Error loading list: " & ex.Message, MsgBoxStyle.Exclamation, Nothing)
         Finally
             DisconnectDB()
         End Try
@@ -393,10 +394,11 @@ Public Class frmProductEntry
 
     ' --- SEARCH/EDIT ---
     Private Sub btnSearchEdit_Click(sender As Object, e As EventArgs)
-        Dim f As New frmProductList()
-        ' A product is loaded only when the list dialog returns OK; any other result leaves the
-        ' form unchanged.
-        If f.ShowDialog() = DialogResult.OK Then LoadProductToEdit(f.SelectedID)
+        Using f As New frmProductList()
+            ' A product is loaded only when the list dialog returns OK; any other result leaves the
+            ' form unchanged.
+            If f.ShowDialog() = DialogResult.OK Then LoadProductToEdit(f.SelectedID)
+        End Using
     End Sub
 
     Public Sub LoadProductToEdit(id As Integer)
@@ -487,7 +489,8 @@ Public Class frmProductEntry
                 End While
                 txtBarcode.Text = barc
             End If
-        Catch
+        Catch ex As Exception
+            MsgBox("Error generating item code: " & ex.Message, MsgBoxStyle.Exclamation, Nothing)
         Finally
             DisconnectDB()
         End Try
