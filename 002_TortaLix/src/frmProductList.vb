@@ -37,11 +37,14 @@ Partial Public Class frmProductList
 
     ''' <summary>
     ''' Activated fires each time the form regains focus, including after an entry dialog closes, so
-    ''' the grid is rebuilt from the product cache whenever the user returns to it.
+    ''' the grid is rebuilt from the product cache whenever the user returns to it, except on the
+    ''' one activation that follows a failed load's message.
     ''' </summary>
     Private Sub frmProductList_Activated(sender As Object, e As EventArgs) Handles MyBase.Activated
         ' Refresh data when form is brought to front/focused
-        If txtSearch IsNot Nothing Then
+        If lastLoadFailed Then
+            lastLoadFailed = False
+        ElseIf txtSearch IsNot Nothing Then
             ' txtSearch is Nothing until SetupLayout has run, and LoadData dereferences it. The
             ' check skips the reload in that window.
             LoadData()
@@ -216,13 +219,14 @@ Partial Public Class frmProductList
 
     ' Search Handler: Enter keeps digits only and reloads the list
     Private Sub txtSearch_KeyDown(sender As Object, e As KeyEventArgs) Handles txtSearch.KeyDown
-        ' Enter strips every non-digit after trimming. For example, " A12-3 " becomes "123".
+        ' Enter strips every non-digit after trimming from text without letters. For example,
+        ' " 12-3 " becomes "123", while "Milk 1L" is left as typed.
         If e.KeyCode = Keys.Enter Then
             ' SuppressKeyPress stops the Enter key from reaching the TextBox.
             e.SuppressKeyPress = True
             Dim input As String = txtSearch.Text.Trim()
             Dim digitsOnly As String = System.Text.RegularExpressions.Regex.Replace(input, "[^0-9]", "")
-            If digitsOnly <> input Then
+            If digitsOnly <> input AndAlso Not System.Text.RegularExpressions.Regex.IsMatch(input, "\p{L}") Then
                 ' Assigning Text raises TextChanged, which already calls LoadData. When the text
                 ' changes, the list therefore loads twice: once here and once from the explicit
                 ' call below.
@@ -242,6 +246,8 @@ Partial Public Class frmProductList
     ''' Refilters the cached product list with the current search text, rebinds the grid, relabels
     ''' the columns, and then recalculates the touch scrollbar range from the resulting row count.
     ''' </summary>
+    Private lastLoadFailed As Boolean = False
+
     Public Sub LoadData(Optional sender As Object = Nothing, Optional e As EventArgs = Nothing)
         Try
             ' Only the search text varies between calls; the remaining arguments are always passed
@@ -276,8 +282,10 @@ Partial Public Class frmProductList
             If gridProducts.Columns.Contains("min_stock_alert") Then gridProducts.Columns("min_stock_alert").HeaderText = "Min Alert"
             ' is_packaging stays in the DataView but is never shown to the user.
             If gridProducts.Columns.Contains("is_packaging") Then gridProducts.Columns("is_packaging").Visible = False
+            lastLoadFailed = False
 
         Catch ex As Exception
+            lastLoadFailed = True
             ' A load failure only shows a message. The scrollbar block below still runs against
             ' whatever the grid currently holds.
             MsgBox("Error loading products: " & ex.Message, MsgBoxStyle.Critical, Nothing)
@@ -433,7 +441,7 @@ Partial Public Class frmProductList
                 ' Because the first header field contains "code", import skips this line.
                 csv.AppendLine("Item Code,Barcode,Item Name,Arabic Name,Category,Unit,Cost Price,Sale Price,Stock,Min Alert")
 
-                ' If ConnectDB returns False, the file is still written with just the header line.
+                ' If ConnectDB returns False, no file is written and the export is reported as failed.
                 If ConnectDB() Then
                     ' IFNULL turns missing values into empty text or zero. The 'General' and 'PCS'
                     ' fallbacks are the same defaults ImportFromCSV applies to blank category and
@@ -455,6 +463,8 @@ Partial Public Class frmProductList
                             csv.AppendLine(line)
                         End While
                     End Using
+                Else
+                    Throw New Exception("Could not connect to the database.")
                 End If
 
                 ' Encoding.UTF8 writes a byte-order mark, which lets Excel recognise the file as
@@ -538,7 +548,7 @@ Partial Public Class frmProductList
                                     ' Only the first record is tested as a header: it is skipped
                                     ' if its first field contains "code" or its second contains
                                     ' "barcode", ignoring case.
-                                    If fields(0).ToLower().Contains("code") Or fields(1).ToLower().Contains("barcode") Then
+                                    If fields(0).ToLower().Contains("code") OrElse (fields.Length > 1 AndAlso fields(1).ToLower().Contains("barcode")) Then
                                         Continue While
                                     End If
                                 End If
