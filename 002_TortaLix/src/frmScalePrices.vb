@@ -111,7 +111,7 @@ Public Class frmScalePrices
 
     ''' <summary>
     ''' Reads the active weighed items into a DataTable bound to the grid, adds the tick column,
-    ''' then locks every column except the tick and the price. DisconnectDB sits in Finally, so it
+    ''' then locks every column except the tick. DisconnectDB sits in Finally, so it
     ''' runs on success, on error and when ConnectDB returns False.
     ''' </summary>
     Private Sub LoadScaleItems()
@@ -151,9 +151,9 @@ Public Class frmScalePrices
                 ' Force ReadOnly to False so checkboxes and price clicks respond instantly
                 gridScale.ReadOnly = False
 
-                ' Make columns read-only EXCEPT the Select checkbox and Price to prevent manual typing errors
+                ' Make columns read-only EXCEPT the Select checkbox to prevent manual typing errors
                 For Each col As DataGridViewColumn In gridScale.Columns
-                    If col.Name <> "colSelect" And col.Name <> "Sale Price" Then
+                    If col.Name <> "colSelect" Then
                         col.ReadOnly = True
                     End If
                 Next
@@ -358,14 +358,22 @@ Public Class frmScalePrices
             ' closes the modal dialog.
             AddHandler btnConnect.Click, Sub()
                                              IpAddress = IpTextBox.Text.Trim()
-                                             TcpPort = Convert.ToInt32(PortTextBox.Text.Trim())
+                                             If Not Integer.TryParse(PortTextBox.Text.Trim(), TcpPort) Then
+                                                 StatusLabel.Text = "❌ ERROR: Invalid IP or Port format."
+                                                 StatusLabel.ForeColor = Color.IndianRed
+                                                 Return
+                                             End If
                                              DiagnosticsOnly = False
                                              SettingsForm.DialogResult = DialogResult.OK
                                          End Sub
 
             AddHandler btnDiag.Click, Sub()
                                           IpAddress = IpTextBox.Text.Trim()
-                                          TcpPort = Convert.ToInt32(PortTextBox.Text.Trim())
+                                          If Not Integer.TryParse(PortTextBox.Text.Trim(), TcpPort) Then
+                                              StatusLabel.Text = "❌ ERROR: Invalid IP or Port format."
+                                              StatusLabel.ForeColor = Color.IndianRed
+                                              Return
+                                          End If
                                           DiagnosticsOnly = True
                                           SettingsForm.DialogResult = DialogResult.OK
                                       End Sub
@@ -410,17 +418,22 @@ Public Class frmScalePrices
                             ' --- DIAGNOSTIC TRAFFIC INSPECTOR LOGIC ---
                             If DiagnosticsOnly = True Then
                                 ' Sends a bare line ending and waits half a second, then reads
-                                ' only if bytes have already arrived. ReadToEnd returns once the
-                                ' scale closes the connection. If the connection stays open, the
-                                ' 3000 ms receive timeout ends the read with an exception that the
-                                ' outer Catch shows.
+                                ' only if bytes have already arrived. Only the bytes already
+                                ' received are read, so a connection that the scale keeps open
+                                ' does not hold up the read.
                                 Dim listResponse As String
                                 writer.WriteLine("") ' Send an empty line to prompt a reply from the scale
                                 writer.Flush()
                                 Threading.Thread.Sleep(500)
 
                                 If stream.DataAvailable Then
-                                    listResponse = New IO.StreamReader(stream).ReadToEnd()
+                                    Dim sb As New System.Text.StringBuilder()
+                                    Dim buf(4095) As Byte
+                                    While stream.DataAvailable
+                                        Dim n As Integer = stream.Read(buf, 0, buf.Length)
+                                        sb.Append(System.Text.Encoding.UTF8.GetString(buf, 0, n))
+                                    End While
+                                    listResponse = sb.ToString()
                                 Else
                                     listResponse = "[No response]"
                                 End If
@@ -429,6 +442,7 @@ Public Class frmScalePrices
                                        "Raw Output:" & vbCrLf &
                                        listResponse, MsgBoxStyle.Information, Nothing)
 
+                                lblTitleChange("⚖️ SCALE ITEMS MANAGER", Color.FromArgb(40, 44, 52))
                                 Return ' Stop operation after reading response output
                             End If
 
