@@ -539,14 +539,18 @@ Partial Public Class frmSettings
     End Sub
 
     ''' <summary>
-    ''' The chosen file becomes the picture box image as loaded. The format on disk does not matter
+    ''' A copy of the chosen file's image becomes the picture box image. The format on disk does not matter
     ''' for storage, because btnSave_Click redraws whatever image is shown and saves it as PNG.
     ''' </summary>
     Private Sub btnSelectLogo_Click(sender As Object, e As EventArgs)
         Dim ofd As New OpenFileDialog()
         ofd.Filter = "Image Files|*.jpg;*.jpeg;*.png;*.bmp"
         If ofd.ShowDialog() = DialogResult.OK Then
-            picLogo.Image = Image.FromFile(ofd.FileName)
+            Dim oldImage = picLogo.Image
+            Using loaded = Image.FromFile(ofd.FileName)
+                picLogo.Image = New Bitmap(loaded)
+            End Using
+            If oldImage IsNot Nothing AndAlso oldImage IsNot GlobalLogo Then oldImage.Dispose()
         End If
     End Sub
 
@@ -584,9 +588,8 @@ Partial Public Class frmSettings
                 Dim cmd As New MySqlCommand(sql, dbConn)
                 Dim reader = cmd.ExecuteReader()
 
-                ' Everything except the footer default is loaded only when a row exists. With an
-                ' empty table, the paths, printers, checkboxes and email fields keep the values
-                ' SetupLayout gave them.
+                ' The profile fields are loaded only when a row exists; the paths, printers,
+                ' checkboxes, email fields and globals are loaded either way.
                 If reader.Read Then
                     txtCompanyName.Text = reader("company_name").ToString
                     txtCompanyNameArabic.Text = reader("company_name_arabic").ToString
@@ -602,6 +605,11 @@ Partial Public Class frmSettings
                     Else
                         txtFooter.Text = f
                     End If
+                Else
+                    ' With no row yet, only the footer gets its default. Save will then INSERT the
+                    ' first row.
+                    txtFooter.Text = "THANK YOU FOR CHOOSING US"
+                End If
 
                     ' An empty stored folder shows a fixed default path in the box. Saving without
                     ' browsing then stores that default into My.Settings.
@@ -682,11 +690,6 @@ Partial Public Class frmSettings
                     txtPurchaseDocsFolder.Enabled = chkEnablePurchaseDocs.Checked
                     btnBrowsePurchaseDocsFolder.Enabled = chkEnablePurchaseDocs.Checked
 
-                Else
-                    ' With no row yet, only the footer gets its default. Save will then INSERT the
-                    ' first row.
-                    txtFooter.Text = "THANK YOU FOR CHOOSING US"
-                End If
                 ' The reader is closed here, before Finally calls DisconnectDB.
                 reader.Close()
             End If
