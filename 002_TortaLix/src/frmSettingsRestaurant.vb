@@ -233,7 +233,8 @@ Public Class frmSettingsRestaurant
                 ' from the selected row.
                 If gridKitchens.Columns.Contains("kitchen_id") Then gridKitchens.Columns("kitchen_id").Visible = False
             End If
-        Catch
+        Catch ex As Exception
+            modTheme.MsgBox(ex.Message, MsgBoxStyle.ApplicationModal, Nothing)
         Finally
             DisconnectDB()
         End Try
@@ -257,7 +258,8 @@ Public Class frmSettingsRestaurant
                 cmbGroups.DisplayMember = "group_name"
                 cmbGroups.ValueMember = "group_id"
             End If
-        Catch
+        Catch ex As Exception
+            modTheme.MsgBox(ex.Message, MsgBoxStyle.ApplicationModal, Nothing)
         Finally
             DisconnectDB()
         End Try
@@ -477,8 +479,8 @@ Public Class frmSettingsRestaurant
         Dim input As String = modTheme.InputBox("How many tables to add to " & cmbGroups.Text & "?", "Bulk Add", "10", -1, -1)
         ' A non-numeric reply or an empty one adds nothing and reloads nothing.
         If IsNumeric(input) Then
-            Dim count As Integer = CInt(input)
             Try
+                Dim count As Integer = CInt(input)
                 If ConnectDB() Then
                     ' Creates tables named "1" through count in the selected group. For example, a
                     ' reply of 3 inserts "1", "2" and "3". Running it again adds another "1" to
