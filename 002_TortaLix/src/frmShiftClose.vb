@@ -33,6 +33,7 @@ Public Class frmShiftClose
         Me.BackColor = Color.FromArgb(40, 44, 52)
         Me.Size = New Size(720, 540)
         Me.TopMost = True
+        Me.KeyPreview = True
 
         ' Load current shift amounts
         LoadShiftDetails()
@@ -552,6 +553,9 @@ Public Class frmShiftClose
         g.DrawString("============================", fontNormal, Brushes.Black, 5, yPos)
         yPos += 20
         g.DrawString("   Session Closed & Logged  ", fontBold, Brushes.Black, 5, yPos)
+        fontTitle.Dispose()
+        fontNormal.Dispose()
+        fontBold.Dispose()
     End Sub
 
     ''' <summary>
