@@ -115,8 +115,7 @@ Public Class frmSupplierLedger
     ''' </summary>
     Sub LoadSuppliers()
         Dim dt As New DataTable
-        ' Any failure here is swallowed without a message, so the combo simply keeps its previous
-        ' contents.
+        ' Any failure here is shown in a message, and the combo keeps its previous contents.
         Try
             If ConnectDB() Then
                 Dim da As New MySql.Data.MySqlClient.MySqlDataAdapter("SELECT supp_id, company_name FROM suppliers ORDER BY company_name", dbConn)
@@ -127,7 +126,9 @@ Public Class frmSupplierLedger
                 cmbSupplier.DisplayMember = "company_name"
                 cmbSupplier.ValueMember = "supp_id"
             End If
-        Catch : End Try
+        Catch ex As Exception
+            MsgBox("Error loading suppliers: " & ex.Message, MsgBoxStyle.Critical)
+        End Try
     End Sub
 
     ''' <summary>
@@ -135,13 +136,14 @@ Public Class frmSupplierLedger
     ''' Nothing here loads the ledger; that waits for the Show button.
     ''' </summary>
     Private Sub OpenSearch(sender As Object, e As EventArgs)
-        Dim s As New frmSupplierList()
-        If s.ShowDialog() = DialogResult.OK Then
-            ' Reloading before selecting lets SelectedID match a row that was not yet in the
-            ' combo's list.
-            LoadSuppliers()
-            cmbSupplier.SelectedValue = s.SelectedID
-        End If
+        Using s As New frmSupplierList()
+            If s.ShowDialog() = DialogResult.OK Then
+                ' Reloading before selecting lets SelectedID match a row that was not yet in the
+                ' combo's list.
+                LoadSuppliers()
+                cmbSupplier.SelectedValue = s.SelectedID
+            End If
+        End Using
     End Sub
 
     ' MODIFIED: Removed MessageBox for 'No Transactions' per user request
@@ -346,29 +348,41 @@ Public Class frmSupplierLedger
             ' The height is all visible row heights plus the 40 px header row and a 20 px margin.
             Dim gridHeight As Integer = gridLedger.Rows.GetRowsHeight(DataGridViewElementStates.Visible) + gridLedger.ColumnHeadersHeight + 20
 
-            Dim gridBmp As New Bitmap(gridWidth, gridHeight)
-            ' DrawToBitmap paints the grid control into gridBmp, clipped to the computed
-            ' rectangle.
-            gridLedger.DrawToBitmap(gridBmp, New Rectangle(0, 0, gridWidth, gridHeight))
+            Using gridBmp As New Bitmap(gridWidth, gridHeight)
+                ' DrawToBitmap paints the grid control into gridBmp, clipped to the computed
+                ' rectangle. The grid is sized to that rectangle while drawing so all rows are
+                ' painted.
+                Dim oldDock As DockStyle = gridLedger.Dock
+                Dim oldSize As Size = gridLedger.Size
+                Try
+                    gridLedger.Dock = DockStyle.None
+                    gridLedger.Size = New Size(gridWidth, gridHeight)
+                    gridLedger.DrawToBitmap(gridBmp, New Rectangle(0, 0, gridWidth, gridHeight))
+                Finally
+                    gridLedger.Size = oldSize
+                    gridLedger.Dock = oldDock
+                End Try
 
-            ' The 100 px band holds the three text lines drawn at y 20, 50 and 75, above the grid
-            ' image.
-            Dim textHeight As Integer = 100
-            Dim finalBmp As New Bitmap(gridWidth, gridHeight + textHeight)
+                ' The 100 px band holds the three text lines drawn at y 20, 50 and 75, above the grid
+                ' image.
+                Dim textHeight As Integer = 100
+                ' The clipboard keeps this image itself under Mono, so it stays undisposed.
+                Dim finalBmp As New Bitmap(gridWidth, gridHeight + textHeight)
 
-            Using g As Graphics = Graphics.FromImage(finalBmp)
-                ' The background is filled first so the text band is not left transparent in the
-                ' copied image.
-                g.Clear(Color.WhiteSmoke)
-                g.DrawString("SUPPLIER STATEMENT", New Font("Segoe UI", 16, FontStyle.Bold), Brushes.Black, 20, 20)
-                g.DrawString("Supplier: " & cmbSupplier.Text, New Font("Segoe UI", 12), Brushes.Black, 20, 50)
-                g.DrawString("Period: " & dtpFrom.Value.ToString("dd MMM yyyy") & " to " & dtpTo.Value.ToString("dd MMM yyyy"), New Font("Segoe UI", 10), Brushes.Gray, 20, 75)
-                ' Drawing the grid at y 100 places it directly below the text band.
-                g.DrawImage(gridBmp, 0, textHeight)
+                Using g As Graphics = Graphics.FromImage(finalBmp), fTitle As New Font("Segoe UI", 16, FontStyle.Bold), fSupp As New Font("Segoe UI", 12), fPeriod As New Font("Segoe UI", 10)
+                    ' The background is filled first so the text band is not left transparent in the
+                    ' copied image.
+                    g.Clear(Color.WhiteSmoke)
+                    g.DrawString("SUPPLIER STATEMENT", fTitle, Brushes.Black, 20, 20)
+                    g.DrawString("Supplier: " & cmbSupplier.Text, fSupp, Brushes.Black, 20, 50)
+                    g.DrawString("Period: " & dtpFrom.Value.ToString("dd MMM yyyy") & " to " & dtpTo.Value.ToString("dd MMM yyyy"), fPeriod, Brushes.Gray, 20, 75)
+                    ' Drawing the grid at y 100 places it directly below the text band.
+                    g.DrawImage(gridBmp, 0, textHeight)
+                End Using
+
+                ' Clipboard access needs an STA thread; this runs on the Windows Forms UI thread.
+                Clipboard.SetImage(finalBmp)
             End Using
-
-            ' Clipboard access needs an STA thread; this runs on the Windows Forms UI thread.
-            Clipboard.SetImage(finalBmp)
             MsgBox("Statement image copied to clipboard. You can now paste it into WhatsApp or Email.", MsgBoxStyle.Information)
 
         Catch ex As Exception
