@@ -20,6 +20,7 @@ Public Class frmTableManagement
     Dim tabSections As TabControl
     Dim pnlHeader As Panel
     Dim lblHeaderTitle As Label
+    Dim tableFonts As New List(Of Font)
 
     Private Sub frmTableManagement_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         Me.Text = "Dining Table Workspace"
@@ -91,7 +92,14 @@ Public Class frmTableManagement
         Try
             If modDatabase.ConnectDB() = True Then
                 ' Clearing first makes repeated calls replace the tabs rather than append to them.
+                For i As Integer = tabSections.TabPages.Count - 1 To 0 Step -1
+                    tabSections.TabPages(i).Dispose()
+                Next
                 tabSections.TabPages.Clear()
+                For Each oldFont As Font In tableFonts
+                    oldFont.Dispose()
+                Next
+                tableFonts.Clear()
 
                 ' Load Table Groups
                 Dim dt As New DataTable
@@ -176,6 +184,7 @@ Public Class frmTableManagement
                             btnTable.Font = New Font("Segoe UI", 12, FontStyle.Bold)
                             btnTable.Text = $"🟢 {tName}" & vbCrLf & vbCrLf & "Available"
                         End If
+                        tableFonts.Add(btnTable.Font)
 
                         ' All table buttons share one handler, and the row in Tag tells them
                         ' apart.
@@ -389,8 +398,8 @@ Public Class frmTableActionSelector
     ''' <summary>
     ''' Folds this table's order into the target table's order. It finds the target KOT, folds each
     ''' source detail line in by product and variant, deletes the source master, then recomputes the
-    ''' target's totals. The statements run one by one on the shared connection without a
-    ''' transaction, so an exception midway leaves the earlier ones applied.
+    ''' target's totals. The statements run one by one on the shared connection inside one
+    ''' transaction, so an exception midway rolls back the earlier ones.
     ''' </summary>
     Private Sub MergeTables_Click(sender As Object, e As EventArgs)
         Using lookup As New frmTableLookup(False, True, _tableId)
@@ -400,6 +409,7 @@ Public Class frmTableActionSelector
 
                 ' Answering No leaves everything unchanged.
                 If modTheme.MsgBox($"Are you sure you want to MERGE {_tableName} into {targetTableName}?", MsgBoxStyle.YesNo Or MsgBoxStyle.Question, "Merge Confirmation") = MsgBoxResult.Yes Then
+                    Dim mergeTran As MySqlTransaction = Nothing
                     Try
                         If modDatabase.ConnectDB() = True Then
                             ' Find active target KOT header ID
@@ -416,6 +426,7 @@ Public Class frmTableActionSelector
                             ' Both ids must be positive; otherwise a message is shown and the
                             ' dialog stays open.
                             If targetKotId > 0 AndAlso _kotId > 0 Then
+                                mergeTran = dbConn.BeginTransaction()
                                 ' Retrieve details of the Source order
                                 Dim dtSrcDetails As New DataTable
                                 Using cmSrc As New MySqlCommand("SELECT * FROM restaurant_kot_details WHERE kot_id = @src", dbConn)
@@ -475,6 +486,7 @@ Public Class frmTableActionSelector
 
                                 ' Re-sum target KOT master grand totals
                                 RecalculateKOTGrandTotal(targetKotId)
+                                mergeTran.Commit()
 
                                 modTheme.MsgBox($"Merged {_tableName} into {targetTableName} successfully!", MsgBoxStyle.Information, Nothing)
                                 Me.SelectedAction = "MERGE"
@@ -485,6 +497,12 @@ Public Class frmTableActionSelector
                             End If
                         End If
                     Catch ex As Exception
+                        If mergeTran IsNot Nothing Then
+                            Try
+                                mergeTran.Rollback()
+                            Catch
+                            End Try
+                        End If
                         modTheme.MsgBox("Merge Failed: " & ex.Message, MsgBoxStyle.Critical, Nothing)
                     Finally
                         DisconnectDB()
