@@ -12,6 +12,7 @@ Public Class frmVATReport
     Private gridSales, gridPurchases As DataGridView
     Private lblSalesExcl, lblSalesVat, lblPurchExcl, lblPurchVat As Label
     Private lblNetPayable, lblNetStatus As Label
+    Private loadedFrom, loadedTo As Date
 
     ''' <summary>
     ''' Clearing the control collection first means SetupLayout builds the only controls on the
@@ -90,6 +91,7 @@ Public Class frmVATReport
         ' The metrics cards dock inside this panel, and its Padding of 15 keeps them that far from
         ' its edges.
         Me.Controls.Add(pnlMetrics)
+        pnlHeader.SendToBack()
 
         ' Card 1: Output VAT (Sales)
         Dim pnlSales As New Panel With {.Width = 240, .Dock = DockStyle.Left, .BackColor = Color.FromArgb(235, 245, 255), .BorderStyle = BorderStyle.FixedSingle}
@@ -301,6 +303,8 @@ Public Class frmVATReport
                     lblNetStatus.ForeColor = Color.SeaGreen
                     lblNetPayable.ForeColor = Color.SeaGreen
                 End If
+                loadedFrom = dtpFrom.Value
+                loadedTo = dtpTo.Value
             End If
         Catch ex As Exception
             MsgBox("Error loading VAT Report: " & ex.Message, vbCritical, Nothing)
@@ -375,8 +379,8 @@ Public Class frmVATReport
                 sb.AppendLine("DETAILED VAT TRANSACTION REPORT")
                 sb.AppendLine("Company: " & compName)
                 sb.AppendLine("TRN: " & trnNum)
-                ' The period line reads the pickers at the moment of export, in dd-MMM-yyyy form.
-                sb.AppendLine("Period: " & dtpFrom.Value.ToString("dd-MMM-yyyy") & " to " & dtpTo.Value.ToString("dd-MMM-yyyy"))
+                ' The period line shows the range of the most recent load, in dd-MMM-yyyy form.
+                sb.AppendLine("Period: " & loadedFrom.ToString("dd-MMM-yyyy") & " to " & loadedTo.ToString("dd-MMM-yyyy"))
                 sb.AppendLine()
 
                 ' --- EXPORT SALES (OUTPUT VAT) ---
@@ -435,13 +439,13 @@ Public Class frmVATReport
                 sb.AppendLine("--- FINAL SUMMARY ---")
                 ' This line depends on LoadData having set the labels. Before any successful load
                 ' they still hold their initial placeholder text.
-                sb.AppendLine(lblNetStatus.Text & ": " & lblNetPayable.Text)
+                sb.AppendLine("""" & lblNetStatus.Text & ": " & lblNetPayable.Text & """")
 
                 File.WriteAllText(sfd.FileName, sb.ToString())
                 MsgBox("Full Detailed Export Successful!", vbInformation, Nothing)
                 ' Passing the file path to explorer.exe lets Windows open it with whatever program
                 ' handles .csv files.
-                Process.Start("explorer.exe", sfd.FileName)
+                Process.Start("explorer.exe", """" & sfd.FileName & """")
 
             Catch ex As Exception
                 MsgBox("Export Failed: " & ex.Message, vbCritical, Nothing)
@@ -481,7 +485,7 @@ Public Class frmVATReport
                 sb.AppendLine("VAT RETURN SUMMARY (AUTHORITY SUBMISSION)")
                 sb.AppendLine("Company: " & compName)
                 sb.AppendLine("TRN: " & trnNum)
-                sb.AppendLine("Period: " & dtpFrom.Value.ToString("dd-MMM-yyyy") & " to " & dtpTo.Value.ToString("dd-MMM-yyyy"))
+                sb.AppendLine("Period: " & loadedFrom.ToString("dd-MMM-yyyy") & " to " & loadedTo.ToString("dd-MMM-yyyy"))
                 sb.AppendLine()
                 
                 ' 2. Calculate Totals from Grid (Values already CLEAN with current filters)
@@ -531,7 +535,7 @@ Public Class frmVATReport
 
                 File.WriteAllText(sfd.FileName, sb.ToString())
                 MsgBox("Simple Summary Export Successful!", vbInformation, Nothing)
-                Process.Start("explorer.exe", sfd.FileName)
+                Process.Start("explorer.exe", """" & sfd.FileName & """")
 
             Catch ex As Exception
                 MsgBox("Export Failed: " & ex.Message, vbCritical, Nothing)
