@@ -144,8 +144,11 @@ Public Class frmShiftOpen
 
     Private Sub ConfirmAndOpen()
         Dim val As Decimal = 0
-        ' When the text does not parse, TryParse leaves val at 0, so a zero float is inserted.
-        Decimal.TryParse(txtDisplay.Text, val)
+        ' When the text does not parse, the user is warned and no shift is inserted.
+        If Not Decimal.TryParse(txtDisplay.Text, val) Then
+            Alert("Invalid opening cash amount: " & txtDisplay.Text, "")
+            Exit Sub
+        End If
         ' The dialog stays open when the insert throws or returns no id.
         If InsertShift(val) Then
             Me.DialogResult = DialogResult.OK
