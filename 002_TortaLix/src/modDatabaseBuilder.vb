@@ -301,13 +301,13 @@ Module modDatabaseBuilder
             ExecuteSQL(conn, "UPDATE purchase_details pd JOIN products p ON pd.prod_id = p.prod_id SET pd.sale_price = p.sale_price WHERE pd.sale_price IS NULL")
 
             ' Widens quantities to three decimals, for example 0.125. MODIFY replaces the whole
-            ' column definition, so attributes not repeated here, such as NOT NULL, are not kept.
-            AlterColumn(conn, "sales_details", "qty", "DECIMAL(10,3)")
-            AlterColumn(conn, "sales_details", "rate", "DECIMAL(10,2)")
-            AlterColumn(conn, "sales_details", "total_amt", "DECIMAL(10,2)")
-            AlterColumn(conn, "sales_header", "total_amount_excl_vat", "DECIMAL(10,2)")
-            AlterColumn(conn, "sales_header", "total_vat_amount", "DECIMAL(10,2)")
-            AlterColumn(conn, "sales_header", "grand_total", "DECIMAL(10,2)")
+            ' column definition, so NOT NULL and the defaults are repeated here.
+            AlterColumn(conn, "sales_details", "qty", "DECIMAL(10,3) NOT NULL")
+            AlterColumn(conn, "sales_details", "rate", "DECIMAL(10,2) NOT NULL")
+            AlterColumn(conn, "sales_details", "total_amt", "DECIMAL(10,2) NOT NULL")
+            AlterColumn(conn, "sales_header", "total_amount_excl_vat", "DECIMAL(10,2) DEFAULT 0.00")
+            AlterColumn(conn, "sales_header", "total_vat_amount", "DECIMAL(10,2) DEFAULT 0.00")
+            AlterColumn(conn, "sales_header", "grand_total", "DECIMAL(10,2) DEFAULT 0.00")
             ' Reapplies the VARCHAR(50) length on every pass. A failure is swallowed by
             ' AlterColumn.
             AlterColumn(conn, "customer_ledger", "txn_type", "VARCHAR(50)")
@@ -436,6 +436,8 @@ Module modDatabaseBuilder
             ' helpers. Because the version row is not written, the next call runs the whole
             ' sequence again.
             MsgBox("MySQL Upgrade Error: " & ex.Message, MsgBoxStyle.Critical, "Builder Debug")
+        Finally
+            conn.Dispose()
         End Try
     End Sub
 
