@@ -11,7 +11,7 @@ Module modEmail
         If SmtpUser = "" Then Return "SMTP User not configured."
 
         Try
-            Dim mail As New MailMessage()
+            Using mail As New MailMessage()
             mail.From = New MailAddress(SmtpUser, GlobalCompanyName)
 
             ' Handle multiple recipients (comma or semicolon separated)
@@ -24,11 +24,13 @@ Module modEmail
             mail.Body = body
             mail.IsBodyHtml = body.Contains("<html>") Or body.Contains("<div") ' Auto-detect if body is HTML
 
-            Dim smtp As New SmtpClient(SmtpHost, SmtpPort)
+            Using smtp As New SmtpClient(SmtpHost, SmtpPort)
             smtp.Credentials = New NetworkCredential(SmtpUser, SmtpPass)
             smtp.EnableSsl = SmtpSSL
 
             smtp.Send(mail)
+            End Using
+            End Using
             Return "Success"
         Catch ex As Exception
             Return ex.Message
