@@ -151,9 +151,8 @@ Public Class frmPOSSalesHistory
                 UserPaperType = "A4"
                 UserPrinter = dlgPrint.PrinterSettings.PrinterName
 
-                ' PreparePrintData catches and reports its own errors instead of throwing. The Try
-                ' here therefore only sees exceptions from PrintReceipt and from the settings
-                ' assignments.
+                ' PreparePrintData throws when the invoice cannot be loaded, so the Catch here
+                ' reports it and PrintReceipt is not reached.
                 PreparePrintData(invID)
                 PrintReceipt()
 

@@ -339,7 +339,7 @@ Module modPrinting
             ResetPrintingVariables()
 
 
-            If ConnectDB() = False Then Exit Sub
+            If ConnectDB() = False Then Throw New Exception("Could not connect to the database.")
 
             ' 1. Get Header Data
             Dim strHead As String = "SELECT h.*, IFNULL(c.name, 'Walking Customer') as cname, " &
@@ -415,7 +415,7 @@ Module modPrinting
             PrintItems = items
 
         Catch ex As Exception
-            MsgBox("Error preparing print data: " & ex.Message)
+            Throw New Exception("Error preparing print data: " & ex.Message, ex)
         Finally
             DisconnectDB()
         End Try
@@ -708,6 +708,7 @@ Module modPrinting
                     ' CALL THE ACTUAL DRAWING ROUTINE
                     Try
                         IsWhatsAppSharing = True ' Enable "Clean" mode for sharing
+                        m_ThermalItemIndex = 0
                         ' Drawing starts at m_ThermalItemIndex, which PrintPage_Thermal sets back
                         ' to zero when it completes, so the index must be zero before this call.
                         PrintPage_Thermal(Nothing, ev)
@@ -1070,7 +1071,7 @@ Module modPrinting
             ' pxAddr is measured only when an address exists, and the same condition guards its
             ' use below.
             If Not String.IsNullOrEmpty(PrintCustAddress) Then
-                pxAddr = g.MeasureString("Address: " & PrintCustAddress, pFontSmall, 270)
+                pxAddr = g.MeasureString("Address: " & PrintCustAddress, pFontSmall, 200)
             End If
 
             ' Draw Customer Name (English left, Arabic label right)
@@ -1493,7 +1494,7 @@ Module modPrinting
         ' 10. ITEMS
         For Each row As DataRow In PrintItems.Rows
             ' Each item adds its measured English name, its measured Arabic name when present, and
-            ' a fixed 17 for the detail row.
+            ' a fixed 20 for the detail row.
             Dim pName As String = row("colName").ToString()
             Dim szName As SizeF = g.MeasureString(pName, pFontSmall, 270)
             y += CInt(Math.Ceiling(szName.Height))
@@ -1506,7 +1507,7 @@ Module modPrinting
                 End If
             End If
 
-            y += 17
+            y += 20
         Next
         y += 15 ' Final gap before total section
 
@@ -2336,9 +2337,10 @@ Module modPrinting
             End Using
         Catch
             ' Fallback only if DB query fails
+            trueNewBal = GetSafeDec(PrintOldBalance)
             If IsReturnReceipt Then
                 ' On any failure, the old balance is rebuilt from the caller's billAmount and
-                ' whatever new balance was set before the failure.
+                ' the customer balance loaded with the print data.
                 trueOldBal = trueNewBal + billAmount
             Else
                 trueOldBal = trueNewBal - billAmount
@@ -2936,17 +2938,19 @@ Module modPrinting
 
         ' --- BALANCE (current balance already includes this payment) ---
         Dim remainingBal As Decimal = 0
+        Dim balLoaded As Boolean = False
         Try
             Dim pass As String = If(String.IsNullOrEmpty(My.Settings.db_port), "3311", My.Settings.db_port)
             Dim connTemp As String = $"Server={My.Settings.db_server};Port={pass};Database={My.Settings.db_name};Uid={My.Settings.db_user};Pwd={My.Settings.db_pass};"
             Using conn As New MySqlConnection(connTemp)
                 conn.Open()
                 ' The lookup uses the exact customer name. If several customers share that name,
-                ' ExecuteScalar returns the first row's balance. No match, or any error, leaves
-                ' the balance at 0.
+                ' ExecuteScalar returns the first row's balance. No match leaves the balance at
+                ' 0; an error leaves the balance lines off the slip.
                 Dim cmd As New MySqlCommand("SELECT current_balance FROM customers WHERE name = @name", conn)
                 cmd.Parameters.AddWithValue("@name", PayRec_CustName)
                 Dim result As Object = cmd.ExecuteScalar()
+                balLoaded = True
                 If result IsNot Nothing AndAlso Not IsDBNull(result) Then
                     remainingBal = Convert.ToDecimal(result)
                 End If
@@ -2955,10 +2959,11 @@ Module modPrinting
         End Try
 
         ' The previous balance is rebuilt by adding the payment back: 300.00 remaining after a
-        ' 200.00 payment shows a previous balance of 500.00. If the lookup failed, the previous
-        ' balance equals the amount.
+        ' 200.00 payment shows a previous balance of 500.00. The balance lines are drawn only
+        ' when the lookup ran.
         Dim prevBal As Decimal = remainingBal + PayRec_Amount
 
+        If balLoaded Then
         g.DrawLine(Pens.Black, 5, y, 280, y)
         y += 5
         g.DrawString("Prev Balance / الرصيد السابق:", pFontSmall, Brushes.Black, 5, y)
@@ -2967,6 +2972,7 @@ Module modPrinting
         g.DrawString("Remaining / الرصيد المتبقي:", pFontBold, Brushes.Black, 5, y)
         g.DrawString(remainingBal.ToString("N2"), pFontBold, Brushes.Black, 280, y, sfRight)
         y += 25
+        End If
 
         ' --- FOOTER ---
         g.DrawLine(Pens.Black, 5, y, 280, y)
