@@ -80,7 +80,7 @@ Module modProductCache
             If Not String.IsNullOrWhiteSpace(barcodeQuery) Then
                 ' Doubling quotes keeps a typed apostrophe from ending the string literal in the
                 ' DataView filter expression.
-                Dim safeBarcodeQ As String = barcodeQuery.Replace("'", "''")
+                Dim safeBarcodeQ As String = EscapeLikeValue(barcodeQuery)
                 ' A numeric entry also matches prod_id exactly. For example, "105" finds barcodes
                 ' or codes containing 105, plus the product whose id is 105.
                 If IsNumeric(safeBarcodeQ) Then
@@ -90,7 +90,7 @@ Module modProductCache
                 End If
             End If
             If Not String.IsNullOrWhiteSpace(query) Then
-                Dim safeQ As String = query.Replace("'", "''")
+                Dim safeQ As String = EscapeLikeValue(query)
                 ' When a barcode query is present it already searches the barcode column, so the
                 ' name query checks only name and code.
                 If String.IsNullOrWhiteSpace(barcodeQuery) Then
@@ -171,5 +171,21 @@ Module modProductCache
 
         ' Reached when there is no search text and 200 rows or fewer pass the filter.
         Return dv
+    End Function
+
+    ' Doubles quotes and brackets wildcard and bracket characters so the text matches literally in a LIKE.
+    Private Function EscapeLikeValue(value As String) As String
+        Dim sb As New System.Text.StringBuilder()
+        For Each ch As Char In value
+            Select Case ch
+                Case "*"c, "%"c, "["c, "]"c
+                    sb.Append("[").Append(ch).Append("]")
+                Case "'"c
+                    sb.Append("''")
+                Case Else
+                    sb.Append(ch)
+            End Select
+        Next
+        Return sb.ToString()
     End Function
 End Module
