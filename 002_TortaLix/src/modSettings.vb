@@ -111,7 +111,9 @@ Module modSettings
                         Try
                             Dim imgBytes As Byte() = dr("logo_data")
                             Using ms As New IO.MemoryStream(imgBytes)
-                                GlobalLogo = Image.FromStream(ms)
+                                Using tmpImg As Image = Image.FromStream(ms)
+                                    GlobalLogo = New Bitmap(tmpImg)
+                                End Using
                             End Using
                         Catch ex As Exception
                             GlobalLogo = Nothing
