@@ -254,6 +254,7 @@ Public GrayText As Color = Color.FromArgb(100, 100, 100)
 
         ' ShowDialog blocks until the form closes; RefocusScanner runs only afterwards.
         f.ShowDialog()
+        f.Dispose()
         RefocusScanner()
     End Sub
 
@@ -353,6 +354,7 @@ Public GrayText As Color = Color.FromArgb(100, 100, 100)
 
         ' A close that sets no result, such as Alt+F4, returns Cancel, which also reads as False.
         Dim res = f.ShowDialog()
+        f.Dispose()
         RefocusScanner()
         Return (res = DialogResult.Yes)
     End Function
@@ -413,6 +415,7 @@ Public GrayText As Color = Color.FromArgb(100, 100, 100)
           .Padding = New Padding(20, 0, 0, 5) ' Small padding at bottom before box
         }
         f.Controls.Add(lblPrompt)
+        lblPrompt.BringToFront()
 
         ' Input Box
         Dim txtInput As New TextBox With {
@@ -478,6 +481,7 @@ Public GrayText As Color = Color.FromArgb(100, 100, 100)
         If f.ShowDialog() = DialogResult.OK Then
             res = txtInput.Text
         End If
+        f.Dispose()
         RefocusScanner()
         Return res
     End Function
@@ -561,6 +565,7 @@ Public GrayText As Color = Color.FromArgb(100, 100, 100)
         If f.ShowDialog() = DialogResult.OK Then
             res = cal.SelectionStart
         End If
+        f.Dispose()
         RefocusScanner()
         Return res
     End Function
@@ -644,6 +649,7 @@ Public GrayText As Color = Color.FromArgb(100, 100, 100)
             .Padding = New Padding(30, 0, 0, 5)
         }
         f.Controls.Add(lblInfo)
+        lblInfo.BringToFront()
 
         ' ComboBox for printer selection
         Dim cboPrinter As New ComboBox With {
@@ -721,6 +727,7 @@ Public GrayText As Color = Color.FromArgb(100, 100, 100)
             ' printer name and never the placeholder.
             res = cboPrinter.SelectedItem.ToString()
         End If
+        f.Dispose()
         RefocusScanner()
         Return res
     End Function
