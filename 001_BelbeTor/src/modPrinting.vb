@@ -293,7 +293,7 @@ Module modPrinting
             If Not String.IsNullOrEmpty(PrintCustPhone) Then estimatedBoxHeight += 18
             Dim szCustAddr As SizeF = Nothing
             If Not String.IsNullOrEmpty(PrintCustAddress) Then
-                szCustAddr = g.MeasureString("Address: " & PrintCustAddress, fontMeta, 270)
+                szCustAddr = g.MeasureString("Address: " & PrintCustAddress, fontMeta, 200)
                 estimatedBoxHeight += CInt(Math.Ceiling(szCustAddr.Height)) + 5
             End If
             If Not String.IsNullOrEmpty(PrintCustTRN) Then estimatedBoxHeight += 18
@@ -675,8 +675,8 @@ Module modPrinting
                 End If
             End If
 
-            ' A fixed 17 is added per item for its quantity, rate, VAT and total line.
-            currentY += 17 ' Item QPR line + extra padding
+            ' A fixed 20 is added per item for its quantity, rate, VAT and total line.
+            currentY += 20 ' Item QPR line + extra padding
         Next
 
         currentY += 15 ' Final space before totals
@@ -1513,10 +1513,11 @@ Module modPrinting
 
                     ' Bypass the printer cut line limit
                     Try
-                        ' The handler is called only once. It relies on m_ThermalItemIndex being
-                        ' 0, which a completed thermal render leaves, and on the raised cut-off
-                        ' set here to draw every item in that one call.
+                        ' The handler is called only once. m_ThermalItemIndex is set to 0 first,
+                        ' since a paper print stopped after a page leaves it further on, and the
+                        ' raised cut-off set here draws every item in that one call.
                         IsWhatsAppSharing = True
+                        m_ThermalItemIndex = 0
                         PrintPage_Thermal(Nothing, ev)
                     Finally
                         IsWhatsAppSharing = False
