@@ -48,6 +48,8 @@ Public Class ClosingTests
         Dim name = "Coll " & DateTime.Now.Ticks
         TestDb.Exec(App.DbName, "INSERT INTO customers (name,current_balance) VALUES (@p0,100)", name)
         Dim cid = CInt(TestDb.Scalar(App.DbName, "SELECT cust_id FROM customers WHERE name=@p0", name))
+        TestDb.Exec(App.DbName, "INSERT INTO customers (name,current_balance) VALUES (@p0,0)", "To " & name)
+        Dim other = CInt(TestDb.Scalar(App.DbName, "SELECT cust_id FROM customers WHERE name=@p0", "To " & name))
         Dim before(), after() As Decimal
         Ui.Run(Sub()
                    Dim z As New frmDailySummary() : z.Show()
@@ -61,12 +63,15 @@ Public Class ClosingTests
                              End Sub
                    Dim pick = Sub() g.CurrentCell = g.Rows.Cast(Of DataGridViewRow)().First(Function(r) CInt(r.Cells("ID").Value) = CInt(TestDb.Scalar(App.DbName, "SELECT MAX(payment_id) FROM customer_payments WHERE cust_id=@p0", cid))).Cells("Amount")
                    p.ShowEntry_New() : p.LoadCustomerDetails(cid) : pay("30", "CASH")
-                   pick() : Ui.CallPrivate(p, "EditPayment_Click", p, EventArgs.Empty) : pay("40", "CASH")
+                   ' The edit moves the payment to another customer as well.
+                   pick() : Ui.CallPrivate(p, "EditPayment_Click", p, EventArgs.Empty) : p.LoadCustomerDetails(other) : pay("40", "CASH")
                    p.ShowEntry_New() : p.LoadCustomerDetails(cid) : pay("50", "CARD")
                    pick() : Ui.Answers.Enqueue(DialogResult.Yes) : Ui.CallPrivate(p, "DeletePayment_Click", p, EventArgs.Empty)
                    after = Figures(z, "TotalReceived", "CashCollections", "CardCollections", "CountReceived")
                    Ui.CloseAll()
                End Sub)
         Assert.Equal({40D, 40D, 0D, 1D}, after.Zip(before, Function(a, b) a - b).ToArray())
+        Assert.Equal("100.00|-40.00", TestDb.Scalar(App.DbName, "SELECT CONCAT((SELECT current_balance FROM customers WHERE cust_id=@p0),'|',(SELECT current_balance FROM customers WHERE cust_id=@p1))", cid, other))
+        Assert.Equal(1L, CLng(TestDb.Scalar(App.DbName, "SELECT COUNT(*) FROM customer_payments WHERE cust_id=@p0", other)))
     End Sub
 End Class

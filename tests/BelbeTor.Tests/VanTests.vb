@@ -28,6 +28,14 @@ Public Class VanTests
                    Dim gt = Ctl(Of DataGridView)(h, "gridTransfers") : gt.ClearSelection() : gt.Rows(0).Selected = True
                    Ui.Answers.Enqueue(DialogResult.Yes)
                    Ui.CallPrivate(h, "btnVoid_Click", h, EventArgs.Empty)
+                   ' The van holds none of it now: a return of 3 is refused, so no stock comes from nothing.
+                   Ctl(Of RadioButton)(t, "rbToWarehouse").Checked = True
+                   Ui.CallPrivate(t, "FetchProductData", "V" & tag, False)
+                   Ctl(Of TextBox)(t, "txtQty").Text = "3"
+                   Ui.CallPrivate(t, "btnAdd_Click", t, EventArgs.Empty)
+                   Ui.Answers.Enqueue(DialogResult.Yes)
+                   Ui.CallPrivate(t, "btnSave_Click", t, EventArgs.Empty)
+                   Assert.Contains(Ui.Seen, Function(m) m.Contains("Not enough van stock"))
                    Ui.CloseAll()
                End Sub)
         Assert.Equal($"Van {tag}|DXB-{tag}", van)

@@ -44,7 +44,7 @@ Public Class PosTests
         Dim tag = (Now.Ticks Mod 100000000).ToString()
         Dim s = Setup(tag)
         Dim k1 = CInt(TestDb.Scalar(App.DbName, "SELECT kitchen_id FROM kitchen_locations WHERE location_name = @p0", "Hot " & tag))
-        Dim kot = 0, mode = "", lines = 0L
+        Dim kot = 0, mode = "", lines = 0L, resent = 0D
         Ui.Run(Sub()
                    Dim f As New frmPOS()
                    f.Show()
@@ -66,10 +66,23 @@ Public Class PosTests
                    Application.DoEvents()
                    Assert.Equal("21.00", DirectCast(Ui.GetField(f, "lblGrandTotal"), Label).Text)
                    Ui.CallPrivate(f, "ProcessSettlement", "CREDIT", True, -1D, -1D, False)
+                   ' A new order on the table: one more grill added from the search row to the sent line
+                   ' goes to the kitchen again.
+                   TestDb.Exec(App.DbName, "UPDATE kitchen_locations SET printer_name = 'POS-80' WHERE kitchen_id = @p0", k1)
+                   Ctl(Of Button)(f, "btnDinin").PerformClick()
+                   OpenTable(f, s.T)
+                   Add(f, s.Grill, 21D, k1)
+                   Ui.CallPrivate(f, "btnSendKOT_Click", f, EventArgs.Empty)
+                   OpenTable(f, s.T)
+                   Ctl(Of TextBox)(f, "txtProdSearch").Tag = modProductCache.GetFilteredProducts("", False, "", s.Grill)(0)
+                   Ctl(Of Button)(f, "btnAddProd").PerformClick()
+                   Ui.CallPrivate(f, "btnSendKOT_Click", f, EventArgs.Empty)
+                   resent = CDec(TestDb.Scalar(App.DbName, "SELECT qty FROM restaurant_kot_details WHERE kot_id = (SELECT MAX(kot_id) FROM restaurant_kot_master WHERE table_id = @p0)", s.T))
                    Ui.CloseAll()
                End Sub)
         Assert.Equal("DINE-IN", mode)
         Assert.Equal(1L, lines)
+        Assert.Equal(2D, resent)
         Dim inv = CInt(TestDb.Scalar(App.DbName, "SELECT MAX(invoice_id) FROM sales_header WHERE cust_id = @p0", s.Cust))
         Assert.Equal(21D, CDec(TestDb.Scalar(App.DbName, "SELECT credit_amt FROM sales_header WHERE invoice_id = @p0", inv)))
         Assert.Equal(8D, CDec(TestDb.Scalar(App.DbName, "SELECT SUM(cost_price) FROM sales_details WHERE invoice_id = @p0", inv)))
