@@ -839,16 +839,16 @@ Module modPrinting
                 ' "BC: ..." under the description.
                 Dim itemBarcode As String = "" : If PrintItems.Columns.Contains("colBarcode") Then itemBarcode = row("colBarcode").ToString()
 
-                ' vatAmt holds the amount without VAT and netRate the VAT share, which is what the
-                ' VAT column and totalVat receive. For example, a total of 52.50 gives vatAmt
-                ' 50.00 and netRate 2.50.
-                Dim vatAmt As Decimal = total / 1.05 : Dim netRate As Decimal = total - vatAmt
+                ' lineNet holds the amount without VAT and lineVat the VAT share, which is what the
+                ' VAT column and totalVat receive. For example, a total of 52.50 gives lineNet
+                ' 50.00 and lineVat 2.50.
+                Dim lineNet As Decimal = total / 1.05 : Dim lineVat As Decimal = total - lineNet
                 Dim descText As String = itemName & If(arabicName <> "", " | " & arabicName, "") : If itemBarcode <> "" Then descText &= vbCrLf & "BC: " & itemBarcode
                 ' Descriptions over 80 characters are cut at 80. The count includes the Arabic
                 ' part and the barcode line as well as the name.
                 If descText.Length > 80 Then descText = descText.Substring(0, 80)
 
-                totalQty += qty : totalVat += netRate
+                totalQty += qty : totalVat += lineVat
                 ' Each cell gets an 80-tall rectangle at the row's y, but only the description
                 ' decides how far the row advances.
                 Dim rectDesc As New RectangleF(xDesc, currentY, 380, 80)
@@ -874,7 +874,7 @@ Module modPrinting
                 End If
 
                 g.DrawString(price.ToString("N2"), fontNormal, Brushes.Black, rectRate, stringFormatCenter)
-                g.DrawString(netRate.ToString("N2"), fontNormal, Brushes.Black, rectVat, stringFormatCenter)
+                g.DrawString(lineVat.ToString("N2"), fontNormal, Brushes.Black, rectVat, stringFormatCenter)
                 g.DrawString(total.ToString("N2"), fontNormal, Brushes.Black, rectTotal, stringFormatRight)
                 Dim descSize As SizeF = g.MeasureString(descText, fontNormal, 380)
                 ' A row advances by its description's measured height plus 10, with a minimum of
@@ -1087,10 +1087,10 @@ Module modPrinting
             Dim qty As Decimal = GetSafeDec(row("colQty"))
             Dim total As Decimal = GetSafeDec(row("colTotal"))
             Dim rate As Decimal = GetSafeDec(row("colPrice"))
-            ' itemVat holds the amount without VAT and itemNet the VAT share, which is what the
+            ' itemExVat holds the amount without VAT and itemVatAmt the VAT share, which is what the
             ' VAT column shows. For example, 52.50 gives 50.00 and 2.50.
-            Dim itemVat As Decimal = total / 1.05
-            Dim itemNet As Decimal = total - itemVat
+            Dim itemExVat As Decimal = total / 1.05
+            Dim itemVatAmt As Decimal = total - itemExVat
 
             g.DrawString(fullDesc, fontReg, Brushes.Black, x, y)
 
@@ -1108,7 +1108,7 @@ Module modPrinting
             End If
 
             g.DrawString(rate.ToString("0.00"), fontReg, Brushes.Black, xRate, y)
-            g.DrawString(itemNet.ToString("0.00"), fontReg, Brushes.Black, xVat, y)
+            g.DrawString(itemVatAmt.ToString("0.00"), fontReg, Brushes.Black, xVat, y)
             g.DrawString(total.ToString("0.00"), fontReg, Brushes.Black, xTot, y)
 
             ' Each item takes a fixed 25 units because the description is drawn at a point without

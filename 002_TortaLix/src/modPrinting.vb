@@ -2300,8 +2300,8 @@ Module modPrinting
 
             ' The connection string is built from the saved settings; a blank port setting falls
             ' back to 3311.
-            Dim pass As String = If(String.IsNullOrEmpty(My.Settings.db_port), "3311", My.Settings.db_port)
-            Dim connTemp As String = $"Server={My.Settings.db_server};Port={pass};Database={My.Settings.db_name};Uid={My.Settings.db_user};Pwd={My.Settings.db_pass};"
+            Dim port As String = If(String.IsNullOrEmpty(My.Settings.db_port), "3311", My.Settings.db_port)
+            Dim connTemp As String = $"Server={My.Settings.db_server};Port={port};Database={My.Settings.db_name};Uid={My.Settings.db_user};Pwd={My.Settings.db_pass};"
             Using conn As New MySqlConnection(connTemp)
                 conn.Open()
                 ' Payments are summed from customer_ledger rows of type Payment whose reference_no
@@ -2940,8 +2940,8 @@ Module modPrinting
         Dim remainingBal As Decimal = 0
         Dim balLoaded As Boolean = False
         Try
-            Dim pass As String = If(String.IsNullOrEmpty(My.Settings.db_port), "3311", My.Settings.db_port)
-            Dim connTemp As String = $"Server={My.Settings.db_server};Port={pass};Database={My.Settings.db_name};Uid={My.Settings.db_user};Pwd={My.Settings.db_pass};"
+            Dim port As String = If(String.IsNullOrEmpty(My.Settings.db_port), "3311", My.Settings.db_port)
+            Dim connTemp As String = $"Server={My.Settings.db_server};Port={port};Database={My.Settings.db_name};Uid={My.Settings.db_user};Pwd={My.Settings.db_pass};"
             Using conn As New MySqlConnection(connTemp)
                 conn.Open()
                 ' The lookup uses the exact customer name. If several customers share that name,
@@ -3164,8 +3164,8 @@ Module modPrinting
             ' leave it at 0.00.
             Dim curBal As Decimal = 0
             Try
-                Dim pass As String = If(String.IsNullOrEmpty(My.Settings.db_port), "3311", My.Settings.db_port)
-                Dim connTemp As String = $"Server={My.Settings.db_server};Port={pass};Database={My.Settings.db_name};Uid={My.Settings.db_user};Pwd={My.Settings.db_pass};"
+                Dim port As String = If(String.IsNullOrEmpty(My.Settings.db_port), "3311", My.Settings.db_port)
+                Dim connTemp As String = $"Server={My.Settings.db_server};Port={port};Database={My.Settings.db_name};Uid={My.Settings.db_user};Pwd={My.Settings.db_pass};"
                 Using conn As New MySqlConnection(connTemp)
                     conn.Open()
                     Dim q As String = If(PrintHist_Type = "CUSTOMER", "SELECT current_balance FROM customers WHERE cust_id = @id", "SELECT balance FROM suppliers WHERE supp_id = @id")
