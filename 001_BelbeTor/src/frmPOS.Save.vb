@@ -293,10 +293,10 @@ SkipPayModeLogic:
                 ' Calculate actual pieces to deduct (e.g., 1 box * 10 pieces/box = 10 pieces)
                 Dim actualPiecesToDeduct As Decimal = qty * multiplier
 
-                ' The line total is treated as including 5% VAT, and "vat" actually holds the net
-                ' amount. For a total of 105, net is 100 and vatAmt is 5.
-                Dim vat As Decimal = (tot / 1.05)
-                Dim vatAmt As Decimal = tot - vat
+                ' The line total is treated as including 5% VAT, and lineNet holds the net
+                ' amount. For a total of 105, lineNet is 100 and vatAmt is 5.
+                Dim lineNet As Decimal = (tot / 1.05)
+                Dim vatAmt As Decimal = tot - lineNet
                 Dim costPrice As Decimal = 0
 
                 ' The product's purchase price is read as a per-piece cost. When there is no row
@@ -355,13 +355,13 @@ SkipPayModeLogic:
                 Dim GetBatchesSql As String = "SELECT detail_id, rem_qty FROM purchase_details WHERE prod_id=@pid AND rem_qty > 0 ORDER BY expiry_date ASC, detail_id ASC"
                 Using CmdBatch As New MySqlCommand(GetBatchesSql, dbConn, Tran)
                     CmdBatch.Parameters.AddWithValue("@pid", pid)
-                    Using BatchAdap As MySqlDataReader = CmdBatch.ExecuteReader()
+                    Using batchReader As MySqlDataReader = CmdBatch.ExecuteReader()
                         Dim DeductQueries As New List(Of String)
                         ' If the batches hold fewer pieces than needed, the loop ends with TempQty
                         ' above zero. Only the products row then reflects the full deduction.
-                        While BatchAdap.Read() AndAlso TempQty > 0
-                            Dim BatchID As Integer = CInt(BatchAdap("detail_id"))
-                            Dim BatchRem As Decimal = CDec(BatchAdap("rem_qty"))
+                        While batchReader.Read() AndAlso TempQty > 0
+                            Dim BatchID As Integer = CInt(batchReader("detail_id"))
+                            Dim BatchRem As Decimal = CDec(batchReader("rem_qty"))
 
                             Dim Deduct As Decimal = Math.Min(BatchRem, TempQty)
 
@@ -369,7 +369,7 @@ SkipPayModeLogic:
                             TempQty -= Deduct
                         End While
                         ' Closed before the queued deductions run on the same connection.
-                        BatchAdap.Close()
+                        batchReader.Close()
 
                         ' Execute Batch Deduction Queries
                         For Each q In DeductQueries

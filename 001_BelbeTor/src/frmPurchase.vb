@@ -512,12 +512,12 @@ Public Class frmPurchase
     Public Sub AddItemToGrid(sender As Object, e As EventArgs)
         If SelectedProdID = 0 Then Return
         Dim qty As Decimal = GetSafeDec(txtQty.Text)
-        Dim costIncl As Decimal = GetSafeDec(txtTotal.Text) ' This is Total (Incl. VAT) from user input
+        Dim lineTotalIncl As Decimal = GetSafeDec(txtTotal.Text) ' This is Total (Incl. VAT) from user input
 
-        If qty <= 0 Or costIncl <= 0 Then Return
+        If qty <= 0 Or lineTotalIncl <= 0 Then Return
 
         ' Example: a total of 105.00 for 2 pieces gives 100.00 net and a net single cost of 50.00.
-        Dim lineTotalExcl As Decimal = costIncl / (1 + VAT_RATE)
+        Dim lineTotalExcl As Decimal = lineTotalIncl / (1 + VAT_RATE)
         Dim costExcl As Decimal = lineTotalExcl / qty
 
         Dim expVal As String = ""
@@ -526,7 +526,7 @@ Public Class frmPurchase
         If dtpExpiry.Checked Then expVal = dtpExpiry.Value.ToString("yyyy-MM-dd")
 
         ' Add row: [prod_id, barcode, name, unit, qty, costExcl, sale_price, total, colTotalIncl, expiry, mult]
-        gridItems.Rows.Add(SelectedProdID, txtBarcode.Text, txtItemName.Text, cmbUnit.Text, qty, costExcl, GetSafeDec(txtSalePrice.Text), lineTotalExcl, costIncl, expVal, TempMultiplier)
+        gridItems.Rows.Add(SelectedProdID, txtBarcode.Text, txtItemName.Text, cmbUnit.Text, qty, costExcl, GetSafeDec(txtSalePrice.Text), lineTotalExcl, lineTotalIncl, expVal, TempMultiplier)
 
         CalculateTotals()
         ' Clearing resets SelectedProdID and TempMultiplier, so the next row cannot inherit this

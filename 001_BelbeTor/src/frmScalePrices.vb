@@ -491,7 +491,7 @@ Public Class frmScalePrices
                                     ' name follows. Every other field is a constant sent unchanged
                                     ' for every item. Adding or removing a single vbTab shifts
                                     ' every later field, and so does a tab inside an item name.
-                                    Dim pos26Fix As String = "PLU" & vbTab & pluStr & vbTab &
+                                    Dim pluRecord As String = "PLU" & vbTab & pluStr & vbTab &
                                         "0" & vbTab &
                                         vbTab &
                                         "3" & vbTab &
@@ -552,7 +552,7 @@ Public Class frmScalePrices
                                         "0" & vbTab &
                                         "0" & vbTab
 
-                                    writer.WriteLine(pos26Fix)
+                                    writer.WriteLine(pluRecord)
 
                                     ' Pace the speed of writing so the scale doesn't drop fast packages (fixes blank screens)
                                     writer.Flush()

@@ -243,20 +243,20 @@ Partial Public Class frmSupplierLedger
                 ' Sums purchase header totals in the same inclusive range, counting only Active,
                 ' Completed or unset status. With no matching rows SUM returns NULL, which becomes
                 ' 0 below.
-                Dim salesSql As String = "SELECT SUM(grand_total) FROM purchase_header " &
+                Dim purchSql As String = "SELECT SUM(grand_total) FROM purchase_header " &
                                          "WHERE supp_id=@sid AND DATE(txn_date) BETWEEN @d1 AND @d2 " &
                                          "AND (status = 'Active' OR status = 'Completed' OR status IS NULL)"
 
-                Dim salesCmd As New MySqlCommand(salesSql, dbConn)
-                salesCmd.Parameters.AddWithValue("@sid", cmbSupplier.SelectedValue)
-                salesCmd.Parameters.AddWithValue("@d1", dtpFrom.Value.ToString("yyyy-MM-dd"))
-                salesCmd.Parameters.AddWithValue("@d2", dtpTo.Value.ToString("yyyy-MM-dd"))
+                Dim purchCmd As New MySqlCommand(purchSql, dbConn)
+                purchCmd.Parameters.AddWithValue("@sid", cmbSupplier.SelectedValue)
+                purchCmd.Parameters.AddWithValue("@d1", dtpFrom.Value.ToString("yyyy-MM-dd"))
+                purchCmd.Parameters.AddWithValue("@d2", dtpTo.Value.ToString("yyyy-MM-dd"))
 
-                Dim salesObj As Object = salesCmd.ExecuteScalar()
-                Dim salesAmt As Decimal = If(IsDBNull(salesObj) OrElse salesObj Is Nothing, 0, Convert.ToDecimal(salesObj))
+                Dim purchObj As Object = purchCmd.ExecuteScalar()
+                Dim purchAmt As Decimal = If(IsDBNull(purchObj) OrElse purchObj Is Nothing, 0, Convert.ToDecimal(purchObj))
                 ' This label text replaces the initial "Total Purchase" caption and is later
                 ' copied verbatim into the HTML summary.
-                lblTotalPurchase.Text = "Total Purchase (Period): AED " + salesAmt.ToString("N2")
+                lblTotalPurchase.Text = "Total Purchase (Period): AED " + purchAmt.ToString("N2")
             End If
         Catch ex As Exception
             MsgBox(ex.Message)

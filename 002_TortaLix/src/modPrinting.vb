@@ -2315,11 +2315,11 @@ Module modPrinting
                         ' With no matching invoice or customer row, both results stay at 0.
                         If rdr.Read() Then
                             Dim dNewBal As Decimal = If(IsDBNull(rdr("current_balance")), 0, Convert.ToDecimal(rdr("current_balance")))
-                            Dim dGT As Decimal = If(IsDBNull(rdr("credit_amt")), 0, Convert.ToDecimal(rdr("credit_amt")))
+                            Dim dCredit As Decimal = If(IsDBNull(rdr("credit_amt")), 0, Convert.ToDecimal(rdr("credit_amt")))
                             Dim dPaid As Decimal = If(IsDBNull(rdr("total_paid")), 0, Convert.ToDecimal(rdr("total_paid")))
 
                             ' Part of the bill not settled by payments
-                            Dim netSaleTotal As Decimal = dGT - dPaid
+                            Dim netSaleTotal As Decimal = dCredit - dPaid
 
                             trueNewBal = dNewBal ' Absolute actual DB value
 
