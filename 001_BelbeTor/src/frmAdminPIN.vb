@@ -127,12 +127,12 @@ Public Class frmAdminPIN
             ValidatePIN()
             Return
         Else
-            If pinValue.Length < 4 Then pinValue &= keyText ', if the pin typed <4 accept (keyText = numbers we press in buttons )
+            If pinValue.Length < MAX_PIN_LENGTH Then pinValue &= keyText ', if the pin typed <4 accept (keyText = numbers we press in buttons )
         End If
         pnlDots.Invalidate()
         ' On the fourth digit, DoEvents lets the repaint show the last dot and the 150 ms sleep
         ' keeps it visible before the automatic check, so a full PIN needs no OK press.
-        If pinValue.Length = 4 And keyText <> "C" Then Application.DoEvents() : Threading.Thread.Sleep(150) : ValidatePIN() 'if enterd PIN is right or wrong , <> mean NOT ,didnot press C to delete
+        If pinValue.Length = MAX_PIN_LENGTH And keyText <> "C" Then Application.DoEvents() : Threading.Thread.Sleep(150) : ValidatePIN() 'if enterd PIN is right or wrong , <> mean NOT ,didnot press C to delete
     End Sub
 
     Private Sub ValidatePIN()

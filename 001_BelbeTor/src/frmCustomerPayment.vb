@@ -360,8 +360,7 @@ Public Class frmCustomerPayment
         ' customer. The list in this instance is not reloaded afterwards.
         Dim f As New frmCustomerLookup
         If f.ShowDialog() = DialogResult.OK Then
-            Dim selectedId As Integer = f.SelectedCustID
-            Dim payWindow As New frmCustomerPayment With {.PreSelectedCustID = selectedId}
+            Dim payWindow As New frmCustomerPayment With {.PreSelectedCustID = f.SelectedCustID}
             payWindow.ShowDialog()
         End If
     End Sub

@@ -120,8 +120,7 @@ Partial Public Class frmPOS
         Dim f As New frmHoldList()
         ' A hold is loaded only when the list form closes with OK.
         If f.ShowDialog() = DialogResult.OK Then
-            Dim selectedID As Integer = f.SelectedHoldID
-            LoadHeldBillToPOS(selectedID)
+            LoadHeldBillToPOS(f.SelectedHoldID)
         End If
 
         txtBarcode.Focus()

@@ -187,8 +187,7 @@ Partial Public Class frmPOS
         Dim payPopup As New frmPaymentPopup()
 
         ' 4. Pass the exact Grand Total
-        Dim displayTotal As Decimal = Decimal.Parse(lblGrandTotal.Text.Replace("AED ", ""))
-        payPopup.BillTotal = displayTotal
+        payPopup.BillTotal = Decimal.Parse(lblGrandTotal.Text.Replace("AED ", ""))
         payPopup.CustID = Convert.ToInt32(cmbCustomer.SelectedValue)
 
         ' Pass the balance so the popup can block 999 if needed

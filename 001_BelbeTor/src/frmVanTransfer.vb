@@ -281,7 +281,7 @@ Public Class frmVanTransfer
         ' sides, so GetSafeDec runs even when no item is loaded.
         If TempProdID = 0 Or GetSafeDec(txtQty.Text) <= 0 Then Exit Sub
 
-        Dim q As Decimal = Convert.ToDecimal(GetSafeDec(txtQty.Text))
+        Dim q As Decimal = GetSafeDec(txtQty.Text)
         ' A worked example: 3 packs with a multiplier of 12 gives 36 actual pieces.
         Dim actual As Decimal = q * TempMult
 

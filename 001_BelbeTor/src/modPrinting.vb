@@ -783,7 +783,7 @@ Module modPrinting
         Dim titleText As String = If(IsReturnReceipt, "CREDIT NOTE / SALES RETURN", "Tax Invoice")
         ' A return uses a 24-point red title, while a sale uses an 18-point title in valColor.
         Dim fontTitle As Font = If(IsReturnReceipt, New Font("Segoe UI", 24, FontStyle.Bold), New Font("Segoe UI", 18, FontStyle.Bold))
-        Dim titleBrush As Brush = If(IsReturnReceipt, CType(New SolidBrush(Color.IndianRed), Brush), CType(valColor, Brush))
+        Dim titleBrush As Brush = If(IsReturnReceipt, New SolidBrush(Color.IndianRed), valColor)
 
         ' The title is centred at 30 + 767 / 2 = 413.5.
         g.DrawString(titleText, fontTitle, titleBrush, CSng(leftMargin + (contentWidth / 2)), currentY, stringFormatCenter)
@@ -1103,7 +1103,7 @@ Module modPrinting
                 Dim sz = g.MeasureString(strQty, fontReg)
                 ' The ring is an ellipse around the quantity text, 2 units outside it on each
                 ' side, anchored at the column's fixed x.
-                Dim r As New Rectangle(CInt(xQty) - 2, CInt(y) - 2, CInt(sz.Width) + 4, CInt(sz.Height) + 4)
+                Dim r As New Rectangle(xQty - 2, y - 2, CInt(sz.Width) + 4, CInt(sz.Height) + 4)
                 g.DrawEllipse(Pens.Black, r)
             End If
 

@@ -103,8 +103,8 @@ Public Class frmPOS
 
             ' Integer division gives whole cells only. Example: centerFP2 is 200 by 567, so 200\65
             ' = 3 columns and 567\65 = 8 rows, giving a capacity of 24.
-            Dim colCount As Integer = CInt(availW \ itemW)
-            Dim rowCount As Integer = CInt(availH \ itemH)
+            Dim colCount As Integer = availW \ itemW
+            Dim rowCount As Integer = availH \ itemH
 
             ' A panel narrower or shorter than one cell still reports at least one slot, so paging
             ' never works with a page size of zero.
@@ -129,8 +129,8 @@ Public Class frmPOS
             Dim availW As Integer = rightFP2.Width
             Dim availH As Integer = rightFP2.Height
 
-            Dim colCount As Integer = CInt(availW \ itemW)
-            Dim rowCount As Integer = CInt(availH \ itemH)
+            Dim colCount As Integer = availW \ itemW
+            Dim rowCount As Integer = availH \ itemH
 
             If colCount <= 0 Then colCount = 1
             If rowCount <= 0 Then rowCount = 1

@@ -281,8 +281,7 @@ Module modDatabase
                     Return "Failed: File is empty (0kb)."
                 End If
             Else
-                Dim codeStr As String = CStr(exitCode)
-                Return "Failed (Exit Code: " & codeStr & ")" & vbCrLf & "Errors: " & errorText
+                Return "Failed (Exit Code: " & exitCode & ")" & vbCrLf & "Errors: " & errorText
             End If
 
         Catch ex As Exception
@@ -588,8 +587,7 @@ Module modDatabase
                     MsgBox("MySQL reported success, but the database is EMPTY." & vbCrLf & "Check if you selected the correct backup file.", MsgBoxStyle.Critical)
                 End If
             Else
-                Dim codeStr As String = CStr(exitCode)
-                MsgBox("Restore Failed (Exit Code: " & codeStr & ")" & vbCrLf & vbCrLf & "MySQL Error:" & vbCrLf & errorText, MsgBoxStyle.Critical)
+                MsgBox("Restore Failed (Exit Code: " & exitCode & ")" & vbCrLf & vbCrLf & "MySQL Error:" & vbCrLf & errorText, MsgBoxStyle.Critical)
             End If
         Catch ex As Exception
             MsgBox("System Error during Restore: " & ex.Message, MsgBoxStyle.Critical)
