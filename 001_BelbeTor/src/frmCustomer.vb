@@ -715,7 +715,6 @@ Public Class frmCustomer
                                 ' SKIP_ALL, and every later duplicate is skipped and listed in the
                                 ' report.
                                 If globalDupeAction = "ASK" Then
-                                    ' IMPROVED MESSAGE
                                     userChoice = MsgBox($"Customer '{dbName}' or Phone '{dbPhone}' already exists." & 
                                                         vbCrLf & "Update (Yes), Save as New (No), or Skip (Cancel)?" & 
                                                         vbCrLf & vbCrLf & "NOTE: 'Update' only fills empty fields and protects your balance.", 

@@ -13,14 +13,14 @@ Partial Public Class frmDailySummary
     ''' them. CardSales comes from upfront card entries in the customer ledger, and CashSales is
     ''' worked out as a remainder in LoadData.
     ''' </summary>
-    Dim CreditSales, CardSales, CashSales As Decimal ' Added CardSales
+    Dim CreditSales, CardSales, CashSales As Decimal
 
     Dim TotalReturn As Decimal = 0, CountReturn As Integer = 0
     ''' <summary>
     ''' Return amounts are kept as positive numbers because the query wraps each sum in ABS, so they
     ''' can be subtracted directly in the sales and cash figures.
     ''' </summary>
-    Dim CashReturn, CardReturn, CreditReturn As Decimal ' Added CardReturn
+    Dim CashReturn, CardReturn, CreditReturn As Decimal
 
     ''' <summary>
     ''' TotalCashReceived and TotalCardReceived each add that day's sales to that day's customer
@@ -32,13 +32,13 @@ Partial Public Class frmDailySummary
     Dim CashCollections, CardCollections As Decimal
 
     Dim TotalPurchase As Decimal = 0, CountPurchase As Integer = 0
-    Dim CreditPurchase, CashPurchase, CardPurchase As Decimal ' Added CardPurchase
+    Dim CreditPurchase, CashPurchase, CardPurchase As Decimal
 
     Dim TotalExpenses As Decimal = 0, CountExpenses As Integer = 0
-    Dim CashExpenses, CardExpenses As Decimal ' Added CardExpenses
+    Dim CashExpenses, CardExpenses As Decimal
 
     Dim TotalSupPayments As Decimal = 0, CountSupPayments As Integer = 0
-    Dim CashSupPayments, CardSupPayments As Decimal ' Added CardSupPayments
+    Dim CashSupPayments, CardSupPayments As Decimal
 
     ''' <summary>
     ''' Net cash for the day; it can go negative because nothing clamps it.
@@ -204,7 +204,7 @@ Partial Public Class frmDailySummary
                 CountPurchase = If(IsDBNull(dr(0)), 0, dr(0))
                 TotalPurchase = If(IsDBNull(dr(1)), 0, dr(1))
                 CreditPurchase = If(IsDBNull(dr(2)), 0, dr(2))
-                CardPurchase = If(IsDBNull(dr(3)), 0, dr(3)) ' Added Card Purchase
+                CardPurchase = If(IsDBNull(dr(3)), 0, dr(3))
                 CashPurchase = If(IsDBNull(dr(4)), 0, dr(4)) ' Index shifted to 4
             End If
             dr.Close()
@@ -257,7 +257,7 @@ Partial Public Class frmDailySummary
                 CountExpenses = If(IsDBNull(dr(0)), 0, dr(0))
                 TotalExpenses = If(IsDBNull(dr(1)), 0, dr(1))
                 CashExpenses = If(IsDBNull(dr(2)), 0, dr(2))
-                CardExpenses = If(IsDBNull(dr(3)), 0, dr(3)) ' Added Card Expense
+                CardExpenses = If(IsDBNull(dr(3)), 0, dr(3))
             End If
             dr.Close()
 

@@ -4,11 +4,11 @@ Partial Public Class frmPOS
     Inherits System.Windows.Forms.Form
 
     ' ===========================================================
-    ' 📂 SECTION 11: NEW FEATURES (HOLD, RECALL, UNIT, REMARK, EDIT)
+    ' 📂 HOLD, RECALL, UNIT, REMARK, EDIT
     ' ===========================================================
 
     ' ===========================================================
-    ' 1. HOLD BILL LOGIC (UPDATED WITH PRODUCT ID)
+    ' 1. HOLD BILL LOGIC (WITH PRODUCT ID)
     ' ===========================================================
     Private Sub btnHold_Click(sender As Object, e As EventArgs)
         ' An empty cart creates no hold at all.
@@ -96,7 +96,7 @@ Partial Public Class frmPOS
     End Sub
 
     ' ===========================================================
-    ' 2. RECALL BILL LOGIC (UPDATED WITH PRODUCT ID)
+    ' 2. RECALL BILL LOGIC (WITH PRODUCT ID)
     ' ===========================================================
     Private Sub btnRecall_Click(sender As Object, e As EventArgs) Handles btnRecall.Click
         ' Recalling would replace the grid of an invoice that is open for editing, so recall is
@@ -344,7 +344,7 @@ Partial Public Class frmPOS
     ''' is discarded first, after confirmation. No stock changes here.
     ''' </summary>
     Private Sub btnQuickPay_Click(sender As Object, e As EventArgs)
-        ' --- NAYA CODE: PEHLE SCREEN CLEAR CHECK ---
+        ' --- SCREEN CLEAR CHECK FIRST ---
         If gridCart.Rows.Count > 0 Then
             If Not Confirm("Current screen is not empty! Clear it first?", "") Then Return
             ResetInputs()
@@ -422,7 +422,7 @@ Partial Public Class frmPOS
                 btnModeCredit.BackColor = Color.DarkOrange : btnModeCredit.ForeColor = Color.White
         End Select
 
-        ' --- NEW LOGIC: HIDE OTHER CHARGES BASED ON CONDITION ---
+        ' --- HIDE OTHER CHARGES BASED ON CONDITION ---
         ' Condition 1: CREDIT mode
         ' Condition 2: Customer ka Advance Balance zero na ho
 
@@ -492,7 +492,7 @@ Partial Public Class frmPOS
         gridCart.Columns("colQty").Width = 80
         gridCart.Columns("colTotal").Width = 120
 
-        ' --- YE HAI WO CODE: Name ko Fill karne do (Space Filler) ---
+        ' --- The Name column fills the spare width ---
         gridCart.Columns("colName").AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill
 
         ' --- ALIGNMENTS ---
@@ -582,7 +582,7 @@ Partial Public Class frmPOS
                     Dim bal As Decimal = r.GetDecimal("current_balance")
                     lblCustBalance.Text = "Bal: AED " & bal.ToString("N2")
 
-                    ' --- YE NAYA CODE HAI: AUTO SET DEFAULT PAYMENT ---
+                    ' --- AUTO SET DEFAULT PAYMENT ---
                     SelectedPayMode = "CASH" ' Reset default fallback to CASH if not set
                     If Not IsDBNull(r("default_payment")) Then
                         ' Matching is by substring, and CARD is tested first. "Credit Card" gives

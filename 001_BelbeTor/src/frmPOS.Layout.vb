@@ -1,14 +1,7 @@
 Partial Class frmPOS
     Inherits Form
 
-    ' --- EXISTING CONTROLS ---
-
-    ' --- NEW CONTROLS ---
-
     'pay modes
-    ' NEW VARIABLE
-
-    ' === NEW VARIABLE: STORES OTHER CHARGES AMOUNT ===
 
     ''' <summary>
     ''' Builds the whole screen in code. It clears the form, then docks the sidebar right, the
@@ -278,7 +271,7 @@ Partial Class frmPOS
         ' was discarded.
         SetupGridColumns()
     End Sub
-    ' === NEW: OPEN OTHER CHARGES BOX ===
+    ' === OPEN OTHER CHARGES BOX ===
     Private Sub btnOtherCharges_Click(sender As Object, e As EventArgs)
         ' Open Calculator with current value
         Using frm As New frmNumPad("*Only to print Not in Report", currentOtherCharges)

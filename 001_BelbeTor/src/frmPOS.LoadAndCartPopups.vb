@@ -66,7 +66,7 @@ Partial Public Class frmPOS
         LoadCustomers()
         LoadSalesmen()
 
-        ' --- THE KEY CHANGE: MAKE THE GRID READ-ONLY ---
+        ' --- MAKE THE GRID READ-ONLY ---
         Try
             gridCart.RowHeadersVisible = False
             ' The grid as a whole stays editable so that the per-column ReadOnly flags set below

@@ -140,7 +140,7 @@ Public Class frmPOSSalesHistory
         Dim invID As Integer = Convert.ToInt32(gridHistory.CurrentRow.Cells("invoice_id").Value)
         Dim invNo As String = gridHistory.CurrentRow.Cells("Invoice No").Value.ToString()
 
-        ' --- FIXED: Use the Global UserPrinter Selection ---
+        ' --- The printer is chosen in a print dialog ---
         Dim dlgPrint As New PrintDialog()
         If dlgPrint.ShowDialog() = DialogResult.OK Then
             ' The shared settings are saved here so the A4 choice applies only to this one print.

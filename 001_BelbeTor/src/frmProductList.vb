@@ -268,7 +268,7 @@ Partial Public Class frmProductList
             ' Setting SuppressKeyPress also stops the textbox from receiving the Enter key.
             e.SuppressKeyPress = True ' PREVENT DING
 
-            ' User Request: Clean search if it's a number (Item Code/Barcode Scan)
+            ' Clean search if it's a number (Item Code/Barcode Scan)
             ' remove any non-numeric characters.
             Dim rawText As String = txtSearch.Text.Trim()
             ' Text without letters is reduced to digits. A scanned " 12-34 " becomes "1234",

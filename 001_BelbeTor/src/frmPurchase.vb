@@ -869,7 +869,7 @@ Public Class frmPurchase
     End Sub
 #Region "ONE_STEPS"
 
-    ' --- NEW DROPDOWN LOGIC ---
+    ' --- DROPDOWN LOGIC ---
     Private Sub LoadEntryUnits(pid As Integer, defaultUnit As String)
         ' Lists the base unit name and all packaging names for the product, skipping nulls, blanks
         ' and duplicates, then selects defaultUnit.

@@ -226,7 +226,7 @@ Public Class frmPurchaseHistory
         End If
     End Sub
 
-    ' --- UPDATED VOID LOGIC WITH LEDGER RECALCULATION ---
+    ' --- VOID LOGIC WITH LEDGER RECALCULATION ---
     Public Sub DeletePurchase(sender As Object, e As EventArgs)
         ' Role Graph Security
         If Not HasPermissionOrPIN("Delete/Void Purchase", modSettings.CanDeleteTransactions) Then Return

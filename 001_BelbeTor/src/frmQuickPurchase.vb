@@ -112,7 +112,7 @@ Public Class frmQuickPurchase
         Me.Controls.Add(txtDate)
         Me.Controls.Add(btnChangeDate)
 
-        ' --- 4. PAYMENT TYPE (NEW ADDITION) ---
+        ' --- 4. PAYMENT TYPE ---
         Dim lblType = New Label With {.Text = "Payment:", .Location = New Point(20, 190), .AutoSize = True}
         cmbPaymentType = New ComboBox With {
             .Location = New Point(120, 188),
@@ -252,7 +252,7 @@ Public Class frmQuickPurchase
 
                 ' Any failure from here to the commit rolls back every statement run on trans.
                 Try
-                    ' --- NEW LOGIC: HANDLE EDIT vs SAVE ---
+                    ' --- HANDLE EDIT vs SAVE ---
 
                     If EditPurchaseID > 0 Then
 
@@ -360,7 +360,7 @@ Public Class frmQuickPurchase
 
                     End If
 
-                    ' --- END NEW LOGIC ---
+                    ' --- END EDIT vs SAVE ---
 
                     trans.Commit()
 
@@ -433,7 +433,7 @@ Public Class frmQuickPurchase
         Return ItemID
     End Function
 
-    ' NEW HELPER: Load existing purchase data for editing
+    ' Load existing purchase data for editing
     Private Sub LoadOldPurchaseData()
         ' Fills the form from an existing purchase and records OldAmount and OldPaymentType for
         ' the save's reversal logic.

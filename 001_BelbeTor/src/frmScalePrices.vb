@@ -58,7 +58,7 @@ Public Class frmScalePrices
         pnlTop.Controls.Add(lblTitle)
 
         ' ==========================================
-        ' NEW TOP RIGHT BUTTONS (Select All & Push)
+        ' TOP RIGHT BUTTONS (Select All & Push)
         ' ==========================================
         btnSelectAll = New Button With {
             .Text = "☑ SELECT ALL", .Size = New Size(130, 35),
@@ -290,7 +290,7 @@ Public Class frmScalePrices
             Dim lblPort As New Label With {.Text = "TCP Port:", .Location = New Point(20, 60), .AutoSize = True, .Font = New Font("Segoe UI", 10, FontStyle.Bold)}
             Dim txtPort As New TextBox With {.Text = "33581", .Location = New Point(150, 58), .Width = 100, .Font = New Font("Segoe UI", 11)}
 
-            ' --- NEW: CONNECTION TEST UI ---
+            ' --- CONNECTION TEST UI ---
             Dim btnTestConn As New Button With {
                 .Text = "🔄 TEST CONNECTION", .Location = New Point(20, 100),
                 .Size = New Size(330, 35), .BackColor = Color.DarkOrange, .ForeColor = Color.White,
@@ -323,7 +323,7 @@ Public Class frmScalePrices
             ' discarded when it closes.
             dlgConn.Controls.AddRange({lblIp, txtIp, lblPort, txtPort, btnTestConn, lblConnStatus, btnPush, btnDiag})
 
-            ' --- NEW: TCP CONNECTION TEST LOGIC ---
+            ' --- TCP CONNECTION TEST LOGIC ---
             AddHandler btnTestConn.Click, Sub()
                                               lblConnStatus.Text = "Testing connection to " & txtIp.Text & ":" & txtPort.Text & "..."
                                               lblConnStatus.ForeColor = Color.DarkOrange

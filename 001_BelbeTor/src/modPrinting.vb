@@ -441,7 +441,7 @@ Module modPrinting
         Next
 
         ' =================================================
-        '        TOTALS & FOOTER (WITH PRICE FIX & ARABIC)
+        '        TOTALS & FOOTER (WITH PRICE & ARABIC)
         ' =================================================
         currentY += 10
         ' Two rules 5 units apart divide the item list from the totals.
@@ -992,7 +992,7 @@ Module modPrinting
     End Sub
 
     ' ---------------------------------------------------------
-    ' 9. DOT MATRIX PRINT LOGIC (UPDATED FOR PURCHASES & COMPANY INFO)
+    ' 9. DOT MATRIX PRINT LOGIC (PURCHASES & COMPANY INFO)
     ' ---------------------------------------------------------
     ' Description: Standard continuous stationery printing
     ' ---------------------------------------------------------

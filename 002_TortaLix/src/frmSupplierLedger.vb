@@ -34,7 +34,7 @@ Public Class frmSupplierLedger
     ''' near y 60, where the 45 px tall buttons end at y 105.
     ''' </summary>
     Private Sub SetupLayout()
-        ' --- PANEL UPDATED TO BE TALLER FOR SEARCH ROW ---
+        ' --- PANEL TALL ENOUGH FOR THE SEARCH ROW ---
         Dim pnlFilter As New Panel With {.Dock = DockStyle.Top, .Height = 120, .BackColor = Color.White}
         Me.Controls.Add(pnlFilter)
 
@@ -146,7 +146,7 @@ Public Class frmSupplierLedger
         End Using
     End Sub
 
-    ' MODIFIED: Removed MessageBox for 'No Transactions' per user request
+    ' No MessageBox for 'No Transactions'
     Sub LoadLedger(sender As Object, e As EventArgs)
         ' Runs three queries for the selected supplier and date range: the grouped statement rows
         ' for the grid, the stored current balance, and the period purchase total. With no
@@ -154,10 +154,10 @@ Public Class frmSupplierLedger
         If cmbSupplier.SelectedIndex = -1 Then Exit Sub
         Try
             If ConnectDB() Then
-                ' MIXED LOGIC FIX: Groups by Purchase ID (for bills) or Ledger ID (for payments).
-                ' ⚠️ MODIFIED: Changed '/' to '-' in date format string ('%d-%m-%Y') per user request. ⚠️
+                ' Groups by Purchase ID (for bills) or Ledger ID (for payments).
+                ' Dates use '-' in the format string ('%d-%m-%Y').
                 Dim sql As String = "SELECT " &
-                                     "DATE_FORMAT(MAX(txn_date), '%d-%m-%Y') AS 'Date', " & ' CONFIRMED DATE FORMAT CHANGE
+                                     "DATE_FORMAT(MAX(txn_date), '%d-%m-%Y') AS 'Date', " &
                                      "MAX(CASE " & ' Consolidates duplicate descriptions to "Quick Purchase"
                                      "  WHEN description LIKE 'Purchase (CASH)%' OR description LIKE 'CASH Payment%' THEN 'Quick Purchase (CASH)' " &
                                      "  WHEN description LIKE 'Purchase (CARD)%' OR description LIKE 'CARD Payment%' THEN 'Quick Purchase (CARD)' " &

@@ -68,11 +68,11 @@ Public Class frmVATReport
         ' as this Click handler and as the direct call from the Load event.
         AddHandler btnLoad.Click, AddressOf LoadData
 
-        ' NEW: Detailed Export (CSV)
+        ' Detailed Export (CSV)
         btnExportDetailed = New Button With {.Text = "DETAILED", .Location = New Point(475, 18), .Size = New Size(105, 38), .BackColor = Color.SeaGreen, .ForeColor = Color.White, .FlatStyle = FlatStyle.Flat, .Font = New Font("Segoe UI", 9, FontStyle.Regular)}
         AddHandler btnExportDetailed.Click, AddressOf ExportToCSV
 
-        ' NEW: Summary Export (CSV)
+        ' Summary Export (CSV)
         btnExportSimple = New Button With {.Text = "SUMMARY", .Location = New Point(585, 18), .Size = New Size(100, 38), .BackColor = Color.DarkSlateBlue, .ForeColor = Color.White, .FlatStyle = FlatStyle.Flat, .Font = New Font("Segoe UI", 9, FontStyle.Regular)}
         AddHandler btnExportSimple.Click, AddressOf ExportSimpleReport
 

@@ -361,7 +361,7 @@ Module modDatabaseBuilder
             ' matching the widened sales_details.qty.
             ExecuteSQL(conn, "CREATE TABLE IF NOT EXISTS restaurant_kot_details (id INT AUTO_INCREMENT PRIMARY KEY, kot_id INT, prod_id INT, variant_id INT DEFAULT 0, qty DECIMAL(10,3), rate DECIMAL(10,2), amount DECIMAL(10,2), note TEXT, kitchen_id INT DEFAULT 0, kot_status VARCHAR(20) DEFAULT 'PENDING', FOREIGN KEY (kot_id) REFERENCES restaurant_kot_master(kot_id) ON DELETE CASCADE)")
 
-            ' --- V12.0 FIX: Force Add Payment Columns ---
+            ' --- Force Add Payment Columns ---
             Try
                 ' The surrounding Try isolates this block. An error from an ExecuteSQL here skips
                 ' the remaining statements in the block, yet the version row is still written
@@ -409,7 +409,7 @@ Module modDatabaseBuilder
                 AddColumn(conn, "sales_header", "online_platform", "VARCHAR(50) DEFAULT NULL")
                 AddColumn(conn, "restaurant_kot_master", "online_platform", "VARCHAR(50) DEFAULT NULL")
 
-                ' --- FIX: Correct Default Customer Name ---
+                ' --- Correct Default Customer Name ---
                 ExecuteSQL(conn, "UPDATE customers SET name = 'Walking Customer' WHERE cust_id = 1 AND name = 'CASH CUSTOMER'")
 
                 ' platform_name is UNIQUE. The seed below runs only when the table is empty, so
