@@ -356,18 +356,21 @@ Public Class frmScalePrices
                                               End Try
                                           End Sub
 
+            ' Puts the typed port into scalePort; text that is not a number is reported and keeps the
+            ' dialog open.
+            Dim takePort = Function() As Boolean
+                               If Integer.TryParse(txtPort.Text.Trim(), scalePort) Then Return True
+                               MsgBox("Please enter a valid TCP port number.", vbExclamation)
+                               Return False
+                           End Function
+
             ' Trigger a normal push
             AddHandler btnPush.Click, Sub()
                                           ' The values are read when the button is clicked and
                                           ' copied into the captured locals, so they outlive the
                                           ' dialog.
                                           scaleIP = txtIp.Text.Trim()
-                                          Dim portValue As Integer
-                                          If Not Integer.TryParse(txtPort.Text.Trim(), portValue) Then
-                                              MsgBox("Please enter a valid TCP port number.", vbExclamation)
-                                              Return
-                                          End If
-                                          scalePort = portValue
+                                          If Not takePort() Then Return
                                           runDiagnostic = False
                                           ' Setting DialogResult on a modal form closes it, and
                                           ' ShowDialog then returns OK.
@@ -377,12 +380,7 @@ Public Class frmScalePrices
             ' Trigger a diagnostic READ to look at the raw scale data
             AddHandler btnDiag.Click, Sub()
                                           scaleIP = txtIp.Text.Trim()
-                                          Dim portValue As Integer
-                                          If Not Integer.TryParse(txtPort.Text.Trim(), portValue) Then
-                                              MsgBox("Please enter a valid TCP port number.", vbExclamation)
-                                              Return
-                                          End If
-                                          scalePort = portValue
+                                          If Not takePort() Then Return
                                           runDiagnostic = True
                                           dlgConn.DialogResult = DialogResult.OK
                                       End Sub

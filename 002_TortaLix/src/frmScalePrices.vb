@@ -353,27 +353,28 @@ Public Class frmScalePrices
                     End Try
                 End Sub
 
+            ' Puts the typed port into TcpPort; text that is not a number is reported and keeps the
+            ' dialog open.
+            Dim takePort = Function() As Boolean
+                               If Integer.TryParse(PortTextBox.Text.Trim(), TcpPort) Then Return True
+                               StatusLabel.Text = "❌ ERROR: Invalid IP or Port format."
+                               StatusLabel.ForeColor = Color.IndianRed
+                               Return False
+                           End Function
+
             ' The lambdas write into the locals declared before the dialog, which is how the
             ' chosen address, port and mode reach the code after ShowDialog. Setting DialogResult
             ' closes the modal dialog.
             AddHandler btnConnect.Click, Sub()
                                              IpAddress = IpTextBox.Text.Trim()
-                                             If Not Integer.TryParse(PortTextBox.Text.Trim(), TcpPort) Then
-                                                 StatusLabel.Text = "❌ ERROR: Invalid IP or Port format."
-                                                 StatusLabel.ForeColor = Color.IndianRed
-                                                 Return
-                                             End If
+                                             If Not takePort() Then Return
                                              DiagnosticsOnly = False
                                              SettingsForm.DialogResult = DialogResult.OK
                                          End Sub
 
             AddHandler btnDiag.Click, Sub()
                                           IpAddress = IpTextBox.Text.Trim()
-                                          If Not Integer.TryParse(PortTextBox.Text.Trim(), TcpPort) Then
-                                              StatusLabel.Text = "❌ ERROR: Invalid IP or Port format."
-                                              StatusLabel.ForeColor = Color.IndianRed
-                                              Return
-                                          End If
+                                          If Not takePort() Then Return
                                           DiagnosticsOnly = True
                                           SettingsForm.DialogResult = DialogResult.OK
                                       End Sub
