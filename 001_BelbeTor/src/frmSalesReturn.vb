@@ -190,6 +190,9 @@ Public Class frmSalesReturn
         If txtInvoiceNo.Text.Trim() = "" Then Return
 
         cleanInvNo = GetCleanInvoiceNo(txtInvoiceNo.Text)
+        ' A new search drops the invoice loaded before, so a failed one leaves nothing to return.
+        CurrentInvoiceID = 0
+        gridItems.Rows.Clear()
 
         Try
             If ConnectDB() Then
@@ -408,6 +411,7 @@ Public Class frmSalesReturn
 
                 ' Commit Database Operations FIRST
                 trans.Commit()
+                trans = Nothing
 
                 LogActivity("SALES_RETURN", "Processed Return: " & finalInv & " for Orig Inv: " & txtInvoiceNo.Text & " Total: " & retTotal.ToString("N2"))
 
@@ -434,9 +438,11 @@ Public Class frmSalesReturn
                 Me.Close()
             End If
         Catch ex As Exception
+            ' After the commit trans is Nothing: the return stands, so nothing is rolled back and
+            ' the button stays off.
             If trans IsNot Nothing Then trans.Rollback()
             Alert("Error Processing Return: " & ex.Message)
-            btnProcess.Enabled = True
+            btnProcess.Enabled = trans IsNot Nothing
             Me.Show()
         Finally
             DisconnectDB()

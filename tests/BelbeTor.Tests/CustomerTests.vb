@@ -51,6 +51,13 @@ Public Class CustomerTests
                    Dim f As New frmSalesReturn() : f.Show()
                    Ctl(Of TextBox)(f, "txtInvoiceNo").Text = "scan " & inv.ToLower()
                    Ui.CallPrivate(f, "LoadInvoice")
+                   Ctl(Of TextBox)(f, "txtInvoiceNo").Text = inv & "X" ' not found: the loaded invoice goes
+                   Ui.CallPrivate(f, "LoadInvoice")
+                   Ui.Answers.Enqueue(DialogResult.Yes)
+                   Ui.CallPrivate(f, "ProcessReturn", f, EventArgs.Empty)
+                   Ui.Answers.Clear()
+                   Ctl(Of TextBox)(f, "txtInvoiceNo").Text = "scan " & inv.ToLower()
+                   Ui.CallPrivate(f, "LoadInvoice")
                    Ui.Answers.Enqueue(DialogResult.Yes)
                    Ui.CallPrivate(f, "ProcessReturn", f, EventArgs.Empty)
                    Ui.Seen.Clear()
@@ -59,6 +66,7 @@ Public Class CustomerTests
                    Ui.CloseAll()
                End Sub)
         Assert.Contains(Ui.Seen, Function(b) b.Contains("already been returned"))
+        Assert.Equal(0L, CLng(TestDb.Scalar(App.DbName, "SELECT COUNT(*) FROM sales_header WHERE return_ref = @p0", inv & "X")))
     End Sub
 
     <Fact>
