@@ -464,6 +464,9 @@ Public Class frmCustomer
                     ' is the new customer's id.
                     NewlyCreatedID = cmd.LastInsertedId
                 End If
+            Else
+                ' ConnectDB has told of the failure; nothing was saved.
+                Return
             End If
             
             'ADDED LOG: Record customer master change after successful save
@@ -843,7 +846,8 @@ Public Class frmCustomer
     ''' </summary>
     Public Function CleanCSV(input As Object) As String
         If input Is Nothing OrElse IsDBNull(input) Then Return ""
-        Dim s As String = input.ToString().Trim()
+        ' A line break becomes a space, so each customer stays on the one line ImportFromCSV reads.
+        Dim s As String = input.ToString().Trim().Replace(vbCrLf, " ").Replace(vbCr, " ").Replace(vbLf, " ")
         If s.Contains(",") Then Return """" & s & """"
         Return s
     End Function

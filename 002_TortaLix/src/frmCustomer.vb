@@ -452,6 +452,9 @@ Public Class frmCustomer
                 If Me.IsDialogMode And CurrentCustID = 0 Then
                     Me.NewlyCreatedID = Convert.ToInt32(cmd.LastInsertedId)
                 End If
+            Else
+                ' ConnectDB has told of the failure; nothing was saved.
+                Return
             End If
 
             DisconnectDB()
@@ -881,7 +884,8 @@ Public Class frmCustomer
     End Function
 #Disable Warning IDE1006 ' Naming Styles
     ''' <summary>
-    ''' Nothing and DBNull both become an empty string, and other values are trimmed. Only values
+    ''' Nothing and DBNull both become an empty string, and other values are trimmed, with each line
+    ''' break made a space so a customer stays on the one line ImportFromCSV reads. Only values
     ''' that contain a comma are wrapped in double quotes; for example, Shop 4, Main St becomes
     ''' "Shop 4, Main St", while Deira stays as it is.
     ''' </summary>
@@ -889,7 +893,7 @@ Public Class frmCustomer
 #Enable Warning IDE1006 ' Naming Styles
         If input Is Nothing OrElse IsDBNull(input) Then Return ""
 
-        Dim data As String = input.ToString().Trim()
+        Dim data As String = input.ToString().Trim().Replace(vbCrLf, " ").Replace(vbCr, " ").Replace(vbLf, " ")
 
         ' If data contains a comma, wrap the whole string in double quotes
         If data.Contains(",") Then

@@ -14,9 +14,16 @@ Public Class CustomerTests
                    Ctl(Of TextBox)(f, "txtName").Text = "Cust " & tag
                    Ctl(Of TextBox)(f, "txtAddress").Text = "Shop 4, Karama, Dubai"
                    Ctl(Of TextBox)(f, "txtOpeningBal").Text = "150"
+                   Global.BelbeTor.My.MySettings.Default.db_port = "1" ' no server: nothing saved, no success told
+                   modDatabase.DisconnectDB()
                    f.SaveCustomer()
+                   App.Init()
+                   Assert.DoesNotContain(Ui.Seen, Function(b) b.Contains("Saved Successfully"))
+                   f.SaveCustomer()
+                   TestDb.Exec(App.DbName, "INSERT INTO customers (name, address) VALUES (@p0, @p1)", "Two " & tag, "Villa 3" & vbCrLf & "Jumeirah")
                    PickFile(csv)
                    Ui.CallPrivate(f, "ExportToCSV", f, EventArgs.Empty)
+                   Assert.Contains(IO.File.ReadAllLines(csv), Function(r) r.StartsWith("Two " & tag & ",") AndAlso r.Contains("Jumeirah"))
                    TestDb.Exec(App.DbName, "UPDATE customers SET is_active=0 WHERE name=@p0", "Cust " & tag)
                    PickFile(csv)
                    Ui.Answers.Enqueue(DialogResult.Cancel) : Ui.Answers.Enqueue(DialogResult.Yes)

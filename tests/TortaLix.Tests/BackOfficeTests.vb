@@ -131,9 +131,16 @@ Public Class BackOfficeTests
                    f.ShowEntry_New()
                    Ctl(Of TextBox)(f, "txtName").Text = name : Ctl(Of TextBox)(f, "txtAddress").Text = "Villa 3, Jumeirah, Dubai"
                    Ctl(Of TextBox)(f, "txtOpeningBal").Text = "150"
+                   Global.TortaLix.My.MySettings.Default.db_port = "1" ' no server: nothing saved, no success told
+                   modDatabase.DisconnectDB()
                    f.SaveCustomer()
+                   App.Init()
+                   Assert.DoesNotContain(Ui.Seen, Function(b) b.Contains("Saved Successfully"))
+                   f.SaveCustomer()
+                   TestDb.Exec(App.DbName, "INSERT INTO customers (name, address) VALUES (@p0, @p1)", name & " B", "Villa 3" & vbCrLf & "Jumeirah")
                    Ui.PickFile(csv)
                    Ui.CallPrivate(f, "ExportToCSV", f, EventArgs.Empty)
+                   Assert.Contains(IO.File.ReadAllLines(csv), Function(r) r.StartsWith(name & " B,") AndAlso r.Contains("Jumeirah"))
                    TestDb.Exec(App.DbName, "UPDATE customers SET address = 'old' WHERE name = @p0", name)
                    Ui.PickFile(csv)
                    ' The file holds every customer: the first duplicate's Update is applied to all of them.
