@@ -513,8 +513,11 @@ Module modDatabase
                     End While
                     sw.Close()
                 End Using
-            Catch ioEx As IOException
+            Catch ioEx As IOException When File.Exists(filePath)
                 ' Handle case where MySQL process might close input stream early (expected in some errors)
+            Finally
+                ' End of input lets mysql finish even when the file is missing.
+                p.StandardInput.Close()
             End Try
 
             ' 4. Read Errors

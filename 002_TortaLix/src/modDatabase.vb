@@ -536,8 +536,8 @@ Module modDatabase
 
             ' The file is streamed line by line, and any line containing GTID_PURGED is dropped.
             ' An IOException, from reading the file or writing to the pipe, is swallowed, and the
-            ' exit code then decides the outcome. Closing the writer sends end of input so mysql
-            ' can finish.
+            ' exit code then decides the outcome; a missing file goes to the outer Catch instead.
+            ' The writer is closed on every path, which sends end of input so mysql can finish.
             Try
                 Using reader As New StreamReader(filePath)
                     Dim writer As StreamWriter = proc.StandardInput
@@ -547,7 +547,9 @@ Module modDatabase
                     End While
                     writer.Close()
                 End Using
-            Catch ex As IOException
+            Catch ex As IOException When File.Exists(filePath)
+            Finally
+                proc.StandardInput.Close()
             End Try
 
             Dim errorText As String = proc.StandardError.ReadToEnd()

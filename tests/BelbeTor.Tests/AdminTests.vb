@@ -90,12 +90,14 @@ Public Class AdminTests
                        Ctl(Of TextBox)(f, "txtUser").Text = "root" : Ctl(Of TextBox)(f, "txtPass").Text = ""
                        Ctl(Of TextBox)(f, "txtDatabase").Text = db
                        Ctl(Of Button)(f, "btnTest").PerformClick()
+                       modDatabase.RestoreDatabase(IO.Path.Combine(TestDb.Folder("backups"), "missing.sql"))
                        Ui.Answers.Enqueue(DialogResult.Yes) ' a new installation: create the tables
                        ' Save ends in Application.Restart, which xunit's own AppDomain refuses (no entry
                        ' assembly): Save shows that error instead of closing every form.
                        Ctl(Of Button)(f, "btnSave").PerformClick()
                        Ui.CloseAll()
                    End Sub)
+            Assert.Contains(Ui.Seen, Function(b) b.Contains("System Error during Restore"))
             Assert.Contains(Ui.Seen, Function(b) b.Contains("Setup Complete"))
             Assert.Equal(db, Global.BelbeTor.My.MySettings.Default.db_name)
             Assert.Equal(2L, CLng(TestDb.Scalar(App.DbName, "SELECT COUNT(*) FROM information_schema.tables WHERE table_schema = @p0 AND table_name IN ('products', 'sales_header')", db)))

@@ -38,6 +38,7 @@ Public Class AdminTests
         TestDb.Exec(App.DbName, "INSERT INTO pos_shifts (user_id, start_time, status) VALUES (1, NOW(), 'OPEN')")
         Dim active = ""
         Ui.Run(Sub()
+                   modDatabase.RestoreDatabase(IO.Path.Combine(TestDb.Folder("backups"), "missing.sql"))
                    modDatabase.FactoryResetData(True)
                    Dim d As New frmMainDashboard()
                    d.Show()
@@ -45,6 +46,7 @@ Public Class AdminTests
                    Ui.SetField(d, "IsLoggingOut", True)
                    Ui.CloseAll()
                End Sub)
+        Assert.Contains(Ui.Seen, Function(b) b.Contains("System Error during Restore"))
         Assert.Contains(Ui.Seen, Function(b) b.Contains("Factory Reset Complete"))
         Assert.Equal(0L, CLng(TestDb.Scalar(App.DbName, "SELECT COUNT(*) FROM sales_header")))
         Assert.Equal("0", active)
