@@ -577,11 +577,13 @@ Public GrayText As Color = Color.FromArgb(100, 100, 100)
         Dim sPrompt As String = If(Prompt IsNot Nothing, Prompt.ToString(), "")
         Dim sTitle As String = If(Title IsNot Nothing, Title.ToString(), "")
 
-        ' This is a bit test on the style flags. Question Or YesNo (36) keeps the YesNo bit and
-        ' opens Confirm. Exclamation (48) And YesNo (4) gives 0, so it shows Alert and always
-        ' returns Ok, as do OkCancel and other styles without that bit.
-        If (Buttons And MsgBoxStyle.YesNo) = MsgBoxStyle.YesNo Then
+        ' The low three bits of the style choose the buttons. Question Or YesNo (36) gives YesNo
+        ' and opens Confirm; Exclamation (48) gives OkOnly, so it shows Alert and returns Ok.
+        ' OkCancel, YesNoCancel and the other button sets go to the standard box, which has them.
+        If (Buttons And 7) = MsgBoxStyle.YesNo Then
             If Confirm(sPrompt, sTitle) Then Return MsgBoxResult.Yes Else Return MsgBoxResult.No
+        ElseIf (Buttons And 7) <> MsgBoxStyle.OkOnly Then
+            Return Interaction.MsgBox(Prompt, Buttons, Title)
         Else
             Alert(sPrompt, sTitle)
             Return MsgBoxResult.Ok
